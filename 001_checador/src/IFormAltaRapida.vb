@@ -1,0 +1,3 @@
+Public Interface IFormAltaRapida
+    ReadOnly Property IdGuardado As Integer
+End Interface

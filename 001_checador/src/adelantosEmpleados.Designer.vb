@@ -1,0 +1,27 @@
+Partial Class adelantosEmpleados
+    Inherits System.Windows.Forms.Form
+
+    Private lblSucursal As New Label()
+    Private WithEvents cboSucursal As New ComboBox()
+    Private WithEvents btnNuevaSucursal As New Button()
+    Private lblEmpleado As New Label()
+    Private ReadOnly txtEmpleado As New TextBox()
+    Private lblFecha As New Label()
+    Private dtpFecha As New DateTimePicker()
+    Private lblCantidad As New Label()
+    Private numCantidad As New NumericUpDown()
+    Private lblObservaciones As New Label()
+    Private txtObservaciones As New TextBox()
+    Private lblConteo As New Label()
+    Private lblFiltro As New Label()
+    Private WithEvents cboFiltro As New ComboBox()
+    Private WithEvents btnNuevo As New Button()
+    Private WithEvents btnGuardar As New Button()
+    Private WithEvents btnCancelar As New Button()
+    Private WithEvents btnReabrir As New Button()
+    Private WithEvents btnAnularDiferimiento As New Button()
+    Private WithEvents btnEstadoCuenta As New Button()
+    Private WithEvents btnRefrescar As New Button()
+    Private WithEvents dgvAdelantos As New DataGridView()
+    Private WithEvents dgvMovimientos As New DataGridView()
+End Class

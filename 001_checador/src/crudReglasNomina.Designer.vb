@@ -1,0 +1,25 @@
+Partial Class crudReglasNomina
+    Inherits System.Windows.Forms.Form
+
+    Private lblNombre As New System.Windows.Forms.Label()
+    Private txtNombre As New System.Windows.Forms.TextBox()
+    Private lblDescripcion As New System.Windows.Forms.Label()
+    Private txtDescripcion As New System.Windows.Forms.TextBox()
+    Private lblCampo As New System.Windows.Forms.Label()
+    Private cboCampo As New System.Windows.Forms.ComboBox()
+    Private lblOperador As New System.Windows.Forms.Label()
+    Private cboOperador As New System.Windows.Forms.ComboBox()
+    Private lblValorCondicion As New System.Windows.Forms.Label()
+    Private txtValorCondicion As New System.Windows.Forms.TextBox()
+    Private lblAccion As New System.Windows.Forms.Label()
+    Private cboAccion As New System.Windows.Forms.ComboBox()
+    Private lblValorAccion As New System.Windows.Forms.Label()
+    Private txtValorAccion As New System.Windows.Forms.TextBox()
+    Private chkActivo As New System.Windows.Forms.CheckBox()
+    Private WithEvents dgvReglas As New System.Windows.Forms.DataGridView()
+    Private WithEvents btnNuevo As New System.Windows.Forms.Button()
+    Private WithEvents btnGuardar As New System.Windows.Forms.Button()
+    Private WithEvents btnActualizar As New System.Windows.Forms.Button()
+    Private WithEvents btnDesactivar As New System.Windows.Forms.Button()
+    Private WithEvents btnActivar As New System.Windows.Forms.Button()
+End Class

@@ -1,0 +1,27 @@
+Partial Class permisosEmpleados
+    Inherits System.Windows.Forms.Form
+
+    Private lblSucursal As New Label()
+    Private WithEvents cboSucursal As New ComboBox()
+    Private WithEvents btnNuevaSucursal As New Button()
+    Private lblEmpleado As New Label()
+    Private ReadOnly txtEmpleado As New TextBox()
+    Private lblInicio As New Label()
+    Private dtpInicio As New DateTimePicker()
+    Private lblFin As New Label()
+    Private dtpFin As New DateTimePicker()
+    Private lblTipo As New Label()
+    Private WithEvents cboTipo As New ComboBox()
+    Private lblActa As New Label()
+    Private WithEvents cboActa As New ComboBox()
+    Private lblGoce As New Label()
+    Private lblObservaciones As New Label()
+    Private txtObservaciones As New TextBox()
+    Private lblFiltro As New Label()
+    Private WithEvents cboFiltro As New ComboBox()
+    Private WithEvents btnNuevo As New Button()
+    Private WithEvents btnGuardar As New Button()
+    Private WithEvents btnCancelar As New Button()
+    Private WithEvents btnRefrescar As New Button()
+    Private WithEvents dgvPermisos As New DataGridView()
+End Class

@@ -1,0 +1,4 @@
+Partial Class repChecadasPorChecador
+    Inherits System.Windows.Forms.Form
+
+End Class
