@@ -255,7 +255,7 @@ Partial Public Class MDIParent1
 
     Private Sub AgregarMenuActualizacion()
         Dim mi As New System.Windows.Forms.ToolStripMenuItem("&Buscar actualizaciones...")
-        AddHandler mi.Click, Sub() ic()
+        AddHandler mi.Click, Sub() modActualizacionApp.RevisarAPeticion(Me)
         ' Index 0 puts the update entry at the top of the Help menu.
         HelpMenu.DropDownItems.Insert(0, mi)
     End Sub

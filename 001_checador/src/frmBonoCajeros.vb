@@ -229,14 +229,14 @@ Partial Public Class frmBonoCajeros
     End Function
 
     Private Sub MostrarConexion()
-        Dim c = Cargar()
+        Dim c = modKepler.Cargar()
         lblConexion.Text = c.Etiqueta
         ' Querying stays disabled until a connection is configured.
         btnConsultar.Enabled = c.Configurada
     End Sub
 
     Private Sub btnConsultar_Click(sender As Object, e As EventArgs) Handles btnConsultar.Click
-        Dim c = Cargar()
+        Dim c = modKepler.Cargar()
         ' Index 0 is "Todas". It becomes an empty string, which every later step reads as all
         ' branches.
         Dim sucursal = If(cboSucursal.SelectedIndex <= 0, "", cboSucursal.SelectedItem.ToString())

@@ -53,7 +53,7 @@ Public Class frmConexionKepler
         ' Pressing Enter in any field saves and tests, just like clicking the button.
         AcceptButton = btnGuardar
 
-        Dim actual As ConexionKepler = Cargar()
+        Dim actual As ConexionKepler = modKepler.Cargar()
         txtServidor.Text = actual.Servidor
         txtPuerto.Text = actual.Puerto
         txtBd.Text = actual.BaseDatos
@@ -92,7 +92,7 @@ Public Class frmConexionKepler
         ' Primero se guarda en la base del checador, así todos los equipos de la
         ' empresa la verán aunque la prueba falle.
         Try
-            Guardar(nueva)
+            modKepler.Guardar(nueva)
         Catch ex As Exception
             lblEstado.ForeColor = TemaVisual.Peligro
             lblEstado.Text = "No se pudo guardar en la base del checador: " & ex.Message
@@ -104,7 +104,7 @@ Public Class frmConexionKepler
         ' Probar runs on the UI thread, so the dialog does not respond until it returns.
         Cursor = Cursors.WaitCursor
         Dim mensaje As String = ""
-        Dim ok As Boolean = Probar(nueva, mensaje)
+        Dim ok As Boolean = modKepler.Probar(nueva, mensaje)
         Cursor = Cursors.Default
         lblEstado.ForeColor = If(ok, TemaVisual.Acento, TemaVisual.Peligro)
         lblEstado.Text = If(ok, "Guardada. " & mensaje, "Guardada, pero no conectó: " & mensaje)

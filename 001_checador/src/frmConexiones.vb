@@ -14,7 +14,7 @@ Public Class frmConexiones
         PrepararFormulario()
         TemaVisual.AplicarTema(Me)
         TemaVisual.EstilarGrid(grid)
-        CargarLista(Cargar().Activa)
+        CargarLista(modConexionesGuardadas.Cargar().Activa)
     End Sub
 
     Private Sub PrepararFormulario()
@@ -98,7 +98,7 @@ Public Class frmConexiones
     ' ---------- Lista ----------
 
     Private Sub CargarLista(Optional nombreAMostrar As String = "")
-        cfg = Cargar()
+        cfg = modConexionesGuardadas.Cargar()
         grid.Rows.Clear()
         For Each c In cfg.Conexiones
             Dim fila = grid.Rows.Add(c.Nombre, c.BaseDatos, c.Servidor, TextoUltimoExito(c))
@@ -196,12 +196,12 @@ Public Class frmConexiones
 
         ' The list is reloaded before merging so the save works on what is on disk, not on the
         ' copy loaded when the grid was filled.
-        cfg = Cargar()
+        cfg = modConexionesGuardadas.Cargar()
         Cursor = Cursors.WaitCursor
         Dim msg As String = ""
         ' The test runs on the UI thread. Its result only decides whether UltimoExito is stamped.
         ' The connection is saved even when the test fails.
-        Dim ok = Probar(d, msg)
+        Dim ok = modConexionesGuardadas.Probar(d, msg)
         Cursor = Cursors.Default
 
         ' The entry is looked up by nombreEditando, the name it had when it was loaded, not by the
@@ -245,7 +245,7 @@ Public Class frmConexiones
             d = existente
         End If
 
-        Guardar(cfg)
+        modConexionesGuardadas.Guardar(cfg)
         NombreSeleccionado = d.Nombre
         CargarLista(d.Nombre)
         lblEstado.Text = If(ok, "✔ " & msg, "⚠ Guardada, pero no conectó: " & msg)
@@ -254,7 +254,7 @@ Public Class frmConexiones
 
     Private Sub btnEliminar_Click(sender As Object, e As EventArgs) Handles btnEliminar.Click
         If nombreEditando = "" Then Exit Sub
-        cfg = Cargar()
+        cfg = modConexionesGuardadas.Cargar()
         ' At least one connection always remains, so Conexiones(0) below always exists.
         If cfg.Conexiones.Count <= 1 Then
             MessageBox.Show("Es la única conexión guardada: sin ella el programa no sabría a qué base entrar.", "No se puede eliminar",
@@ -273,7 +273,7 @@ Public Class frmConexiones
             cfg.Activa = cfg.Conexiones(0).Nombre
             AplicarConexion(cfg.Conexiones(0))
         End If
-        Guardar(cfg)
+        modConexionesGuardadas.Guardar(cfg)
         ' This is cleared first so the reload selects the active connection instead of the deleted
         ' name.
         nombreEditando = ""

@@ -2594,7 +2594,7 @@ Friend Module modEstructuraTablas
         Next
 
         ' Acciones post-ALTER
-        If def.PostAlterAcciones IsNot Nothing Then def.PostAlterAcciones(cn)
+        If def.PostAlterAcciones IsNot Nothing Then def.PostAlterAcciones.Invoke(cn)
     End Sub
 
     ' Crea todas las tablas definidas y agrega columnas faltantes

@@ -51,12 +51,12 @@ Module modGenerarPdfCfdiNomina
         '================== PALETA ==================
         Dim bPrim As New XSolidBrush(XColor.FromArgb(180, 55, 90))
         Dim bGris As New XSolidBrush(XColor.FromArgb(100, 100, 100))
-        Dim fTitulo As New XFont("Arial", 15, XFontStyle.Bold)
-        Dim fEmisor As New XFont("Arial", 9.5, XFontStyle.Bold)
-        Dim fLabel As New XFont("Arial", 7.5, XFontStyle.Bold)
-        Dim fValor As New XFont("Arial", 8, XFontStyle.Regular)
-        Dim fTabla As New XFont("Arial", 6.3, XFontStyle.Regular)
-        Dim fTablaB As New XFont("Arial", 6.3, XFontStyle.Bold)
+        Dim fTitulo As New XFont("Arial", 15, XFontStyleEx.Bold)
+        Dim fEmisor As New XFont("Arial", 9.5, XFontStyleEx.Bold)
+        Dim fLabel As New XFont("Arial", 7.5, XFontStyleEx.Bold)
+        Dim fValor As New XFont("Arial", 8, XFontStyleEx.Regular)
+        Dim fTabla As New XFont("Arial", 6.3, XFontStyleEx.Regular)
+        Dim fTablaB As New XFont("Arial", 6.3, XFontStyleEx.Bold)
 
         Dim yTop As Double = margen
 
@@ -195,7 +195,7 @@ Module modGenerarPdfCfdiNomina
         yTop = LineaSeparadora(gfx, xIzq, pgAncho - margen, yTop)
 
         '================== TOTALES ==================
-        Dim fTotalB As New XFont("Arial", 11, XFontStyle.Bold)
+        Dim fTotalB As New XFont("Arial", 11, XFontStyleEx.Bold)
         ' The total is drawn before FilaEtiqueta advances yTop, so it shares the Subtotal row at
         ' the right edge.
         DibujarDerecha(gfx, "Total: $" & Moneda(Atrib(xml, "Total")), fTotalB, XBrushes.Black, pgAncho - margen, yTop + 9)
@@ -244,7 +244,7 @@ Module modGenerarPdfCfdiNomina
 
         '================== PIE ==================
         Dim piePie As String = "Este documento es una representación impresa de un CFDI."
-        Dim fPie As New XFont("Arial", 7.5, XFontStyle.Italic)
+        Dim fPie As New XFont("Arial", 7.5, XFontStyleEx.Italic)
         ' The footer baseline is at page height minus margin: 792 − 28 = 764 pt on Letter.
         DibujarCentrado(gfx, piePie, fPie, bGris, pgAncho, pg.Height.Point - margen)
 

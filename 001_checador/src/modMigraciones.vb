@@ -1071,8 +1071,8 @@ Module modMigraciones
             ' The conditional action runs before the Sqls, and both run with no transaction around
             ' them. MySQL DDL commits implicitly, so if a later statement fails, the earlier ones
             ' stay applied. The row then keeps fecha_aplicada NULL and is retried on the next run.
-            If mig.AccionCondicional IsNot Nothing Then mig.AccionCondicional(cn)
-            For Each sql In mig.Sqls
+            If mig.AccionCondicional IsNot Nothing Then mig.AccionCondicional.Invoke(cn)
+            For Each sql As String In mig.Sqls
                 Using cmd As New MySqlCommand(sql, cn)
                     cmd.CommandTimeout = 120
                     ' Only duplicate column (1060), duplicate key name (1061) and table already

@@ -759,3 +759,46 @@ Module modRhBajas
     End Function
 
 End Module
+
+''' <summary>Un renglon del finiquito (se guarda en rh_baja_conceptos).</summary>
+Public Class ConceptoBaja
+    Public Property Clave As String
+    Public Property Concepto As String
+    Public Property Tipo As String   ' PERCEPCION / DEDUCCION
+    Public Property Dias As Decimal
+    Public Property Importe As Decimal
+    Public Property Detalle As String
+End Class
+
+''' <summary>Resultado del calculo de una baja (se guarda en rh_bajas).</summary>
+Public Class ResultadoBaja
+    Public Property IdEmpleado As Integer
+    Public Property Tipo As String
+    Public Property FechaBaja As Date
+    Public Property FechaIngreso As Date
+    Public Property AniosServicio As Decimal
+    Public Property SalarioDiario As Decimal
+    Public Property SalarioDiarioIntegrado As Decimal
+    Public Property SalarioMinimo As Decimal
+    Public Property DiasSalarioPendiente As Decimal
+    Public ReadOnly Property Conceptos As New List(Of ConceptoBaja)
+    Public ReadOnly Property Avisos As New List(Of String)
+
+    Public ReadOnly Property TotalPercepciones As Decimal
+        Get
+            Return Conceptos.Where(Function(c) c.Tipo = "PERCEPCION").Sum(Function(c) c.Importe)
+        End Get
+    End Property
+
+    Public ReadOnly Property TotalDeducciones As Decimal
+        Get
+            Return Conceptos.Where(Function(c) c.Tipo = "DEDUCCION").Sum(Function(c) c.Importe)
+        End Get
+    End Property
+
+    Public ReadOnly Property Neto As Decimal
+        Get
+            Return TotalPercepciones - TotalDeducciones
+        End Get
+    End Property
+End Class

@@ -57,10 +57,10 @@ Partial Public Class preNomina
     Private prenominaActualId As Integer = 0
     Private prenominaEstado As String = ""
     Private _ultimoAvisoNominaAnteriorClave As String = ""
-    Private _pendingDeferrals As New Dictionary(Of Integer, (NotaFecha As String, PeriodoInicio As Date, PeriodoFin As Date))
+    Private _pendingDeferrals As New Dictionary(Of Integer, (Motivo As String, NextInicio As Date, NextFin As Date))
     Private _pendingPrestamoDeferrals As New Dictionary(Of Integer, String)
-    Private _pendingJustificaciones As New Dictionary(Of Integer, List(Of (Fecha As Date, Nota As String, Uid As String)))
-    Private _pendingRetardos As New Dictionary(Of Integer, List(Of (Fecha As Date, IdIncidencia As Integer, Nota As String)))
+    Private _pendingJustificaciones As New Dictionary(Of Integer, List(Of (Fecha As Date, Tipo As String, Observacion As String)))
+    Private _pendingRetardos As New Dictionary(Of Integer, List(Of (Fecha As Date, IdSucursal As Integer, Observacion As String)))
     Private retardosPorEmpleado As New Dictionary(Of Integer, List(Of (Fecha As Date, Duracion As TimeSpan)))
     Private _deferralPeriodoInicio As Date = Date.MinValue
     Private _deferralPeriodoFin As Date = Date.MinValue

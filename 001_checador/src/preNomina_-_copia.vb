@@ -79,7 +79,7 @@ Partial Public Class preNomina
                 ' de la sucursal. No realiza cambios aun; se confirma al guardar la prenomina.
                 Dim idSucursal As Integer = ValorEntero(cboSucursal.SelectedValue, 0)
                 Dim cfg = NominaSucursalService.ObtenerConfiguracionPeriodo(cn, idSucursal)
-                Dim siguiente = NominaSucursalService.SiguientePeriodo(fin, cfg.tipo, cfg.diaInicio)
+                Dim siguiente = NominaSucursalService.SiguientePeriodo(fin, cfg.TipoPeriodo, cfg.diaInicio)
                 ' Nothing is written yet. The advance only moves to the branch's next period when
                 ' the prenomina is saved.
                 _pendingDeferrals(idEmpleado) = (motivo, siguiente.inicio, siguiente.fin)
@@ -313,7 +313,7 @@ Partial Public Class preNomina
         ' que no estan cerrados (pueden ni siquiera estar calculados).
         Dim cfg = NominaSucursalService.ObtenerConfiguracionPeriodo(cn, idSucursal)
         Dim pendientes As New List(Of String)
-        Dim prox = NominaSucursalService.SiguientePeriodo(fechaFinUltimoCerrado.Value, cfg.tipo, cfg.diaInicio)
+        Dim prox = NominaSucursalService.SiguientePeriodo(fechaFinUltimoCerrado.Value, cfg.TipoPeriodo, cfg.diaInicio)
         Dim guard As Integer = 0
         ' The guard caps the walk at 52 periods. A weekly branch whose last close is far back
         ' lists at most 52 pending periods.
@@ -321,7 +321,7 @@ Partial Public Class preNomina
             If Not PeriodoCerrado(cn, idSucursal, prox.inicio, prox.fin) Then
                 pendientes.Add(prox.inicio.ToString("dd/MM/yyyy") & " - " & prox.fin.ToString("dd/MM/yyyy"))
             End If
-            prox = NominaSucursalService.SiguientePeriodo(prox.fin, cfg.tipo, cfg.diaInicio)
+            prox = NominaSucursalService.SiguientePeriodo(prox.fin, cfg.TipoPeriodo, cfg.diaInicio)
             guard += 1
         End While
 

@@ -343,7 +343,7 @@ Partial Public Class preNomina
                         ' Se muestra como INFO para que no quede "huerfano" en la prenomina sin razon visible.
                         Dim adelantosBruto As Decimal = NominaSucursalService.AjustarImporte(ObtenerImporteAdelantosBruto(conn, idEmpleado), modoRedondeo, decimalesRedondeo)
                         If adelantosBruto > 0 Then
-                            Dim razonDiferido As String = _pendingDeferrals(idEmpleado).reason
+                            Dim razonDiferido As String = _pendingDeferrals(idEmpleado).Motivo
                             AgregarDetalle(detalle, 0, "Adelantos (prorrogado)", "INFO", "ADELANTO", "Prorrogado", "", 0D, 0D, 0D, "Si", "No", 0D, "Adelanto de " & adelantosBruto.ToString("C2") & " diferido. Motivo: " & razonDiferido, "No")
                         End If
                     End If

@@ -137,7 +137,7 @@ Partial Public Class repChecadasPorChecador
                     "SELECT c.fecha_hora, " &
                     "IFNULL(r.nombre,'(sin checador)') AS checador, " &
                     "c.numero_checada, " &
-                    "       IFNULL(TRIM(CONCAT(IFNULL(er.nombre,''), ' ', IFNULL(er.apellido,''))), IFNULL(ech.nombre, '')) AS empleado, " &
+                    "       IFNULL(NULLIF(TRIM(CONCAT(IFNULL(er.nombre,''), ' ', IFNULL(er.apellido,''))), ''), IFNULL(ech.nombre, '')) AS empleado, " &
                     "       IF(er.id IS NOT NULL, 'Sí', 'No') AS homologado, " &
                     "       IFNULL(c.tipo_marca,0) AS tipo_marca, " &
                     "       CASE IFNULL(c.origen_registro,'RELOJ') " &

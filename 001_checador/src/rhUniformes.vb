@@ -117,7 +117,7 @@ Public Class rhUniformes
         dgv.Columns("fecha_devolucion").DefaultCellStyle.Format = "dd/MM/yyyy"
         tabEntregas.Controls.Add(dgv)
 
-        Vincular(txtBuscar, dgv, AddressOf CargarEntregas)
+        modBusquedaDinamica.Vincular(txtBuscar, dgv, AddressOf CargarEntregas)
         AgregarBotonBusqueda(Me, txtEmpleado, "Buscar empleado (F9)",
             Function() New BuscarEmpleadoForm("", IdSeleccionado(cboSucursal)),
             AddressOf AsignarEmpleado, Nothing)

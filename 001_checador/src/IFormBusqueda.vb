@@ -1,0 +1,3 @@
+Public Interface IFormBusqueda
+    ReadOnly Property SelectedId As Integer
+End Interface

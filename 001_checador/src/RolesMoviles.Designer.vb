@@ -1,0 +1,3 @@
+Partial Class rolesMoviles
+    Inherits System.Windows.Forms.Form
+End Class

@@ -1,0 +1,3 @@
+Partial Class modUsuariosPassword
+    Inherits System.Windows.Forms.Form
+End Class
