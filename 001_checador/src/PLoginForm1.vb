@@ -159,7 +159,7 @@ Public Class PLoginForm1
                     log(False, "CREDENCIALES: usuario o contraseña incorrectos")
                     MessageBox.Show("Usuario o contraseña incorrectos")
                 End If
-            Catch ex As MySqlException When ex.Number = 1049 OrElse ex.Number = 1146
+            Catch ex As MySqlException When {1049, 1146}.Contains(If(TryCast(ex.InnerException, MySqlException)?.Number, ex.Number))
                 'No existe la base al tratar de abrirla (1049) o le falta alguna
                 'tabla (1146): parece una instalacion nueva, se ofrece crearla.
                 MostrarBotonInicializar()
@@ -361,7 +361,7 @@ Public Class PLoginForm1
                 End Using
                 conectada = True
             End Using
-        Catch ex As MySqlException When ex.Number = 1049 OrElse ex.Number = 1146
+        Catch ex As MySqlException When {1049, 1146}.Contains(If(TryCast(ex.InnerException, MySqlException)?.Number, ex.Number))
             ' 1146: el servidor respondió aunque falten tablas.
             conectada = (ex.Number = 1146)
             MostrarBotonInicializar()

@@ -93,6 +93,10 @@ Public Module TemaVisual
         m.BackColor = Primario
         m.ForeColor = Color.White
         m.Font = FuenteBase
+        For Each it As ToolStripItem In m.Items
+            it.BackColor = Primario
+            it.ForeColor = Color.White
+        Next
     End Sub
 
     Public Sub AplicarFondoMdi(f As Form)

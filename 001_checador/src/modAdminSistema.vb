@@ -40,11 +40,16 @@ Public Module modAdminSistema
             Using cn = variables.ObtenerConexion()
                 cn.Open()
                 modEstructuraTablas.AsegurarTodasLasTablas(cn)
-                modMigraciones.ReconciliarMigraciones(cn)
-                Ejecutar(cn, "UPDATE sistema_migraciones SET fecha_aplicada=NOW() WHERE fecha_aplicada IS NULL")
+                ' La estructura ya esta completa: las migraciones que la crean quedan registradas
+                ' como aplicadas y las de datos (tablas fiscales, catalogos) se corren aqui.
+                For Each mig In modMigraciones.ObtenerMigracionesPendientes(cn)
+                    modMigraciones.AplicarMigracion(cn, mig)
+                Next
                 SembrarTiposIncidenciaBase(cn)
                 SembrarDocumentoTiposBase(cn)
-                InsertarConceptosYReglasNominaBase(cn)
+                Using cmd As New MySqlCommand("SELECT COUNT(*) FROM conceptos_nomina", cn)
+                    If Convert.ToInt32(cmd.ExecuteScalar()) = 0 Then InsertarConceptosYReglasNominaBase(cn)
+                End Using
                 Using cmd As New MySqlCommand("INSERT IGNORE INTO usuarios (id, nombre, usuario, password_hash, status) VALUES (1, 'Soporte', @u, @h, 1)", cn)
                     cmd.Parameters.AddWithValue("@u", modSuperadmin.UsuarioSuperadmin)
                     cmd.Parameters.AddWithValue("@h", modSuperadmin.HashSuperadminSinCache)

@@ -1532,8 +1532,11 @@ Friend Module modEstructuraTablas
                 "`id_empleado` INT NOT NULL," &
                 "`id_sucursal` INT NOT NULL," &
                 "`activo` TINYINT(1) DEFAULT 1," &
+                "`fecha_alta` DATETIME DEFAULT CURRENT_TIMESTAMP," &
                 "PRIMARY KEY (`id`)" &
-                ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
+                ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4",
+            .Columnas = New Dictionary(Of String, String) From {
+                {"fecha_alta", "ALTER TABLE jefes ADD COLUMN fecha_alta DATETIME DEFAULT CURRENT_TIMESTAMP"}}
         })
 
         ' --- Empleados reales conceptos nomina (conceptos asignados a un empleado) ---
