@@ -10,6 +10,6 @@ export CHECADOR_RUTA="${CHECADOR_RUTA:-$HOME/.checador}"
 mkdir -p "$CHECADOR_RUTA"
 [ -f "$CHECADOR_RUTA/conexiones.json" ] || [ -f "$CHECADOR_RUTA/cadena.var" ] ||
   printf 'server=127.0.0.1\nport=3306\nuser=root\npassword=CHANGE_ME\ndatabase=checador\n' > "$CHECADOR_RUTA/cadena.var"
-export PATH="$PWD/stubs/bin:$PATH" MONO_IOMAP=all
+export PATH="$PWD/stubs/windows:$PATH" MONO_IOMAP=all
 cd 001_checador/src/bin/Debug/net48
 if [ -n "${DISPLAY:-}" ]; then exec mono checador.exe; else exec xvfb-run -a -s "-screen 0 1280x900x24" mono checador.exe; fi
