@@ -45,8 +45,7 @@ Public Module modAdminSistema
                 For Each mig In modMigraciones.ObtenerMigracionesPendientes(cn)
                     modMigraciones.AplicarMigracion(cn, mig)
                 Next
-                SembrarTiposIncidenciaBase(cn)
-                SembrarDocumentoTiposBase(cn)
+                InsertarDatosMinimos(cn)
                 Using cmd As New MySqlCommand("SELECT COUNT(*) FROM conceptos_nomina", cn)
                     If Convert.ToInt32(cmd.ExecuteScalar()) = 0 Then InsertarConceptosYReglasNominaBase(cn)
                 End Using
@@ -218,8 +217,7 @@ Public Module modAdminSistema
                 Next
                 Ejecutar(cn, "SET FOREIGN_KEY_CHECKS=1")
                 modEstructuraTablas.AsegurarTodasLasTablas(cn)
-                SembrarTiposIncidenciaBase(cn)
-                SembrarDocumentoTiposBase(cn)
+                InsertarDatosMinimos(cn)
                 InsertarConceptosYReglasNominaBase(cn)
                 Using cmd As New MySqlCommand("INSERT IGNORE INTO usuarios (id, nombre, usuario, password_hash, status) VALUES (1, 'Soporte', @u, @h, 1)", cn)
                     cmd.Parameters.AddWithValue("@u", modSuperadmin.UsuarioSuperadmin)
@@ -235,6 +233,23 @@ Public Module modAdminSistema
         Catch ex As Exception
             MessageBox.Show("Error al inicializar: " & ex.Message, "Inicializar sistema", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Catalogos base: las pantallas que la ventana principal no registra por si misma (el resto
+    ''' lo registra MDIParent1 al cargar), los tipos de incidencia y los tipos de documento.
+    ''' </summary>
+    Private Sub InsertarDatosMinimos(cn As MySqlConnection)
+        For Each f In {("altaChecadores", "Catálogo de checadores"), ("sincronizarRelojes", "Sincronizar checadas"),
+                       ("repAsistencia", "Reporte de asistencia"), ("repChecadasPorChecador", "Checadas por checador"),
+                       ("crudJefes", "Jefes"), ("permisos", "Gestión de permisos"), ("repUsuariosAccesos", "Usuarios y últimos accesos"),
+                       ("syncEmpleadosChecador", "Empleados del checador"), ("homologarEmpleados", "Homologación de empleados"),
+                       ("repHomologacionEmpleados", "Reporte de homologación de empleados"),
+                       ("altaFormularios", "Alta de formularios"), ("modFormularios", "Modificación de formularios")}
+            InsertarDevolviendoId(cn, "INSERT IGNORE INTO formularios (nombre_formulario, descripcion) VALUES (@p0,@p1)", f.Item1, f.Item2)
+        Next
+        SembrarTiposIncidenciaBase(cn)
+        SembrarDocumentoTiposBase(cn)
     End Sub
 
     ''' <summary>Descripcion registrada del formulario, o su nombre si no la tiene.</summary>

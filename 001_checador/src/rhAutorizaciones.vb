@@ -42,12 +42,12 @@ Partial Public Class rhAutorizaciones
         dgv.RowHeadersVisible = False
         dgv.AutoGenerateColumns = False
         ' The column Names match the SQL aliases so the columns bind by DataPropertyName, and
-        ' Resolver and Pintar read cells by them. id gets width 1 and is hidden, but it still
+        ' Resolver and Pintar read cells by them. id gets the minimum width (5) and is hidden, but it still
         ' carries the key.
         For Each c In {("id", "id", 0), ("entidad", "Tipo", 110), ("empleado", "Empleado", 220), ("detalle", "Detalle", 330),
                        ("estado", "Estado", 100), ("usuario", "Resolvió", 110), ("resuelto_at", "Cuándo", 120)}
             dgv.Columns.Add(New DataGridViewTextBoxColumn With {
-                .Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 1), .DataPropertyName = c.Item1})
+                .Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 5), .DataPropertyName = c.Item1})
         Next
         dgv.Columns("id").Visible = False
         Me.Controls.Add(dgv)

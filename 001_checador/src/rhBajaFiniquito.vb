@@ -199,7 +199,7 @@ Public Class rhBajaFiniquito
                        ("fecha_baja", "Fecha de baja", 95),
                        ("neto", "Neto", 110), ("estado", "Estado", 110)}
             dgv.Columns.Add(New DataGridViewTextBoxColumn With {
-                .Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 1),
+                .Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 5),
                 .DataPropertyName = c.Item1})
         Next
         dgv.Columns("id").Visible = False

@@ -157,7 +157,7 @@ Partial Public Class rhCreditos
             ' AutoGenerateColumns off, no other column appears. SelectionChanged reads the "id"
             ' and "empleado" cells by these names. The id column's width of 0 is raised to 1, and
             ' the column is hidden just below.
-            dgv.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.N, .HeaderText = c.T, .Width = Math.Max(c.W, 1), .DataPropertyName = c.N})
+            dgv.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.N, .HeaderText = c.T, .Width = Math.Max(c.W, 5), .DataPropertyName = c.N})
         Next
         dgv.Columns("id").Visible = False
         dgv.Columns("fecha_inicio").DefaultCellStyle.Format = "dd/MM/yyyy"

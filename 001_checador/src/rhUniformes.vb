@@ -108,7 +108,7 @@ Public Class rhUniformes
              Tuple.Create("fecha_devolucion", "Cerrada", 90)}
             ' DataPropertyName must match the SQL column alias, and Name is what the Cells("…")
             ' lookups use. The id column asks for width 0, which is raised to 1 and then hidden.
-            dgv.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 1), .DataPropertyName = c.Item1})
+            dgv.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 5), .DataPropertyName = c.Item1})
         Next
         dgv.Columns("id").Visible = False
         ' C2 formats as currency in the current culture.
@@ -156,7 +156,7 @@ Public Class rhUniformes
              Tuple.Create("tallas", "Tallas", 320),
              Tuple.Create("costo", "Costo", 100),
              Tuple.Create("activo_texto", "Activa", 70)}
-            dgvPrendas.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 1), .DataPropertyName = c.Item1})
+            dgvPrendas.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = c.Item1, .HeaderText = c.Item2, .Width = Math.Max(c.Item3, 5), .DataPropertyName = c.Item1})
         Next
         dgvPrendas.Columns("id").Visible = False
         dgvPrendas.Columns("costo").DefaultCellStyle.Format = "C2"
