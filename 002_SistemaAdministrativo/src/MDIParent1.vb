@@ -8,6 +8,7 @@ Public Class MDIParent1
     Public Sub New()
         Text = "Sistema administrativo"
         IsMdiContainer = True
+        ClientSize = New Size(1200, 720)
         WindowState = FormWindowState.Maximized
     End Sub
 
