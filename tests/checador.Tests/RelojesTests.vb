@@ -1,0 +1,66 @@
+Imports System.IO
+
+''' <summary>Checadores: sincronizacion contra el reloj de stubs/zkemkeeper y enlace automatico.</summary>
+<Collection("bd")>
+Public Class RelojesTests
+
+    Private Shared Function Sincronizar() As List(Of String)
+        Dim f As New sincronizarRelojes()
+        f.Show()
+        f.dtpDesde.Value = New Date(2026, 1, 1)
+        Dim msgs = Dialogos.Capturar(Sub()
+                                         f.Button1.PerformClick()
+                                         Dim limite = Date.Now.AddSeconds(60)
+                                         While Not f.Button1.Enabled AndAlso Date.Now < limite
+                                             Application.DoEvents() : Threading.Thread.Sleep(20)
+                                         End While
+                                     End Sub)
+        f.Close()
+        Return msgs
+    End Function
+
+    <Fact>
+    Public Sub SincronizarInsertaCadaChecadaUnaVez()
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "zkem_pruebas")
+        Directory.CreateDirectory(carpeta)
+        Environment.SetEnvironmentVariable("ZKEM_DATOS", carpeta)
+        File.WriteAllLines(Path.Combine(carpeta, "127.0.0.1_4370.txt"), {
+            "serial=SN-PRUEBA", "user|501|Pedro Reloj||0|1",
+            "log|501|1|0|2026-02-02 08:01:00|0", "log|501|1|1|2026-02-02 17:02:00|0", "log|501|1|0|2025-12-31 08:00:00|0"})
+        BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_movil=0 WHERE id=1")
+        BaseDePrueba.Ejecutar("UPDATE relojes SET activo=0")
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc reloj')")
+        BaseDePrueba.Ejecutar("INSERT INTO relojes (nombre, ip, puerto, machine_number, activo, tipo_checador, usa_adms, id_sucursal) VALUES ('Reloj prueba','127.0.0.1',4370,1,1,'RED',0,@p0), ('Reloj apagado','127.0.0.1',4999,1,1,'RED',0,@p0)", BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, numero_empleado, activo) VALUES ('Pedro', '501', 1)")
+        Try
+            Dim primera = Sincronizar()
+            Assert.True(primera.Any(Function(m) m.Contains("Insertados:   2")), String.Join("|", primera))
+            Assert.Equal(2, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM checadas c JOIN relojes r ON r.id=c.id_reloj WHERE r.nombre='Reloj prueba'")))
+            Assert.Equal("501", BaseDePrueba.Ejecutar("SELECT e.numero_empleado FROM empleadosch ch JOIN empleadosreal e ON e.id=ch.id_empleado_real WHERE ch.numero_checada=501").ToString())
+            Dim segunda = Sincronizar()
+            Assert.Contains(segunda, Function(m) m.Contains("Insertados:   0") AndAlso m.Contains("Duplicados:   2"))
+            Assert.Equal(2, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM checadas c JOIN relojes r ON r.id=c.id_reloj WHERE r.nombre='Reloj prueba'")))
+        Finally
+            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_movil=1 WHERE id=1")
+            BaseDePrueba.Ejecutar("UPDATE relojes SET activo=0")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnlaceAutomaticoPorNumeroPorNombreOAlta()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre, dia_descanso, dias_trabajados_periodo) VALUES ('Suc enlace', 3, 5)")
+        Dim suc = BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales")
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, numero_empleado, activo) VALUES ('Luis', '701', 1), ('Maria Lopez', '', 1)")
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosch (numero_checada, nombre, id_sucursal) VALUES (701, 'LUIS R', @p0), (702, 'MARIA LOPEZ', @p0), (703, 'Checador Online', @p0)", suc)
+        Dim r As modHomologacionAutomatica.Resultado
+        Using cn = BaseDePrueba.Abrir()
+            r = modHomologacionAutomatica.Resolver(cn)
+        End Using
+        Assert.True(r.HuboAlgo)
+        Assert.True(r.Altas >= 1 AndAlso r.Enlazados >= 2)
+        Assert.Equal("Luis", BaseDePrueba.Ejecutar("SELECT e.nombre FROM empleadosch ch JOIN empleadosreal e ON e.id=ch.id_empleado_real WHERE ch.numero_checada=701"))
+        Assert.Equal("Maria Lopez", BaseDePrueba.Ejecutar("SELECT e.nombre FROM empleadosch ch JOIN empleadosreal e ON e.id=ch.id_empleado_real WHERE ch.numero_checada=702"))
+        ' El alta toma la jornada de su sucursal.
+        Assert.Equal("Checador Online 703|3|5", BaseDePrueba.Ejecutar("SELECT CONCAT(e.nombre,'|',e.dia_descanso,'|',e.dias_trabajados_periodo) FROM empleadosch ch JOIN empleadosreal e ON e.id=ch.id_empleado_real WHERE ch.numero_checada=703"))
+    End Sub
+End Class
