@@ -22,7 +22,7 @@ Public Class FormCatalogo
     Implements IFormAltaRapida
 
     Protected Tabla As String
-    Protected ReadOnly Campos As New List(Of CampoCatalogo)
+    Protected Friend ReadOnly Campos As New List(Of CampoCatalogo)
     Protected OrdenLista As String = "id DESC"
     Protected FiltroLista As String = "1=1"
     Protected idActual As Integer
@@ -31,7 +31,7 @@ Public Class FormCatalogo
     Protected ReadOnly pnlCampos As New TableLayoutPanel()
     Protected ReadOnly pnlBotones As New FlowLayoutPanel()
     Protected ReadOnly btnNuevo As New Button() With {.Text = "Nuevo", .Width = 110}
-    Protected ReadOnly btnGuardar As New Button() With {.Text = "Guardar", .Width = 110}
+    Protected Friend ReadOnly btnGuardar As New Button() With {.Text = "Guardar", .Width = 110}
     Protected ReadOnly btnDesactivar As New Button() With {.Text = "Desactivar", .Width = 110}
 
     Public ReadOnly Property IdGuardado As Integer Implements IFormAltaRapida.IdGuardado
@@ -105,7 +105,7 @@ Public Class FormCatalogo
         End Select
     End Function
 
-    Protected Sub Poner(c As CampoCatalogo, v As Object)
+    Protected Friend Sub Poner(c As CampoCatalogo, v As Object)
         Dim nulo = v Is Nothing OrElse IsDBNull(v)
         Select Case c.Tipo
             Case "ENTERO", "DECIMAL" : DirectCast(c.Control, NumericUpDown).Value = If(nulo, 0D, Convert.ToDecimal(v))
@@ -123,7 +123,7 @@ Public Class FormCatalogo
         End Select
     End Sub
 
-    Protected Function Leer(c As CampoCatalogo) As Object
+    Protected Friend Function Leer(c As CampoCatalogo) As Object
         Select Case c.Tipo
             Case "ENTERO" : Return CInt(DirectCast(c.Control, NumericUpDown).Value)
             Case "DECIMAL" : Return DirectCast(c.Control, NumericUpDown).Value
@@ -159,7 +159,7 @@ Public Class FormCatalogo
         Next
     End Sub
 
-    Protected Overridable Sub Mostrar(id As Integer)
+    Protected Friend Overridable Sub Mostrar(id As Integer)
         Using cn = ObtenerConexion()
             cn.Open()
             Using cmd As New MySqlCommand("SELECT * FROM `" & Tabla & "` WHERE id=@id", cn)
@@ -191,12 +191,14 @@ Public Class FormCatalogo
         If err <> "" Then Throw New InvalidOperationException(err)
         Using cn = ObtenerConexion()
             cn.Open()
+            ' En un alta, lo que se deja vacio toma el valor por omision de la columna.
+            Dim valores = Campos.Select(Function(c) (c.Columna, Valor:=Leer(c))).Where(Function(v) idActual > 0 OrElse Not IsDBNull(v.Valor)).ToList()
             Dim sql = If(idActual = 0,
-                "INSERT INTO `" & Tabla & "` (" & String.Join(",", Campos.Select(Function(c) "`" & c.Columna & "`")) & ") VALUES (" & String.Join(",", Campos.Select(Function(c, i) "@p" & i)) & ")",
-                "UPDATE `" & Tabla & "` SET " & String.Join(",", Campos.Select(Function(c, i) "`" & c.Columna & "`=@p" & i)) & " WHERE id=@id")
+                "INSERT INTO `" & Tabla & "` (" & String.Join(",", valores.Select(Function(v) "`" & v.Columna & "`")) & ") VALUES (" & String.Join(",", valores.Select(Function(v, i) "@p" & i)) & ")",
+                "UPDATE `" & Tabla & "` SET " & String.Join(",", valores.Select(Function(v, i) "`" & v.Columna & "`=@p" & i)) & " WHERE id=@id")
             Using cmd As New MySqlCommand(sql, cn)
-                For i = 0 To Campos.Count - 1
-                    cmd.Parameters.AddWithValue("@p" & i, Leer(Campos(i)))
+                For i = 0 To valores.Count - 1
+                    cmd.Parameters.AddWithValue("@p" & i, valores(i).Valor)
                 Next
                 cmd.Parameters.AddWithValue("@id", idActual)
                 cmd.ExecuteNonQuery()

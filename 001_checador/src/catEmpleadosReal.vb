@@ -51,7 +51,7 @@ Public Class catEmpleadosReal
         foto = Nothing : picFoto.Image = Nothing
     End Sub
 
-    Protected Overrides Sub Mostrar(id As Integer)
+    Protected Friend Overrides Sub Mostrar(id As Integer)
         MyBase.Mostrar(id)
         Using cn = ObtenerConexion()
             cn.Open()

@@ -33,7 +33,7 @@ Public Class rhExpediente
         archivo = Nothing : archivoNombre = Nothing : lblArchivo.Text = "(sin archivo)"
     End Sub
 
-    Protected Overrides Sub Mostrar(id As Integer)
+    Protected Friend Overrides Sub Mostrar(id As Integer)
         MyBase.Mostrar(id)
         archivo = Nothing
         Using cn = ObtenerConexion()

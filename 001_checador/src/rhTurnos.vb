@@ -57,7 +57,7 @@ Public Class rhTurnos
         CargarDias(0)
     End Sub
 
-    Protected Overrides Sub Mostrar(id As Integer)
+    Protected Friend Overrides Sub Mostrar(id As Integer)
         MyBase.Mostrar(id)
         CargarDias(id)
     End Sub

@@ -20,6 +20,7 @@ Public Class BaseDePrueba
         cfg.Conexiones.Add(datos)
         modConexionesGuardadas.Guardar(cfg)
         variables.AplicarConexion(datos)
+        Sesion.AccesoTodasSucursales = True
         Using cn As New MySqlConnection(New MySqlConnectionStringBuilder(variables.ObtenerCadenaConexion()) With {.Database = ""}.ConnectionString)
             cn.Open()
             Call New MySqlCommand("DROP DATABASE IF EXISTS " & Nombre, cn).ExecuteNonQuery()
