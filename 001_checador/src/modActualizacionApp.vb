@@ -113,7 +113,8 @@ Friend Module modActualizacionApp
     Public Function Consultar(producto As String) As InfoActualizacion
         AsegurarTls()
 
-        Dim url As String = UrlPortal & "/api/actualizacion/" & Uri.EscapeDataString(producto)
+        ' CHECADOR_URL_ACTUALIZACIONES apunta la consulta a otro portal; sin ella, el de siempre.
+        Dim url As String = If(Environment.GetEnvironmentVariable("CHECADOR_URL_ACTUALIZACIONES"), UrlPortal) & "/api/actualizacion/" & Uri.EscapeDataString(producto)
         Dim req As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
         req.Method = "GET"
         ' Timeouts are in milliseconds, so 10 seconds become 10000.
