@@ -2197,9 +2197,68 @@ Public Module VpsSyncService
     End Function
 
     Public Sub EliminarUsuarioVps(loginUsuario As String)
+        Dim url As String = "", clave As String = ""
+        If Not EmpresaConfiguracion.ObtenerConfigVps(url, clave) Then Return
+        Try
+            LlamarApiPost(url & "/api/sync/usuario/eliminar", clave, New JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"login", loginUsuario}}))
+        Catch ex As Exception
+            LogErrorPush("ELIMINAR_USUARIO", "login:" & loginUsuario, ex.Message)
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Sends the user with its permissions, branches and mobile role to the VPS, the way
+    ''' PushEmpleadoVps sends an employee.
+    ''' </summary>
     Public Sub PushUsuarioVps(loginUsuario As String, Optional log As Action(Of String) = Nothing)
+        Dim url As String = "", clave As String = ""
+        If Not EmpresaConfiguracion.ObtenerConfigVps(url, clave) Then
+            LogMsg(log, "SIN_VPS")
+            Return
+        End If
+        Try
+            Dim dto As New UsuarioPushDto()
+            Dim idUsuario As Integer
+            Using cn As MySql.Data.MySqlClient.MySqlConnection = variables.ObtenerConexion()
+                cn.Open()
+                Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT id, usuario, password_hash, nombre, IFNULL(paterno,'') AS paterno, IFNULL(materno,'') AS materno, IFNULL(status,1) AS status, IFNULL(acceso_todas_sucursales,1) AS todas, actualizado_en FROM usuarios WHERE usuario=@u LIMIT 1", cn)
+                    cmd.Parameters.AddWithValue("@u", loginUsuario)
+                    Using rd = cmd.ExecuteReader()
+                        If Not rd.Read() Then Return
+                        idUsuario = Convert.ToInt32(rd("id"))
+                        dto.login = rd("usuario").ToString() : dto.passwordHash = rd("password_hash").ToString()
+                        dto.nombre = rd("nombre").ToString() : dto.paterno = rd("paterno").ToString() : dto.materno = rd("materno").ToString()
+                        dto.status = Convert.ToInt32(rd("status")) : dto.accesoTodasSucursales = Convert.ToInt32(rd("todas"))
+                        dto.actualizadoEn = Convert.ToDateTime(rd("actualizado_en")).ToString("yyyy-MM-ddTHH:mm:ss")
+                    End Using
+                End Using
+                Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT f.nombre_formulario, p.puede_abrir FROM permisos p JOIN formularios f ON f.id = p.formulario_id WHERE p.usuario_id=@id", cn)
+                    cmd.Parameters.AddWithValue("@id", idUsuario)
+                    Using rd = cmd.ExecuteReader()
+                        While rd.Read()
+                            dto.permisos.Add(New PermisoSyncDto With {.formulario = rd.GetString(0), .puedeAbrir = Convert.ToInt32(rd(1)) = 1})
+                        End While
+                    End Using
+                End Using
+                Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT sucursal_id FROM usuario_sucursales WHERE usuario_id=@id", cn)
+                    cmd.Parameters.AddWithValue("@id", idUsuario)
+                    Using rd = cmd.ExecuteReader()
+                        While rd.Read() : dto.sucursales.Add(rd(0).ToString()) : End While
+                    End Using
+                End Using
+                Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT m.activo, IFNULL(m.id_sucursal,''), IFNULL(e.numero_empleado,'') FROM movil_supervisores m LEFT JOIN empleadosreal e ON e.id = m.id_empleado_real WHERE m.usuario_id=@id ORDER BY m.id DESC LIMIT 1", cn)
+                    cmd.Parameters.AddWithValue("@id", idUsuario)
+                    Using rd = cmd.ExecuteReader()
+                        If rd.Read() Then dto.movil = New MovilSyncDto With {.activo = Convert.ToInt32(rd(0)) = 1, .sucursal = rd(1).ToString(), .empleadoNumero = rd(2).ToString()}
+                    End Using
+                End Using
+            End Using
+            LlamarApiPost(url & "/api/sync/usuario", clave, New JavaScriptSerializer().Serialize(dto))
+            LogMsg(log, "Usuario " & loginUsuario & " sincronizado al VPS.")
+        Catch ex As Exception
+            LogMsg(log, "Error al sincronizar usuario " & loginUsuario & " — " & ex.Message)
+            LogErrorPush("PUSH_USUARIO", "login:" & loginUsuario, ex.Message)
+        End Try
     End Sub
 
 End Module

@@ -1,14 +1,16 @@
 ' Starts one of the stand-in servers of this folder on 127.0.0.1 until Enter is pressed:
 '   servicios respaldo <puerto> <clave de instalacion> <carpeta>
 '   servicios actualizaciones <puerto> <carpeta>
+'   servicios vps <puerto> <clave de sync> <archivo de datos .json>
 Public Module Programa
     Public Function Main(args As String()) As Integer
         Dim servidor As ServidorHttp
         Select Case If(args.Length > 0, args(0), "")
             Case "respaldo" : servidor = New RespaldoNube(CInt(args(1)), args(2), args(3))
             Case "actualizaciones" : servidor = New PortalActualizaciones(CInt(args(1)), args(2))
+            Case "vps" : servidor = New Vps(CInt(args(1)), args(2), args(3))
             Case Else
-                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta>")
+                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta> | vps <puerto> <clave> <datos.json>")
                 Return 2
         End Select
         servidor.Iniciar()
