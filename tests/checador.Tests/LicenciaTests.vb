@@ -93,4 +93,17 @@ Public Class LicenciaTests
             Assert.Equal("OK/7", BaseDePrueba.Ejecutar("SELECT CONCAT(estado,'/',registros) FROM sync_vps_bitacora WHERE id=@p0", id))
         End Using
     End Sub
+    <Fact>
+    Public Sub IsrConLaTablaVigenteMasReciente()
+        BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_isr_tablas (periodicidad, vigente_desde, limite_inferior, limite_superior, cuota_fija, porcentaje_excedente, activo) VALUES " &
+                              "('PRUEBA','2090-01-01',0.01,1000,0,1.92,1), ('PRUEBA','2090-01-01',1000.01,5000,19.2,6.4,1), ('PRUEBA','2091-01-01',0.01,9999,100,10,1)")
+        Using cn = BaseDePrueba.Abrir()
+            ' 1,500 en la tabla de 2090: 19.20 + (1,500 - 1,000.01) x 6.4%.
+            Assert.Equal(51.2D, modCalculoFiscalNomina.CalcularIsr(cn, "PRUEBA", 1500D, New Date(2090, 6, 1)).Value)
+            ' La tabla de 2091 reemplaza a la anterior desde su fecha.
+            Assert.Equal(250D, modCalculoFiscalNomina.CalcularIsr(cn, "PRUEBA", 1500D, New Date(2091, 6, 1)).Value)
+            ' Sin renglon que lo cubra no hay calculo.
+            Assert.Null(modCalculoFiscalNomina.CalcularIsr(cn, "PRUEBA", 6000D, New Date(2090, 6, 1)))
+        End Using
+    End Sub
 End Class
