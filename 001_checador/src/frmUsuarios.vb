@@ -429,6 +429,12 @@ Public Class frmUsuarios
                 Next
 
                 If modoNuevo Then
+                    ' El limite de usuarios de la licencia, como en variables.CrearUsuarioConClavePersonalizada.
+                    Dim msgLimite As String = ""
+                    If Not EmpresaConfiguracion.PuedeAgregarUsuario(conn, msgLimite) Then
+                        MessageBox.Show(msgLimite, "Limite de usuarios", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                        Exit Sub
+                    End If
                     Dim nuevoId As Integer
                     Using cmd As New MySqlCommand(
                         "INSERT INTO usuarios (nombre,paterno,materno,usuario,password_hash,sucursal_id,acceso_todas_sucursales,status) " &

@@ -1,0 +1,94 @@
+Imports System.Reflection
+
+''' <summary>Pantallas existentes de asistencia, sistema y RH.</summary>
+<Collection("bd")>
+Public Class OperacionTests
+
+    Private Shared Function Privado(Of T)(obj As Object, nombre As String) As T
+        Dim tipo = obj.GetType()
+        Dim campo = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance)
+        If campo IsNot Nothing Then Return DirectCast(campo.GetValue(obj), T)
+        Return DirectCast(tipo.GetProperty(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj), T)
+    End Function
+
+    <Fact>
+    Public Sub AsistenciaConRetardoYConFalta()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre, tiempo_retardo) VALUES ('Suc asistencia', 10)")
+        Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, id_sucursal, hora_entrada, hora_salida, dia_descanso, activo) VALUES ('Asistente', @p0, '08:00', '17:00', 0, 1)", suc)
+        Dim emp = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal"))
+        BaseDePrueba.Ejecutar("INSERT INTO checadas (numero_checada, id_empleado, fecha_hora) VALUES (4, @p0, '2026-03-03 08:25'), (4, @p0, '2026-03-03 17:01')", emp)
+        Dim f As New repAsistencia()
+        f.Show()
+        f.ComboBox1.SelectedValue = suc
+        f.GetType().GetMethod("CargarEmpleados", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {suc})
+        f.ComboBox2.SelectedValue = emp
+        f.DateTimePicker1.Value = New Date(2026, 3, 3) : f.DateTimePicker2.Value = New Date(2026, 3, 4)
+        Dim msgs = Dialogos.Capturar(Sub() f.Button1.PerformClick())
+        Assert.True(msgs.Count = 0, String.Join("|", msgs))
+        Dim filas = f.DataGridView1.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("Retardo").Value?.ToString() & "/" & r.Cells("Observacion").Value?.ToString()).ToList()
+        Assert.Equal({"00:25/Retardo", "/Falta"}, filas.ToArray())
+        Assert.Equal("0|1|1", f.TextBox1.Text & "|" & f.TextBox2.Text & "|" & f.TextBox3.Text)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PermisoQuitadoOcultaElMenuYNiegaLaPantalla()
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Ana', 'ana', @p0, 1, 1)", variables.CifrarSHA256("ana123"))
+        Dim id = BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='ana'")
+        BaseDePrueba.Ejecutar("INSERT INTO permisos (formulario_id, usuario_id, puede_abrir) SELECT f.id, @p0, 1 FROM formularios f WHERE f.nombre_formulario IN ('repAsistencia','sincronizarRelojes')", id)
+        For Each abierta In Application.OpenForms.OfType(Of MDIParent1)().ToList()
+            abierta.Close()
+        Next
+        Dim login As New PLoginForm1()
+        login.Show()
+        login.usuario.Text = "ana" : login.contraseña.Text = "ana123" : login.OK.Enabled = True
+        Dialogos.Capturar(Sub() login.OK.PerformClick())
+        Dim mdi = Application.OpenForms.OfType(Of MDIParent1)().Single()
+        Dim visibles As New List(Of String)
+        Dim recorrer As Action(Of ToolStripItemCollection) = Nothing
+        recorrer = Sub(items)
+                       For Each it In items.OfType(Of ToolStripMenuItem)().Where(Function(i) i.Available)
+                           visibles.Add(it.Text)
+                           recorrer(it.DropDownItems)
+                       Next
+                   End Sub
+        recorrer(mdi.MenuStrip.Items)
+        Assert.Contains("Reporte de asistencia", visibles)
+        Assert.DoesNotContain("Jefes", visibles)
+        Dim msgs = Dialogos.Capturar(Sub() Sesion.AbrirFormularioConPermiso("crudJefes", New crudJefes(), mdi, True))
+        Assert.Contains(msgs, Function(m) m.StartsWith("No tienes permiso para abrir Jefes"))
+        mdi.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PeriodosDeVacacionesSegunAntiguedad()
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, fecha_ingreso, activo) VALUES ('Vacaciones', '2020-03-01', 1)")
+        Dim emp = BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal")
+        Using cn = BaseDePrueba.Abrir()
+            modRhVacacionesLey.SembrarEsquemaLey(cn)
+            modRhVacacionesLey.GenerarPeriodos(cn, 0, New Date(2026, 3, 1))
+        End Using
+        Assert.Equal("12,14,16,18,20,22", BaseDePrueba.Ejecutar("SELECT GROUP_CONCAT(CAST(dias_derecho AS SIGNED) ORDER BY anio_servicio) FROM rh_vacacion_periodos WHERE id_empleado_real=@p0", emp))
+    End Sub
+
+    <Fact>
+    Public Sub UsuarioSobreElLimiteDeLaLicenciaSeRechaza()
+        Dim usuarios = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM usuarios WHERE usuario<>'superadmin' AND IFNULL(status,1)=1"))
+        BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET limite_usuarios=@p0 WHERE id=1", usuarios)
+        Try
+            Dim f As New frmUsuarios()
+            f.Show()
+            Dim pulsar = Sub(nombre As String) f.GetType().GetMethod(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
+            pulsar("btnNuevo_Click")
+            Privado(Of TextBox)(f, "txtNombre").Text = "Extra" : Privado(Of TextBox)(f, "txtUsuario").Text = "extra"
+            Privado(Of TextBox)(f, "txtPwd").Text = "clave123" : Privado(Of TextBox)(f, "txtPwdConfirm").Text = "clave123"
+            Dim msgs = Dialogos.Capturar(Sub() pulsar("btnGuardar_Click"))
+            Assert.Contains(msgs, Function(m) m.StartsWith("Tu licencia permite " & usuarios & " usuario"))
+            Assert.Equal(0, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM usuarios WHERE usuario='extra'")))
+            f.Close()
+        Finally
+            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET limite_usuarios=0 WHERE id=1")
+        End Try
+    End Sub
+End Class
