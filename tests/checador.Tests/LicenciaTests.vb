@@ -72,10 +72,12 @@ Public Class LicenciaTests
             Assert.Equal(1, limite)
             Assert.True(activos >= 2)
             Dim msg As String = ""
-            Fila("limite_usuarios=1")      ' admin ya ocupa el unico lugar; superadmin no cuenta
+            ' superadmin no cuenta; los demas activos llenan el limite.
+            Dim usuarios = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM usuarios WHERE usuario<>'superadmin' AND IFNULL(status,1)=1"))
+            Fila("limite_usuarios=" & usuarios)
             Assert.False(EmpresaConfiguracion.PuedeAgregarUsuario(cn, msg))
-            Assert.Contains("1 usuario", msg)
-            Fila("limite_usuarios=2")
+            Assert.Contains(usuarios & " usuario", msg)
+            Fila("limite_usuarios=" & (usuarios + 1))
             Assert.True(EmpresaConfiguracion.PuedeAgregarUsuario(cn, msg))
             BaseDePrueba.Ejecutar("DELETE FROM empleadosreal WHERE nombre LIKE 'Limite %'")
         End Using
