@@ -162,6 +162,9 @@ Partial Public Class MDIParent1
             OcultarFormulariosDeModulo(FormulariosMovil)
         End If
         AsegurarPermisoFormularioSimple("configuracionEmpresa", "Datos generales de la empresa")
+        AsegurarPermisoFormularioSimple("keplerBonoCajeros", "Bono de cajeros (Kepler)")
+        AsegurarPermisoFormularioSimple("keplerVinculos", "Vínculos de cajeros y conceptos (Kepler)")
+        AsegurarPermisoFormularioSimple("keplerConexion", "Conexión a Kepler")
         If EmpresaConfiguracion.RhHabilitado() Then
             AsegurarPermisoFormularioSimple("rhTiposIncidencia", "Tipos de incidencia")
             AsegurarPermisoFormularioSimple("rhDocumentoTipos", "Tipos de documento del expediente")

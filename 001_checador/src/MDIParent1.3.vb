@@ -331,12 +331,15 @@ Partial Public Class MDIParent1
     End Sub
 
     Private Sub KeplerBonoCajerosToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles KeplerBonoCajerosToolStripMenuItem.Click
+        Sesion.AbrirFormularioConPermiso("keplerBonoCajeros", New frmBonoCajeros(), Me, True)
     End Sub
 
     Private Sub KeplerVinculosToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles KeplerVinculosToolStripMenuItem.Click
+        Sesion.AbrirFormularioConPermiso("keplerVinculos", New frmVinculosKepler(), Me, True)
     End Sub
 
     Private Sub KeplerConexionToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles KeplerConexionToolStripMenuItem.Click
+        Sesion.AbrirFormularioConPermiso("keplerConexion", New frmConexionKepler(), Me, True)
     End Sub
 
     Private Sub PreNominaToolStripButton_Click(sender As Object, e As EventArgs) Handles PreNominaToolStripButton.Click

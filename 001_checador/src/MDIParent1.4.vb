@@ -301,6 +301,7 @@ Partial Public Class MDIParent1
         ' block reaches the bar only when the module is enabled.
         If EmpresaConfiguracion.FiscalHabilitado() Then MenuStrip.Items.Add(FiscalToolStripMenuItem)
         If EmpresaConfiguracion.RhHabilitado() Then MenuStrip.Items.Add(RhToolStripMenuItem)
+        MenuStrip.Items.Add(KeplerToolStripMenuItem)
         MenuStrip.Items.Add(FormulariosToolStripMenuItem)
         MenuStrip.Items.Add(HelpMenu)
 

@@ -2524,6 +2524,45 @@ Friend Module modEstructuraTablas
         ' Order is meaningful. The sync tables precede empresa_configuracion, and
         ' movil_supervisores' upgrade step reads empleadosreal, which comes after it. Moving
         ' entries can change what exists at the moment a post-ALTER action runs.
+        ' --- Kepler (punto de venta): conexion de solo lectura y vinculos del bono de cajeras ---
+        tablas.Add(New DefinicionTabla With {
+            .Nombre = "kepler_conexion",
+            .CreateSql = "CREATE TABLE IF NOT EXISTS `kepler_conexion` (" &
+                "`id` TINYINT NOT NULL," &
+                "`servidor` VARCHAR(150) NOT NULL DEFAULT ''," &
+                "`puerto` VARCHAR(10) NOT NULL DEFAULT '5432'," &
+                "`base_datos` VARCHAR(100) NOT NULL DEFAULT ''," &
+                "`usuario` VARCHAR(100) NOT NULL DEFAULT ''," &
+                "`clave` TEXT NULL," &
+                "`usuario_mod` VARCHAR(100) NULL," &
+                "`updated_at` DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP," &
+                "PRIMARY KEY (`id`)" &
+                ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
+        })
+        tablas.Add(New DefinicionTabla With {
+            .Nombre = "kepler_cajeros",
+            .CreateSql = "CREATE TABLE IF NOT EXISTS `kepler_cajeros` (" &
+                "`id` INT NOT NULL AUTO_INCREMENT," &
+                "`k_cajero` VARCHAR(30) NOT NULL," &
+                "`nombre_kepler` VARCHAR(150) NULL," &
+                "`id_empleado_real` INT NULL," &
+                "`usuario` VARCHAR(100) NULL," &
+                "PRIMARY KEY (`id`)," &
+                "UNIQUE KEY `uq_kepler_cajero` (`k_cajero`)" &
+                ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
+        })
+        tablas.Add(New DefinicionTabla With {
+            .Nombre = "kepler_bono_conceptos",
+            .CreateSql = "CREATE TABLE IF NOT EXISTS `kepler_bono_conceptos` (" &
+                "`id` INT NOT NULL AUTO_INCREMENT," &
+                "`resultado` VARCHAR(40) NOT NULL," &
+                "`id_concepto_nomina` INT NULL," &
+                "`usuario` VARCHAR(100) NULL," &
+                "PRIMARY KEY (`id`)," &
+                "UNIQUE KEY `uq_kepler_bono_resultado` (`resultado`)" &
+                ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
+        })
+
         Return tablas
     End Function
 

@@ -21,7 +21,7 @@ Public Class SistemaTests
         Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT exito FROM log_login ORDER BY id DESC LIMIT 1")))
         Dim mdi = checador.My.MyProject.Forms.MDIParent1
         Assert.True(mdi.Visible)
-        Assert.Equal({"Checadores", "Móvil", "Nómina", "Fiscal", "Recursos Humanos", "Sistema", "Ayuda"},
+        Assert.Equal({"Checadores", "Móvil", "Nómina", "Fiscal", "Recursos Humanos", "Kepler", "Sistema", "Ayuda"},
                      mdi.MenuStrip.Items.Cast(Of ToolStripItem)().Where(Function(i) i.Available).Select(Function(i) i.Text.Replace("&", "")).ToArray())
     End Sub
 
