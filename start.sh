@@ -3,6 +3,7 @@
 set -e
 cd "$(dirname "$0")"
 bash stubs/iniciar-servicios.sh
+bash stubs/kepler/iniciar.sh
 # ./start.sh              -> checador (login window)
 # ./start.sh administrativo -> 002_SistemaAdministrativo (complaints list)
 if [ "${1:-}" = "administrativo" ]; then proyecto=002_SistemaAdministrativo/src; exe=SistemaAdministrativo.exe

@@ -1,0 +1,14 @@
+#!/bin/bash
+# Starts Debian's PostgreSQL as the stand-in for the Kepler point-of-sale server: database
+# "kepler", user kepler / kepler on 127.0.0.1:5432, schema k95 from esquema.sql (and the sample
+# data of datos.sql when called with "con-datos").
+set -e
+cd "$(dirname "$0")"
+service postgresql start >/dev/null
+for i in $(seq 1 30); do su postgres -c "pg_isready -q" && break; sleep 1; done
+su postgres -c "psql -qtc \"SELECT 1 FROM pg_roles WHERE rolname='kepler'\"" | grep -q 1 ||
+  su postgres -c "psql -qc \"CREATE ROLE kepler LOGIN PASSWORD 'kepler'\""
+su postgres -c "psql -qtc \"SELECT 1 FROM pg_database WHERE datname='kepler'\"" | grep -q 1 ||
+  su postgres -c "createdb -O kepler kepler"
+PGPASSWORD=kepler psql -q -h 127.0.0.1 -U kepler -d kepler -f esquema.sql >/dev/null
+if [ "${1:-}" = "con-datos" ]; then PGPASSWORD=kepler psql -q -h 127.0.0.1 -U kepler -d kepler -f datos.sql >/dev/null; fi
