@@ -35,6 +35,7 @@ Module modGenerarPdfCfdiNomina
         Dim otrosPagos As XElement = nomina.Element(nsNomina + "OtrosPagos")
 
         '================== CREACIÓN DEL DOCUMENTO PDF ==================
+        ResolvedorFuentesPdf.Instalar()
         Dim doc As New PdfDocument()
         Dim pg As PdfPage = doc.AddPage()
         pg.Size = PageSize.Letter

@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Text
+
+''' <summary>CFDI de nomina: el PDF que se arma del XML timbrado, bajo Mono.</summary>
+<Collection("bd")>
+Public Class FiscalTests
+    <Fact>
+    Public Sub PdfDelCfdiLlevaElUuid()
+        Const uuid As String = "1A2B3C4D-0000-4000-8000-ABCDEF012345"
+        Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:nomina12=""http://www.sat.gob.mx/nomina12"" xmlns:tfd=""http://www.sat.gob.mx/TimbreFiscalDigital"" " &
+                  "Serie=""N"" Folio=""7"" Fecha=""2026-03-13T10:00:00"" SubTotal=""3500.00"" Descuento=""120.00"" Total=""3380.00"" TipoDeComprobante=""N"" MetodoPago=""PUE"" LugarExpedicion=""37000"">" &
+                  "<cfdi:Emisor Rfc=""EKU9003173C9"" Nombre=""EMPRESA PRUEBA"" RegimenFiscal=""601""/>" &
+                  "<cfdi:Receptor Rfc=""XAXX010101000"" Nombre=""ANA RUIZ"" DomicilioFiscalReceptor=""37000"" RegimenFiscalReceptor=""605"" UsoCFDI=""CN01""/>" &
+                  "<cfdi:Complemento><nomina12:Nomina FechaPago=""2026-03-13"" FechaInicialPago=""2026-03-07"" FechaFinalPago=""2026-03-13"" NumDiasPagados=""7"">" &
+                  "<nomina12:Emisor RegistroPatronal=""A1234567890""/><nomina12:Receptor Curp=""XEXX010101HNEXXXA4"" NumEmpleado=""15"" PeriodicidadPago=""02""/>" &
+                  "<nomina12:Percepciones><nomina12:Percepcion Clave=""001"" Concepto=""Sueldo"" ImporteGravado=""3500.00"" ImporteExento=""0.00""/></nomina12:Percepciones>" &
+                  "<nomina12:Deducciones><nomina12:Deduccion Clave=""002"" Concepto=""ISR"" Importe=""120.00""/></nomina12:Deducciones></nomina12:Nomina>" &
+                  "<tfd:TimbreFiscalDigital UUID=""" & uuid & """ FechaTimbrado=""2026-03-13T10:00:05"" RfcProvCertif=""FIN1203015JA"" SelloCFD=""QUJDREVGR0g="" NoCertificadoSAT=""30001000000500003456"" SelloSAT=""U0FU""/>" &
+                  "</cfdi:Complemento></cfdi:Comprobante>"
+        Dim pdf As Byte()
+        Using cn = BaseDePrueba.Abrir()
+            pdf = modGenerarPdfCfdiNomina.GenerarPdfCfdiNomina(cn, xml)
+        End Using
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf, 0, 4))
+        Assert.Contains(uuid, TextoDelPdf(pdf))
+    End Sub
+
+    ''' <summary>El texto de los flujos del PDF, descomprimidos cuando vienen con FlateDecode.</summary>
+    Private Shared Function TextoDelPdf(pdf As Byte()) As String
+        Dim crudo = Encoding.GetEncoding("ISO-8859-1").GetString(pdf)
+        Dim sb As New StringBuilder(crudo)
+        Dim i = crudo.IndexOf("stream" & vbLf)
+        While i >= 0
+            Dim ini = i + 7
+            If crudo(i + 6) = vbCr Then ini += 1
+            Dim fin = crudo.IndexOf("endstream", ini)
+            Try
+                Using ms As New MemoryStream(pdf, ini + 2, fin - ini - 2), z As New DeflateStream(ms, CompressionMode.Decompress), r As New StreamReader(z, Encoding.GetEncoding("ISO-8859-1"))
+                    sb.Append(r.ReadToEnd())
+                End Using
+            Catch
+            End Try
+            i = crudo.IndexOf("stream" & vbLf, fin + 9)
+        End While
+        Return sb.ToString()
+    End Function
+End Class
