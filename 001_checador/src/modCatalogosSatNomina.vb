@@ -73,7 +73,8 @@ Module modCatalogosSatNomina
         ' This runs before the download, so the table exists even when the update fails later.
         modEstructuraTablas.AsegurarTabla(cn, "nomina_fiscal_catalogos")
 
-        Dim url As String = If(String.IsNullOrWhiteSpace(urlDirecta), UrlCatalogoNomina, urlDirecta.Trim())
+        ' Sin urlDirecta, CHECADOR_URL_SAT puede apuntar a otra copia del catalogo; si no, la oficial.
+        Dim url As String = If(String.IsNullOrWhiteSpace(urlDirecta), If(Environment.GetEnvironmentVariable("CHECADOR_URL_SAT"), UrlCatalogoNomina), urlDirecta.Trim())
         ' A GUID in the name keeps simultaneous runs from writing to the same temp file.
         Dim rutaTmp As String = Path.Combine(Path.GetTempPath(), "catNomina_" & Guid.NewGuid().ToString("N") & ".xls")
 

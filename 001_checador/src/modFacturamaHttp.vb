@@ -34,6 +34,9 @@ Module modFacturamaHttp
     ''' Only the host differs between sandbox and production. The API paths are the same.
     ''' </summary>
     Private Function ObtenerBaseUrl(sandbox As Boolean) As String
+        ' CHECADOR_URL_PAC apunta a otro PAC (los dos modos); sin ella, los de Facturama.
+        Dim otro = Environment.GetEnvironmentVariable("CHECADOR_URL_PAC")
+        If Not String.IsNullOrEmpty(otro) Then Return otro
         Return If(sandbox,
                   "https://apisandbox.facturama.mx",
                   "https://api.facturama.mx")

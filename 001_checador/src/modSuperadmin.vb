@@ -62,7 +62,8 @@ Module modSuperadmin
                     "{""hash"":""" & passwordHash & """}", Encoding.UTF8, "application/json")
                 ' This waits synchronously. Failures arrive wrapped in an exception, which the
                 ' Catch handles.
-                Dim resp = http.PostAsync(UrlPortal & "/api/superadmin/verificar", contenido).Result
+                ' CHECADOR_URL_PORTAL apunta al portal de otra direccion; sin ella, el de siempre.
+                Dim resp = http.PostAsync(If(Environment.GetEnvironmentVariable("CHECADOR_URL_PORTAL"), UrlPortal) & "/api/superadmin/verificar", contenido).Result
                 If resp.StatusCode = Net.HttpStatusCode.OK Then Return True
                 If resp.StatusCode = Net.HttpStatusCode.Unauthorized Then Return False
                 ' Any status other than 200 or 401, such as 500, is treated as uncertain, the same

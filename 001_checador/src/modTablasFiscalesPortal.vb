@@ -27,7 +27,9 @@ Public Module modTablasFiscalesPortal
         Catch
         End Try
         Try
-            Dim req As HttpWebRequest = DirectCast(WebRequest.Create(UrlTablas), HttpWebRequest)
+            ' CHECADOR_URL_PORTAL apunta al portal de otra direccion; sin ella, el de siempre.
+            Dim portal = Environment.GetEnvironmentVariable("CHECADOR_URL_PORTAL")
+            Dim req As HttpWebRequest = DirectCast(WebRequest.Create(If(portal Is Nothing, UrlTablas, portal & "/api/tablas-fiscales")), HttpWebRequest)
             ' 20 seconds for the connection and for each read.
             req.Timeout = 20000
             req.ReadWriteTimeout = 20000

@@ -2,6 +2,7 @@
 '   servicios respaldo <puerto> <clave de instalacion> <carpeta>
 '   servicios actualizaciones <puerto> <carpeta>
 '   servicios vps <puerto> <clave de sync> <archivo de datos .json>
+'   servicios portal <puerto> <carpeta> <hash SHA-256 aceptado para superadmin>
 Public Module Programa
     Public Function Main(args As String()) As Integer
         Dim servidor As ServidorHttp
@@ -9,8 +10,9 @@ Public Module Programa
             Case "respaldo" : servidor = New RespaldoNube(CInt(args(1)), args(2), args(3))
             Case "actualizaciones" : servidor = New PortalActualizaciones(CInt(args(1)), args(2))
             Case "vps" : servidor = New Vps(CInt(args(1)), args(2), args(3))
+            Case "portal" : servidor = New Portal(CInt(args(1)), args(2), args(3))
             Case Else
-                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta> | vps <puerto> <clave> <datos.json>")
+                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta> | vps <puerto> <clave> <datos.json> | portal <puerto> <carpeta> <hash>")
                 Return 2
         End Select
         servidor.Iniciar()

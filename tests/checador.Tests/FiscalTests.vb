@@ -45,4 +45,28 @@ Public Class FiscalTests
         End While
         Return sb.ToString()
     End Function
+    <Fact>
+    Public Sub TablasOficialesDelPortalYSuHuella()
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "portal_" & Guid.NewGuid().ToString("N"))
+        Dim portal As New Servicios.Portal(18554, carpeta, variables.CifrarSHA256("clave-soporte"))
+        portal.Iniciar()
+        Environment.SetEnvironmentVariable("CHECADOR_URL_PORTAL", portal.Base)
+        Try
+            Dim items = "[{""tabla"":""salario_minimo"",""vigente_desde"":""2090-01-01"",""fuente"":""prueba"",""contenido"":{""valor_diario"":999.5}}]"
+            File.WriteAllText(Path.Combine(carpeta, "tablas-fiscales.json"), "{""sha256"":""" & New String("a"c, 64) & """,""items"":" & items & "}")
+            Dim malo = modTablasFiscalesPortal.Actualizar()
+            Assert.Contains("huella", malo.Mensaje)
+            Assert.Equal(0, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM nomina_fiscal_salario_minimo WHERE vigente_desde='2090-01-01'")))
+            File.WriteAllText(Path.Combine(carpeta, "tablas-fiscales.json"), "{""items"":" & items & "}")
+            Assert.Equal(1, modTablasFiscalesPortal.Actualizar().Agregadas)
+            Assert.Equal(999.5D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT valor_diario FROM nomina_fiscal_salario_minimo WHERE vigente_desde='2090-01-01'")))
+            Assert.Equal(0, modTablasFiscalesPortal.Actualizar().Agregadas)
+            ' Verificacion del superadmin contra el portal.
+            Assert.True(modSuperadmin.ValidarSuperadminContraPortal(variables.CifrarSHA256("clave-soporte")))
+            Assert.False(modSuperadmin.ValidarSuperadminContraPortal(variables.CifrarSHA256("otra")))
+        Finally
+            Environment.SetEnvironmentVariable("CHECADOR_URL_PORTAL", Nothing)
+            portal.Detener()
+        End Try
+    End Sub
 End Class
