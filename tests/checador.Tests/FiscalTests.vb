@@ -69,4 +69,38 @@ Public Class FiscalTests
             portal.Detener()
         End Try
     End Sub
+    <Fact>
+    Public Sub TimbradoDeUnaNominaCerradaYRechazo()
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "pac_" & Guid.NewGuid().ToString("N"))
+        Dim pac As New Servicios.Pac(18555, "usuario-pac", "secreto", carpeta)
+        pac.Iniciar()
+        Environment.SetEnvironmentVariable("CHECADOR_URL_PAC", pac.Base)
+        Try
+            BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET es_default=0")
+            BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_config (es_default, rfc_emisor, nombre_emisor, regimen_fiscal_emisor, codigo_postal_expedicion, serie, facturama_usuario, facturama_password, activo) " &
+                                  "VALUES (1, 'EKU9003173C9', 'EMPRESA PRUEBA', '601', '37000', 'N', 'usuario-pac', 'secreto', 1)")
+            BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, apellido, numero_empleado, RFC, CURP, fecha_ingreso, activo) VALUES ('Rosa', 'Timbre', '77', 'XAXX010101000', 'XEXX010101MNEXXXA8', '2024-01-01', 1)")
+            Dim emp = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal"))
+            BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_empleados (id_empleado_real, codigo_postal, entidad_federativa) VALUES (@p0, '37000', 'GUA')", emp)
+            BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_sbc_historico (id_empleado_real, sbc, vigente_desde) VALUES (@p0, 550, '2024-01-01')", emp)
+            BaseDePrueba.Ejecutar("INSERT INTO prenominas (id_periodo, id_sucursal, fecha_inicio, fecha_fin, estado) VALUES (1, 0, '2026-03-07', '2026-03-13', 'CERRADA')")
+            Dim pre = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM prenominas"))
+            BaseDePrueba.Ejecutar("INSERT INTO prenomina_detalle (id_prenomina, id_empleado_real, empleado, tipo_pago, sueldo_base, dias_trabajados, neto) VALUES (@p0, @p1, 'Rosa Timbre', 'SEMANAL', 3500, 7, 3500)", pre, emp)
+            Using cn = BaseDePrueba.Abrir()
+                Dim r = modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba")
+                Assert.True(r.Exitoso, r.MensajeError)
+                Dim uuid = BaseDePrueba.Ejecutar("SELECT uuid FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND estado='TIMBRADO'", pre).ToString()
+                Dim pdf = DirectCast(BaseDePrueba.Ejecutar("SELECT pdf FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid), Byte())
+                Assert.Contains(uuid, TextoDelPdf(pdf))
+                Assert.Contains(uuid, BaseDePrueba.Ejecutar("SELECT xml FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid).ToString())
+
+                BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET facturama_password='otra' WHERE rfc_emisor='EKU9003173C9'")
+                Assert.False(modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba").Exitoso)
+                Assert.Contains("401", BaseDePrueba.Ejecutar("SELECT error_detalle FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND estado='ERROR' ORDER BY id DESC LIMIT 1", pre).ToString())
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("CHECADOR_URL_PAC", Nothing)
+            pac.Detener()
+        End Try
+    End Sub
 End Class
