@@ -4,6 +4,7 @@
 '   servicios vps <puerto> <clave de sync> <archivo de datos .json>
 '   servicios portal <puerto> <carpeta> <hash SHA-256 aceptado para superadmin>
 '   servicios pac <puerto> <usuario> <clave> <carpeta>
+'   servicios sat <puerto> <archivo de datos>
 Public Module Programa
     Public Function Main(args As String()) As Integer
         Dim servidor As ServidorHttp
@@ -13,8 +14,9 @@ Public Module Programa
             Case "vps" : servidor = New Vps(CInt(args(1)), args(2), args(3))
             Case "portal" : servidor = New Portal(CInt(args(1)), args(2), args(3))
             Case "pac" : servidor = New Pac(CInt(args(1)), args(2), args(3), args(4))
+            Case "sat" : servidor = New Sat(CInt(args(1)), args(2))
             Case Else
-                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta> | vps <puerto> <clave> <datos.json> | portal <puerto> <carpeta> <hash> | pac <puerto> <usuario> <clave> <carpeta>")
+                Console.Error.WriteLine("uso: servicios respaldo <puerto> <clave> <carpeta> | actualizaciones <puerto> <carpeta> | vps <puerto> <clave> <datos.json> | portal <puerto> <carpeta> <hash> | pac <puerto> <usuario> <clave> <carpeta> | sat <puerto> <datos>")
                 Return 2
         End Select
         servidor.Iniciar()

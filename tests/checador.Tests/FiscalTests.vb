@@ -103,4 +103,23 @@ Public Class FiscalTests
             pac.Detener()
         End Try
     End Sub
+    <Fact>
+    Public Sub CatalogoDelSat()
+        Dim datos = Path.GetTempFileName()
+        File.WriteAllLines(datos, {"c_TipoPercepcion|1|Sueldos, Salarios Rayas y Jornales", "c_TipoPercepcion|2|Gratificación Anual (Aguinaldo)", "c_TipoDeduccion|2|ISR"})
+        Dim sat As New Servicios.Sat(18556, datos)
+        sat.Iniciar()
+        Environment.SetEnvironmentVariable("CHECADOR_URL_SAT", sat.Base & "/catNomina.xls")
+        Try
+            Using cn = BaseDePrueba.Abrir()
+                Dim r = modCatalogosSatNomina.ActualizarDesdeSat(cn)
+                Assert.True(r.Exitoso, r.Mensaje)
+            End Using
+            Assert.Equal("Gratificación Anual (Aguinaldo)", BaseDePrueba.Ejecutar("SELECT descripcion FROM nomina_fiscal_catalogos WHERE catalogo='PERCEPTIONS' AND codigo='002'"))
+            Assert.Equal("ISR", BaseDePrueba.Ejecutar("SELECT descripcion FROM nomina_fiscal_catalogos WHERE catalogo='DEDUCTIONS' AND codigo='002'"))
+        Finally
+            Environment.SetEnvironmentVariable("CHECADOR_URL_SAT", Nothing)
+            sat.Detener()
+        End Try
+    End Sub
 End Class
