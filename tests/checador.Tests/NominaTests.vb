@@ -31,6 +31,9 @@ Public Class NominaTests
         BaseDePrueba.Ejecutar("UPDATE conceptos_nomina SET valor=200 WHERE nombre='Puntualidad'")
         BaseDePrueba.Ejecutar("INSERT INTO empleadosreal_conceptos_nomina (id_empleado_real, id_concepto_nomina, activo) SELECT e.id, c.id, 1 FROM empleadosreal e, conceptos_nomina c WHERE e.id IN (@p0, @p1) AND c.nombre='Puntualidad'", a, b)
 
+        ' Prestamo de A: 1,000 con descuento de 250 por semana.
+        BaseDePrueba.Ejecutar("INSERT INTO prestamos_empleados (id_empleado_real, id_periodo, fecha_prestamo, monto_total, monto_descuento, saldo_pendiente, periodicidad, estado) VALUES (@p0, @p1, '2026-02-01', 1000, 250, 1000, 'Semanal', 'ACTIVO')", a, per)
+
         Dim f As New preNomina()
         Dim msgs = Dialogos.Capturar(Sub()
                                          f.Show()
@@ -43,9 +46,23 @@ Public Class NominaTests
         Dim fila = Function(id As Integer) dt.AsEnumerable().Single(Function(r) CInt(r("id_empleado")) = id)
         Dim cifras = Function(r As DataRow) String.Join("|", {"dias_trabajados", "faltas", "retardos"}.Select(Function(k) r(k).ToString()).Concat(
                                                     {"bonos", "descuento_faltas", "neto"}.Select(Function(k) CDec(r(k)).ToString("0.00"))))
-        Assert.Equal("6|0|0|200.00|0.00|1600.00", cifras(fila(a)))
+        Assert.Equal("6|0|0|200.00|0.00|1350.00", cifras(fila(a)))
+        Assert.Equal(250D, CDec(fila(a)("prestamos")))
         Assert.Equal("5|1|1|0.00|233.33|1166.67", cifras(fila(b)))      ' 1400 / 6 dias por la falta
 
+
+        ' Cerrar aplica el descuento del prestamo; reabrir lo revierte.
+        Dim cierre = Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {True}), DialogResult.Yes)
+        Dim idPre = Campo(Of Integer)(f, "prenominaActualId")
+        Assert.Equal("CERRADA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
+        Assert.Equal(750D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
+        Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM prestamos_empleados_movimientos WHERE referencia=@p0", "PRENOMINA-" & idPre)))
+        Using cn = BaseDePrueba.Abrir(), tx = cn.BeginTransaction()
+            f.GetType().GetMethod("RevertirCierrePrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {cn, tx, idPre})
+            tx.Commit()
+        End Using
+        Assert.Equal(1000D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
+        Assert.Equal("ABIERTA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
         f.Close()
     End Sub
 End Class
