@@ -63,6 +63,15 @@ Public Class NominaTests
         End Using
         Assert.Equal(1000D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
         Assert.Equal("ABIERTA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
+
+        ' Una semana sin nadie que pagar se niega con el aviso de la pantalla.
+        Dim vacia = Dialogos.Capturar(Sub()
+                                          Campo(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2020, 3, 2)
+                                          BaseDePrueba.Ejecutar("UPDATE empleadosreal SET activo=0 WHERE id_sucursal=@p0", suc)
+                                          f.GetType().GetMethod("CalcularPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {0, 0})
+                                          f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {False})
+                                      End Sub)
+        Assert.Contains("No hay prenomina para guardar.", vacia)
         f.Close()
     End Sub
 End Class
