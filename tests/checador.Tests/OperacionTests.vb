@@ -91,4 +91,22 @@ Public Class OperacionTests
             BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET limite_usuarios=0 WHERE id=1")
         End Try
     End Sub
+    <Fact>
+    Public Sub CambiarMiContrasenaPideLaActual()
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, status) VALUES ('Beto', 'beto', @p0, 1)", variables.CifrarSHA256("vieja1"))
+        Sesion.UsuarioActualID = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='beto'"))
+        Dim f As New cambiarMiPassword()
+        f.Show()
+        Dim guardar = Sub(actual As String)
+                          Privado(Of TextBox)(f, "txtActual").Text = actual
+                          Privado(Of TextBox)(f, "txtNueva").Text = "nueva22" : Privado(Of TextBox)(f, "txtConfirmar").Text = "nueva22"
+                          Dialogos.Capturar(Sub() f.GetType().GetMethod("Guardar", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty}))
+                      End Sub
+        guardar("equivocada")
+        Assert.Equal("La contraseña actual no es correcta.", Privado(Of Label)(f, "lblAviso").Text)
+        Assert.Equal(variables.CifrarSHA256("vieja1"), BaseDePrueba.Ejecutar("SELECT password_hash FROM usuarios WHERE usuario='beto'"))
+        guardar("vieja1")
+        Assert.Equal(variables.CifrarSHA256("nueva22"), BaseDePrueba.Ejecutar("SELECT password_hash FROM usuarios WHERE usuario='beto'"))
+        f.Close()
+    End Sub
 End Class
