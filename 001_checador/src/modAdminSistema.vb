@@ -49,13 +49,7 @@ Public Module modAdminSistema
                 Using cmd As New MySqlCommand("SELECT COUNT(*) FROM conceptos_nomina", cn)
                     If Convert.ToInt32(cmd.ExecuteScalar()) = 0 Then InsertarConceptosYReglasNominaBase(cn)
                 End Using
-                Using cmd As New MySqlCommand("INSERT IGNORE INTO usuarios (id, nombre, usuario, password_hash, status) VALUES (1, 'Soporte', @u, @h, 1)", cn)
-                    cmd.Parameters.AddWithValue("@u", modSuperadmin.UsuarioSuperadmin)
-                    cmd.Parameters.AddWithValue("@h", modSuperadmin.HashSuperadminSinCache)
-                    cmd.ExecuteNonQuery()
-                End Using
-                modSuperadmin.AsegurarUsuarioSuperadmin(cn)
-                modSuperadmin.AsegurarUsuarioAdmin(cn)
+                CrearCuentasIniciales(cn)
                 ' Solo una empresa recien creada (evaluacion sin empezar y sin firma) toma los datos:
                 ' reinstalar no reinicia una evaluacion ni toca una licencia.
                 Using cmd As New MySqlCommand(
@@ -219,13 +213,7 @@ Public Module modAdminSistema
                 modEstructuraTablas.AsegurarTodasLasTablas(cn)
                 InsertarDatosMinimos(cn)
                 InsertarConceptosYReglasNominaBase(cn)
-                Using cmd As New MySqlCommand("INSERT IGNORE INTO usuarios (id, nombre, usuario, password_hash, status) VALUES (1, 'Soporte', @u, @h, 1)", cn)
-                    cmd.Parameters.AddWithValue("@u", modSuperadmin.UsuarioSuperadmin)
-                    cmd.Parameters.AddWithValue("@h", modSuperadmin.HashSuperadminSinCache)
-                    cmd.ExecuteNonQuery()
-                End Using
-                modSuperadmin.AsegurarUsuarioSuperadmin(cn)
-                modSuperadmin.AsegurarUsuarioAdmin(cn)
+                CrearCuentasIniciales(cn)
             End Using
             MessageBox.Show("Sistema inicializado. " & mensaje & Environment.NewLine & "Vuelve a entrar con " & modSuperadmin.TextoCredencialesIniciales(),
                             "Inicializar sistema", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -233,6 +221,17 @@ Public Module modAdminSistema
         Catch ex As Exception
             MessageBox.Show("Error al inicializar: " & ex.Message, "Inicializar sistema", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+    End Sub
+
+    ''' <summary>La cuenta de soporte (superadmin, id 1) y la del administrador del cliente.</summary>
+    Private Sub CrearCuentasIniciales(cn As MySqlConnection)
+        Using cmd As New MySqlCommand("INSERT IGNORE INTO usuarios (id, nombre, usuario, password_hash, status) VALUES (1, 'Soporte', @u, @h, 1)", cn)
+            cmd.Parameters.AddWithValue("@u", modSuperadmin.UsuarioSuperadmin)
+            cmd.Parameters.AddWithValue("@h", modSuperadmin.HashSuperadminSinCache)
+            cmd.ExecuteNonQuery()
+        End Using
+        modSuperadmin.AsegurarUsuarioSuperadmin(cn)
+        modSuperadmin.AsegurarUsuarioAdmin(cn)
     End Sub
 
     ''' <summary>
