@@ -13,6 +13,17 @@ Public Module modConexionesGuardadas
     ''' datos de la conexión activa.</summary>
     Public Property RutaEspejo As String = "C:\ruta\cadena.var"
 
+    ''' <summary>
+    ''' Donde no hay unidad C: (Mono en Linux), la variable CHECADOR_RUTA senala la carpeta de las
+    ''' conexiones guardadas; sin ella quedan las rutas de arriba. Se llama al arrancar.
+    ''' </summary>
+    Friend Sub TomarCarpetaDelEntorno()
+        Dim carpeta = Environment.GetEnvironmentVariable("CHECADOR_RUTA")
+        If String.IsNullOrEmpty(carpeta) Then Return
+        RutaArchivo = Path.Combine(carpeta, "conexiones.json")
+        RutaEspejo = Path.Combine(carpeta, "cadena.var")
+    End Sub
+
     ''' <summary>Una conexión guardada.</summary>
     Public Class DatosConexion
         Public Property Nombre As String = ""      ' etiqueta que pone el usuario

@@ -17,13 +17,8 @@ Namespace My
             Me.MainForm = Global.checador.PLoginForm1
         End Sub
 
-        ' Donde no hay unidad C: (Mono en Linux), la variable CHECADOR_RUTA senala la carpeta de
-        ' las conexiones guardadas; sin ella se usa la ruta del codigo.
         Private Sub MyApplication_Startup(sender As Object, e As Global.Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-            Dim carpeta = Global.System.Environment.GetEnvironmentVariable("CHECADOR_RUTA")
-            If String.IsNullOrEmpty(carpeta) Then Return
-            Global.checador.modConexionesGuardadas.RutaArchivo = Global.System.IO.Path.Combine(carpeta, "conexiones.json")
-            Global.checador.modConexionesGuardadas.RutaEspejo = Global.System.IO.Path.Combine(carpeta, "cadena.var")
+            Global.checador.modConexionesGuardadas.TomarCarpetaDelEntorno()
         End Sub
     End Class
 End Namespace

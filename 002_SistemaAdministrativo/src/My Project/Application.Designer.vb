@@ -16,12 +16,9 @@ Namespace My
             Me.MainForm = Global.SistemaAdministrativo.MDIParent1
         End Sub
 
-        ' Igual que en checador: CHECADOR_RUTA senala la carpeta de las conexiones guardadas.
+        ' Las mismas conexiones guardadas que checador.
         Private Sub MyApplication_Startup(sender As Object, e As Global.Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-            Dim carpeta = Global.System.Environment.GetEnvironmentVariable("CHECADOR_RUTA")
-            If String.IsNullOrEmpty(carpeta) Then Return
-            Global.checador.modConexionesGuardadas.RutaArchivo = Global.System.IO.Path.Combine(carpeta, "conexiones.json")
-            Global.checador.modConexionesGuardadas.RutaEspejo = Global.System.IO.Path.Combine(carpeta, "cadena.var")
+            Global.checador.modConexionesGuardadas.TomarCarpetaDelEntorno()
         End Sub
     End Class
 End Namespace
