@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>Cierra los MessageBox que abre el codigo del programa y devuelve sus textos.</summary>
+''' <summary>Ayudas para probar pantallas: cierra los MessageBox que abren y lee sus controles privados.</summary>
 Public Module Dialogos
     Public Function Capturar(accion As Action, Optional respuesta As DialogResult = DialogResult.OK) As List(Of String)
         Dim textos As New List(Of String)
@@ -18,5 +18,13 @@ Public Module Dialogos
             accion()
         End Using
         Return textos
+    End Function
+
+    ''' <summary>Un campo o propiedad privada de una pantalla (sus controles no son publicos).</summary>
+    Public Function Privado(Of T)(obj As Object, nombre As String) As T
+        Dim tipo = obj.GetType()
+        Dim campo = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance)
+        If campo IsNot Nothing Then Return DirectCast(campo.GetValue(obj), T)
+        Return DirectCast(tipo.GetProperty(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj), T)
     End Function
 End Module

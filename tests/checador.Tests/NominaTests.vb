@@ -3,13 +3,6 @@ Imports System.Reflection
 ''' <summary>Prenomina: calculo de una semana con checadas, horario y una regla.</summary>
 <Collection("bd")>
 Public Class NominaTests
-    Private Shared Function Campo(Of T)(o As Object, n As String) As T
-        Dim tp = o.GetType()
-        Dim f = tp.GetField(n, BindingFlags.NonPublic Or BindingFlags.Instance)
-        If f IsNot Nothing Then Return DirectCast(f.GetValue(o), T)
-        Return DirectCast(tp.GetProperty(n, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(o), T)
-    End Function
-
     <Fact>
     Public Sub SemanaConFaltaRetardoYReglaDePuntualidad()
         BaseDePrueba.Ejecutar("INSERT INTO periodos (descripcion, dias, estatus) SELECT 'Semanal', 7, 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM periodos WHERE descripcion='Semanal')")
@@ -37,12 +30,12 @@ Public Class NominaTests
         Dim f As New preNomina()
         Dim msgs = Dialogos.Capturar(Sub()
                                          f.Show()
-                                         Campo(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
-                                         Campo(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 2)
+                                         Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
+                                         Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 2)
                                      End Sub)
         Assert.True(msgs.Count = 0, String.Join("|", msgs))
-        Assert.Equal(New Date(2026, 3, 8), Campo(Of DateTimePicker)(f, "dtpFin").Value.Date)
-        Dim dt = Campo(Of DataTable)(f, "prenominaCompleta")
+        Assert.Equal(New Date(2026, 3, 8), Privado(Of DateTimePicker)(f, "dtpFin").Value.Date)
+        Dim dt = Privado(Of DataTable)(f, "prenominaCompleta")
         Dim fila = Function(id As Integer) dt.AsEnumerable().Single(Function(r) CInt(r("id_empleado")) = id)
         Dim cifras = Function(r As DataRow) String.Join("|", {"dias_trabajados", "faltas", "retardos"}.Select(Function(k) r(k).ToString()).Concat(
                                                     {"bonos", "descuento_faltas", "neto"}.Select(Function(k) CDec(r(k)).ToString("0.00"))))
@@ -53,7 +46,7 @@ Public Class NominaTests
 
         ' Cerrar aplica el descuento del prestamo; reabrir lo revierte.
         Dim cierre = Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {True}), DialogResult.Yes)
-        Dim idPre = Campo(Of Integer)(f, "prenominaActualId")
+        Dim idPre = Privado(Of Integer)(f, "prenominaActualId")
         Assert.Equal("CERRADA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
         Assert.Equal(750D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
         Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM prestamos_empleados_movimientos WHERE referencia=@p0", "PRENOMINA-" & idPre)))
@@ -66,7 +59,7 @@ Public Class NominaTests
 
         ' Una semana sin nadie que pagar se niega con el aviso de la pantalla.
         Dim vacia = Dialogos.Capturar(Sub()
-                                          Campo(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2020, 3, 2)
+                                          Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2020, 3, 2)
                                           BaseDePrueba.Ejecutar("UPDATE empleadosreal SET activo=0 WHERE id_sucursal=@p0", suc)
                                           f.GetType().GetMethod("CalcularPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {0, 0})
                                           f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {False})

@@ -4,13 +4,6 @@ Imports System.Reflection
 <Collection("bd")>
 Public Class OperacionTests
 
-    Private Shared Function Privado(Of T)(obj As Object, nombre As String) As T
-        Dim tipo = obj.GetType()
-        Dim campo = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance)
-        If campo IsNot Nothing Then Return DirectCast(campo.GetValue(obj), T)
-        Return DirectCast(tipo.GetProperty(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj), T)
-    End Function
-
     <Fact>
     Public Sub AsistenciaConRetardoYConFalta()
         BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre, tiempo_retardo) VALUES ('Suc asistencia', 10)")

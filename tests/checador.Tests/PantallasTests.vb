@@ -5,13 +5,6 @@ Imports System.Reflection
 <Collection("bd")>
 Public Class PantallasTests
 
-    Private Shared Function Privado(Of T)(obj As Object, nombre As String) As T
-        Dim tipo = obj.GetType()
-        Dim campo = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance)
-        If campo IsNot Nothing Then Return DirectCast(campo.GetValue(obj), T)
-        Return DirectCast(tipo.GetProperty(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj), T)
-    End Function
-
     Private Shared Function C(f As FormCatalogo, columna As String) As CampoCatalogo
         Return f.Campos.First(Function(x) x.Columna = columna)
     End Function
