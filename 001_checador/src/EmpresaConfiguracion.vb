@@ -27,8 +27,19 @@ Public Module EmpresaConfiguracion
         Return _revocada
     End Function
 
+    ' Bases (servidor|base) cuya tabla ya se aseguro en esta corrida: se revisa una vez, no en
+    ' cada consulta de licencia o de modulo.
+    Private ReadOnly basesAseguradas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
     Public Sub AsegurarEstructura(cn As MySqlConnection)
+        Dim clave = cn.DataSource & "|" & cn.Database
+        SyncLock basesAseguradas
+            If basesAseguradas.Contains(clave) Then Return
+        End SyncLock
         modEstructuraTablas.AsegurarTabla(cn, "empresa_configuracion")
+        SyncLock basesAseguradas
+            basesAseguradas.Add(clave)
+        End SyncLock
     End Sub
 
     Private Function LeerRenglon(cn As MySqlConnection) As DataRow
@@ -113,13 +124,17 @@ Public Module EmpresaConfiguracion
         Try
             Using cn = ObtenerConexion()
                 cn.Open()
-                Dim ven = Vencimiento(cn, LeerRenglon(cn))
-                If Not ven.HasValue Then Return -1
-                Return Math.Max(0, CInt((ven.Value - Date.Today).TotalDays))
+                Return DiasRestantes(cn, LeerRenglon(cn))
             End Using
         Catch
             Return -1
         End Try
+    End Function
+
+    Private Function DiasRestantes(cn As MySqlConnection, r As DataRow) As Integer
+        Dim ven = Vencimiento(cn, r)
+        If Not ven.HasValue Then Return -1
+        Return Math.Max(0, CInt((ven.Value - Date.Today).TotalDays))
     End Function
 
     Private Function Valor(sql As String, Optional porOmision As Object = Nothing) As Object
@@ -146,12 +161,20 @@ Public Module EmpresaConfiguracion
     End Function
 
     Public Function ObtenerResumenLicenciaBarraEstado() As String
-        Dim estado = Convert.ToString(Valor("SELECT estado_licencia FROM empresa_configuracion WHERE id=1", ""))
-        If estado = "" Then Return ""
-        Dim dias = DiasRestantesEvaluacion()
-        Dim texto = "Licencia " & ObtenerEdicion() & " · " & If(estado = "ACTIVO", "Activa", If(estado = "REVOCADA", "Revocada", "Evaluacion"))
-        If dias >= 0 AndAlso estado <> "REVOCADA" Then texto &= " · " & dias & " dia(s) restante(s)"
-        Return texto
+        Try
+            Using cn = ObtenerConexion()
+                cn.Open()
+                Dim r = LeerRenglon(cn)
+                Dim estado = Texto(r, "estado_licencia")
+                If estado = "" Then Return ""
+                Dim dias = DiasRestantes(cn, r)
+                Dim resumen = "Licencia " & Texto(r, "version_licencia") & " · " & If(estado = "ACTIVO", "Activa", If(estado = "REVOCADA", "Revocada", "Evaluacion"))
+                If dias >= 0 AndAlso estado <> "REVOCADA" Then resumen &= " · " & dias & " dia(s) restante(s)"
+                Return resumen
+            End Using
+        Catch
+            Return ""
+        End Try
     End Function
 
     Public Function MovilHabilitado() As Boolean
@@ -216,8 +239,16 @@ Public Module EmpresaConfiguracion
 
     ''' <summary>URL (sin "/" final) y clave del VPS; False si falta alguna o no hay modulo movil.</summary>
     Public Function ObtenerConfigVps(ByRef url As String, ByRef clave As String) As Boolean
-        url = Convert.ToString(Valor("SELECT vps_url FROM empresa_configuracion WHERE id=1", "")).Trim().TrimEnd("/"c)
-        clave = Convert.ToString(Valor("SELECT vps_sync_key FROM empresa_configuracion WHERE id=1", "")).Trim()
+        url = "" : clave = ""
+        Try
+            Using cn = ObtenerConexion()
+                cn.Open()
+                Dim r = LeerRenglon(cn)
+                url = Texto(r, "vps_url").Trim().TrimEnd("/"c)
+                clave = Texto(r, "vps_sync_key").Trim()
+            End Using
+        Catch
+        End Try
         Return url <> "" AndAlso clave <> "" AndAlso MovilHabilitado()
     End Function
 
