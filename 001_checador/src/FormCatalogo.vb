@@ -93,7 +93,7 @@ Public Class FormCatalogo
                 Return cbo
             Case "COMBO"
                 Dim cbo As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260}
-                Using da As New MySqlDataAdapter(c.SqlCombo, ObtenerConexion())
+                Using cn = ObtenerConexion(), da As New MySqlDataAdapter(c.SqlCombo, cn)
                     Dim dt As New DataTable()
                     da.Fill(dt)
                     cbo.DisplayMember = dt.Columns(1).ColumnName : cbo.ValueMember = dt.Columns(0).ColumnName
