@@ -2,12 +2,17 @@ Imports System.Reflection
 
 ''' <summary>Ayudas para probar pantallas: cierra los MessageBox que abren y lee sus controles privados.</summary>
 Public Module Dialogos
-    Public Function Capturar(accion As Action, Optional respuesta As DialogResult = DialogResult.OK) As List(Of String)
+    Public Function Capturar(accion As Action, Optional respuesta As DialogResult = DialogResult.OK, Optional dialogo As Action(Of Form) = Nothing) As List(Of String)
         Dim textos As New List(Of String)
+        Dim atendidos As New HashSet(Of Form)
         Using t As New Timer() With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                                       If f.GetType().Name <> "MessageBoxForm" Then Continue For
+                                       If f.GetType().Name <> "MessageBoxForm" Then
+                                           ' Otro dialogo modal (captura de la pantalla): lo llena la prueba.
+                                           If dialogo IsNot Nothing AndAlso f.Modal AndAlso f.Visible AndAlso atendidos.Add(f) Then dialogo(f)
+                                           Continue For
+                                       End If
                                        Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                                        textos.Add(If(campo?.GetValue(f)?.ToString(), f.Text))
                                        f.DialogResult = respuesta
@@ -27,4 +32,16 @@ Public Module Dialogos
         If campo IsNot Nothing Then Return DirectCast(campo.GetValue(obj), T)
         Return DirectCast(tipo.GetProperty(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj), T)
     End Function
+
+    ''' <summary>Llama un metodo privado de una pantalla (PerformClick no llega a algunos botones bajo Mono).</summary>
+    Public Function Llamar(obj As Object, nombre As String, ParamArray args() As Object) As Object
+        Dim m = obj.GetType().GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).
+            First(Function(x) x.Name = nombre AndAlso x.GetParameters().Length = args.Length)
+        Return m.Invoke(obj, args)
+    End Function
+
+    ''' <summary>Pulsa un boton por su manejador.</summary>
+    Public Sub Pulsar(obj As Object, boton As String)
+        Llamar(obj, boton & "_Click", Nothing, EventArgs.Empty)
+    End Sub
 End Module

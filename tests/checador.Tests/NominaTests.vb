@@ -68,3 +68,78 @@ Public Class NominaTests
         f.Close()
     End Sub
 End Class
+
+''' <summary>Catalogos de nomina: puestos, jefes, variables, reglas, conceptos y periodos desde sus pantallas.</summary>
+<Collection("bd")>
+Public Class CatalogosNominaTests
+    <Fact>
+    Public Sub PuestoJefeVariableReglaConceptoYPeriodo()
+        Dim puestos As New crudPuestosEmpleado()
+        puestos.Show()
+        Privado(Of TextBox)(puestos, "txtDescripcion").Text = "Cajero"
+        Llamar(puestos, "Guardar")
+        Dim idPuesto = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM puestos_empleado WHERE descripcion='Cajero'"))
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, id_puesto, puesto) VALUES ('Con puesto', @p0, 'Cajero')", idPuesto)
+        ' Renombrar el puesto lo copia a sus empleados.
+        Dim filaPuesto = Privado(Of DataGridView)(puestos, "dgvPuestos").Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id").Value) = idPuesto).Index
+        Llamar(puestos, "dgvPuestos_CellClick", Nothing, New DataGridViewCellEventArgs(0, filaPuesto))
+        Privado(Of TextBox)(puestos, "txtDescripcion").Text = "Cajero A"
+        Llamar(puestos, "Actualizar")
+        Assert.Equal("Cajero A", BaseDePrueba.Ejecutar("SELECT puesto FROM empleadosreal WHERE nombre='Con puesto'"))
+        puestos.Close()
+
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc jefes')")
+        Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        Dim emp = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM empleadosreal WHERE nombre='Con puesto'"))
+        Dim jefes As New crudJefes()
+        jefes.Show()
+        Dim dosVeces = Dialogos.Capturar(Sub()
+                                             For i = 1 To 2
+                                                 Privado(Of ComboBox)(jefes, "cmbEmpleado").SelectedValue = emp
+                                                 Privado(Of ComboBox)(jefes, "cmbSucursal").SelectedValue = suc
+                                                 Llamar(jefes, "GuardarOActualizar")
+                                             Next
+                                         End Sub)
+        Assert.Equal({"Jefe guardado correctamente.", "Este empleado ya esta registrado como jefe activo en esa sucursal."}, dosVeces)
+        Assert.Equal(1L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM jefes WHERE id_empleado=@p0 AND id_sucursal=@p1", emp, suc))
+        jefes.Close()
+
+        Dim variablesF As New crudVariablesNomina()
+        variablesF.Show()
+        Privado(Of TextBox)(variablesF, "txtNombre").Text = "horas_extra"
+        Privado(Of TextBox)(variablesF, "txtDescripcion").Text = "Horas extra de la semana"
+        Privado(Of ComboBox)(variablesF, "cboTipoDato").SelectedItem = "NUMERO"
+        Privado(Of ComboBox)(variablesF, "cboOrigen").SelectedItem = "CAPTURA_NOMINA"
+        Llamar(variablesF, "Guardar")
+        variablesF.Close()
+
+        Dim reglas As New crudReglasNomina()
+        reglas.Show()
+        Privado(Of TextBox)(reglas, "txtNombre").Text = "Paga extra desde 5 horas"
+        Privado(Of ComboBox)(reglas, "cboCampo").SelectedValue = "horas_extra"
+        Privado(Of ComboBox)(reglas, "cboOperador").SelectedItem = ">="
+        Privado(Of TextBox)(reglas, "txtValorCondicion").Text = "5"
+        Privado(Of ComboBox)(reglas, "cboAccion").SelectedItem = "PAGAR_CONCEPTO"
+        Llamar(reglas, "Guardar")
+        reglas.Close()
+        Dim idRegla = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM reglas_nomina WHERE nombre='Paga extra desde 5 horas'"))
+        Assert.Equal("horas_extra >= 5 PAGAR_CONCEPTO", BaseDePrueba.Ejecutar("SELECT CONCAT(c.campo,' ',c.operador,' ',c.valor,' ',a.accion) FROM reglas_nomina_condiciones c JOIN reglas_nomina_acciones a ON a.id_regla=c.id_regla WHERE c.id_regla=@p0", idRegla))
+
+        Dim conceptos As New crudConceptosNomina()
+        conceptos.Show()
+        Privado(Of TextBox)(conceptos, "txtDescripcion").Text = "Tiempo extra"
+        Privado(Of NumericUpDown)(conceptos, "numValor").Value = 300
+        Llamar(conceptos, "SeleccionarReglaPorNombre", "Paga extra desde 5 horas")
+        Llamar(conceptos, "Guardar")
+        conceptos.Close()
+        Assert.Equal("300.00|NINGUNA|" & idRegla, BaseDePrueba.Ejecutar("SELECT CONCAT(valor,'|',regla_codigo,'|',id_regla_nomina) FROM conceptos_nomina WHERE nombre='Tiempo extra'"))
+
+        Dim periodos As New crudPeriodos()
+        periodos.Show()
+        Privado(Of TextBox)(periodos, "txtDescripcion").Text = "  Catorcena  "
+        Privado(Of NumericUpDown)(periodos, "numDias").Value = 14
+        Pulsar(periodos, "btnGuardar")
+        Assert.Equal(14, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT dias FROM periodos WHERE descripcion='Catorcena'")))
+        periodos.Close()
+    End Sub
+End Class
