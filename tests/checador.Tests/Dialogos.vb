@@ -45,3 +45,28 @@ Public Module Dialogos
         Llamar(obj, boton & "_Click", Nothing, EventArgs.Empty)
     End Sub
 End Module
+
+''' <summary>Vista previa de impresion: cuantas hojas da el documento que la pantalla mostro.</summary>
+Public Module Impresion
+    Public Function Hojas(doc As Drawing.Printing.PrintDocument) As Integer
+        Dim pc As New Drawing.Printing.PreviewPrintController()
+        doc.PrintController = pc
+        doc.Print()
+        Return pc.GetPreviewPageInfo().Length
+    End Function
+
+    ''' <summary>Responde a la vista previa (PrintPreviewDialog) que abre la accion: cuenta sus hojas y la cierra.</summary>
+    Public Function HojasDeLaVistaPrevia(accion As Action, ByRef nombre As String) As Integer
+        Dim hojasVistas = -1, nombreVisto = ""
+        Dim msgs = Dialogos.Capturar(accion, dialogo:=Sub(d)
+                                                          Dim vp = TryCast(d, PrintPreviewDialog)
+                                                          If vp Is Nothing Then Return
+                                                          nombreVisto = vp.Document.DocumentName
+                                                          hojasVistas = Hojas(vp.Document)
+                                                          vp.Close()
+                                                      End Sub)
+        Assert.True(msgs.Count = 0, String.Join("|", msgs))
+        nombre = nombreVisto
+        Return hojasVistas
+    End Function
+End Module

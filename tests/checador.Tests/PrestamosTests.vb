@@ -124,4 +124,35 @@ Public Class PrestamosTests
         Assert.Equal("0|ACTIVO|", BaseDePrueba.Ejecutar("SELECT CONCAT(aplicado,'|',estado,'|',IFNULL(fecha_nomina_inicio,'')) FROM adelantos_empleados WHERE id=@p0", a200))
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub VacacionesConFormatoParaFirmaYTomadasYaNoSeCancelan()
+        Dim per As Integer
+        Dim emp = Empleado("VA1", per)
+        Dim f As New vacacionesEmpleados()
+        f.Show()
+        Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = CInt(BaseDePrueba.Ejecutar("SELECT id_sucursal FROM empleadosreal WHERE id=@p0", emp))
+        Privado(Of CampoEmpleado)(f, "campoEmpleado").Establecer(emp)
+        Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 10)
+        Privado(Of DateTimePicker)(f, "dtpFin").Value = New Date(2026, 3, 14)
+        Assert.Equal({"Vacaciones registradas."}, Dialogos.Capturar(Sub() Llamar(f, "GuardarVacaciones")))
+        Dim id = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM vacaciones_empleados WHERE id_empleado_real=@p0", emp))
+        Assert.Equal("5|GOZADAS|ACTIVO", BaseDePrueba.Ejecutar("SELECT CONCAT(dias,'|',tipo,'|',estado) FROM vacaciones_empleados WHERE id=@p0", id))
+
+        Elegir(Privado(Of DataGridView)(f, "dgvVacaciones"), id)
+        Dim nombre = ""
+        Assert.Equal(1, Impresion.HojasDeLaVistaPrevia(Sub() Pulsar(f, "btnFormato"), nombre))
+        Assert.Equal("Vacaciones - Emp VA1", nombre)
+
+        ' Ya tomadas, no se cancelan aunque se pida con motivo.
+        Dialogos.Capturar(Sub() Pulsar(f, "btnMarcarTomada"), DialogResult.Yes)
+        Elegir(Privado(Of DataGridView)(f, "dgvVacaciones"), id)
+        Dim negado = Dialogos.Capturar(Sub() Llamar(f, "CancelarVacaciones"), dialogo:=Sub(d)
+                                                                                             d.Controls.OfType(Of TextBox)().First().Text = "Cambio de fechas"
+                                                                                             d.DialogResult = DialogResult.OK
+                                                                                         End Sub)
+        Assert.Contains("Solo se pueden cancelar vacaciones activas que no hayan sido tomadas ni pagadas.", negado)
+        Assert.Equal("1|ACTIVO", BaseDePrueba.Ejecutar("SELECT CONCAT(tomada,'|',estado) FROM vacaciones_empleados WHERE id=@p0", id))
+        f.Close()
+    End Sub
 End Class
