@@ -155,4 +155,41 @@ Public Class PrestamosTests
         Assert.Equal("1|ACTIVO", BaseDePrueba.Ejecutar("SELECT CONCAT(tomada,'|',estado) FROM vacaciones_empleados WHERE id=@p0", id))
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub PermisoSinGoceYIncapacidadQueExigeSuActa()
+        Dim per As Integer
+        Dim emp = Empleado("PE1", per)
+        Dim f As New permisosEmpleados()
+        f.Show()
+        Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = CInt(BaseDePrueba.Ejecutar("SELECT id_sucursal FROM empleadosreal WHERE id=@p0", emp))
+        Dim capturar = Sub(clave As String, dias As Integer)
+                           Privado(Of CampoEmpleado)(f, "campoEmpleado").Establecer(emp)
+                           Dim tipo = Privado(Of ComboBox)(f, "cboTipo")
+                           tipo.SelectedItem = tipo.Items.Cast(Of Object)().First(Function(t) CallByName(t, "Codigo", CallType.Get).ToString() = clave)
+                           Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 3)
+                           Privado(Of DateTimePicker)(f, "dtpFin").Value = New Date(2026, 3, 2 + dias)
+                       End Sub
+        capturar("FALTA_SIN_GOCE", 3)
+        Assert.Equal({"Permiso registrado (3 dia(s))."}, Dialogos.Capturar(Sub() Llamar(f, "GuardarPermiso")))
+        Assert.Equal("0|3|ACTIVO", BaseDePrueba.Ejecutar("SELECT CONCAT(con_goce_sueldo,'|',dias,'|',estado) FROM permisos_empleados WHERE id_empleado_real=@p0 AND tipo='FALTA_SIN_GOCE'", emp))
+
+        ' La incapacidad exige un acta del empleado: sin ella no se guarda; con ella queda ligada.
+        capturar("INCAPACIDAD_CON_GOCE", 1)
+        Assert.StartsWith("El tipo 'Incapacidad con goce de sueldo' exige un acta", Dialogos.Capturar(Sub() Llamar(f, "GuardarPermiso")).Single())
+        BaseDePrueba.Ejecutar("INSERT INTO rh_minutas (id_empleado_real, tipo, fecha, asunto) VALUES (@p0, 'ACTA', '2026-03-03', 'Incapacidad IMSS')", emp)
+        capturar("INCAPACIDAD_CON_GOCE", 1)
+        Dialogos.Capturar(Sub() Llamar(f, "GuardarPermiso"))
+        Assert.Equal(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM rh_minutas"), BaseDePrueba.Ejecutar("SELECT id_minuta FROM permisos_empleados WHERE id_empleado_real=@p0 AND tipo='INCAPACIDAD_CON_GOCE'", emp))
+
+        ' Cancelar pide el motivo.
+        Dim id = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM permisos_empleados WHERE id_empleado_real=@p0 AND tipo='FALTA_SIN_GOCE'", emp))
+        Elegir(Privado(Of DataGridView)(f, "dgvPermisos"), id)
+        Assert.Contains("Permiso cancelado.", Dialogos.Capturar(Sub() Pulsar(f, "btnCancelar"), dialogo:=Sub(d)
+                                                                                                       d.Controls.OfType(Of TextBox)().First().Text = "Se presento"
+                                                                                                       d.DialogResult = DialogResult.OK
+                                                                                                   End Sub))
+        Assert.Equal("CANCELADO|Se presento", BaseDePrueba.Ejecutar("SELECT CONCAT(estado,'|',motivo_cancelacion) FROM permisos_empleados WHERE id=@p0", id))
+        f.Close()
+    End Sub
 End Class
