@@ -57,6 +57,65 @@ Public Class NominaTests
         Assert.Equal(1000D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
         Assert.Equal("ABIERTA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
 
+        ' Cerrar con "Todas" las sucursales se niega.
+        Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = 0
+        Assert.Contains("Para cerrar prenomina debes seleccionar una sucursal especifica. No se puede cerrar con 'Todas'.",
+                        Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {True})))
+        Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
+
+        ' Justificar la falta y el retardo de B, darle un bono de una sola vez, diferir el prestamo de A y guardar el avance.
+        Dim grid = Privado(Of DataGridView)(f, "dgvPrenomina")
+        Dim elegir = Sub(id As Integer) grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_empleado").Value) = id).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+        elegir(b)
+        ' Un dia justificado como "Trabajo sin checar" contaria como retardo; como permiso autorizado, no.
+        Dialogos.Capturar(Sub() Pulsar(f, "btnJustificarFalta"), dialogo:=Sub(d)
+                                                                            d.Controls.OfType(Of ComboBox)().Single().SelectedItem = "Permiso autorizado"
+                                                                            d.DialogResult = DialogResult.OK
+                                                                        End Sub)
+        BaseDePrueba.Ejecutar("INSERT INTO conceptos_nomina (nombre, tipo, tipo_valor, valor, tipo_aplicacion, editable_prenomina, activo) VALUES ('Bono unico', 'BONO', 'MONTO', 0, 'CAPTURA_NOMINA', 1, 1)")
+        elegir(b)
+        Dialogos.Capturar(Sub() Llamar(f, "BtnConceptoUnico_Click", Nothing, EventArgs.Empty), dialogo:=Sub(d)
+                                                                                                        Dim cbo = d.Controls.OfType(Of ComboBox)().Single()
+                                                                                                        cbo.SelectedIndex = cbo.FindString("Bono unico")
+                                                                                                        d.Controls.OfType(Of NumericUpDown)().Single().Value = 75
+                                                                                                        d.Controls.OfType(Of TextBox)().Single().Text = "Inventario"
+                                                                                                        d.DialogResult = DialogResult.OK
+                                                                                                    End Sub)
+        elegir(a)
+        Dialogos.Capturar(Sub() Pulsar(f, "btnDiferirPrestamo"), dialogo:=Sub(d)
+                                                                             d.Controls.OfType(Of TextBox)().First().Text = "Semana corta"
+                                                                             d.DialogResult = DialogResult.OK
+                                                                         End Sub)
+        Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {False}), DialogResult.Yes)
+        dt = Privado(Of DataTable)(f, "prenominaCompleta")
+        Assert.Equal("6|0|0|200.00|0.00|1600.00", cifras(fila(a)))
+        Assert.Equal("6|0|0|275.00|0.00|1675.00", cifras(fila(b)))
+
+        ' Impresiones: resumen, un recibo, todos los recibos y etiquetas de sobres, en vista previa.
+        Dim vistas As New List(Of String)
+        Dim imprimir = Sub(boton As String)
+                           Dim avisos = Dialogos.Capturar(Sub() Pulsar(f, boton), dialogo:=Sub(d)
+                                                                                          If TypeOf d Is PrintPreviewDialog Then
+                                                                                              Dim doc = DirectCast(d, PrintPreviewDialog).Document
+                                                                                              vistas.Add(doc.DocumentName & ":" & Impresion.Hojas(doc))
+                                                                                              d.Close()
+                                                                                          ElseIf TypeOf d Is reciboNominaEmpleado Then
+                                                                                              ' Fuera del Tick, para que el Timer atienda la vista previa que abre.
+                                                                                              d.BeginInvoke(Sub()
+                                                                                                                Pulsar(d, "btnVistaPrevia")
+                                                                                                                d.Close()
+                                                                                                            End Sub)
+                                                                                          Else
+                                                                                              d.DialogResult = DialogResult.OK
+                                                                                          End If
+                                                                                      End Sub)
+                           Assert.True(avisos.Count = 0, String.Join("|", avisos))
+                       End Sub
+        For Each boton In {"btnVistaResumen", "btnReciboEmpleado", "btnVistaRecibos", "btnEtiquetas"}
+            imprimir(boton)
+        Next
+        Assert.Equal({"Resumen prenomina Suc nomina 02/03/2026 - 08/03/2026:1", "Recibos de nomina:1", "Recibos de nomina:1", "Etiquetas de nomina:1"}, vistas)
+
         ' Una semana sin nadie que pagar se niega con el aviso de la pantalla.
         Dim vacia = Dialogos.Capturar(Sub()
                                           Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2020, 3, 2)
