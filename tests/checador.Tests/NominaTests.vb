@@ -50,6 +50,15 @@ Public Class NominaTests
         Assert.Equal("CERRADA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
         Assert.Equal(750D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
         Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM prestamos_empleados_movimientos WHERE referencia=@p0", "PRENOMINA-" & idPre)))
+        ' Reporte de conceptos ganados: A gano la puntualidad y se le desconto el prestamo; B perdio el bono y pago su falta.
+        Dim rep As New repConceptosNominaGanados()
+        rep.Show()
+        Privado(Of ComboBox)(rep, "cboSucursal").SelectedValue = suc
+        Privado(Of DateTimePicker)(rep, "dtpInicio").Value = New Date(2026, 3, 1)
+        Privado(Of DateTimePicker)(rep, "dtpFin").Value = New Date(2026, 3, 31)
+        Assert.Equal({"Puntual A|Puntualidad|Ganado|200.00", "Puntual A|Prestamo|Aplicado|250.00", "Tarde B|Puntualidad|Perdido|0.00", "Tarde B|Descuento por faltas|Aplicado|233.33"},
+                     Privado(Of DataGridView)(rep, "dgvConceptos").Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", {"empleado", "concepto", "resultado", "importe"}.Select(Function(k) r.Cells(k).Value.ToString()))))
+        rep.Close()
         Using cn = BaseDePrueba.Abrir(), tx = cn.BeginTransaction()
             f.GetType().GetMethod("RevertirCierrePrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {cn, tx, idPre})
             tx.Commit()

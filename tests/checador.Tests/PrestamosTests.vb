@@ -192,4 +192,48 @@ Public Class PrestamosTests
         Assert.Equal("CANCELADO|Se presento", BaseDePrueba.Ejecutar("SELECT CONCAT(estado,'|',motivo_cancelacion) FROM permisos_empleados WHERE id=@p0", id))
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub ReportesDeEmpleadosPrestamosYAdelantos()
+        Dim per As Integer
+        Dim emp = Empleado("RP1", per)
+        Dim suc = CInt(BaseDePrueba.Ejecutar("SELECT id_sucursal FROM empleadosreal WHERE id=@p0", emp))
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, numero_empleado, id_sucursal, activo) VALUES ('Baja', 'RP2', @p0, 0)", suc)
+        BaseDePrueba.Ejecutar("INSERT INTO prestamos_empleados (id_empleado_real, id_periodo, fecha_prestamo, monto_total, monto_descuento, saldo_pendiente, periodicidad, estado) VALUES (@p0, @p1, '2026-03-02', 1000, 100, 600, 'SEMANAL', 'ACTIVO')", emp, per)
+        BaseDePrueba.Ejecutar("INSERT INTO adelantos_empleados (id_empleado_real, id_sucursal, fecha, cantidad, estado, aplicado) VALUES (@p0, @p1, '2026-03-04', 300, 'ACTIVO', 1), (@p0, @p1, '2026-03-05', 150, 'CANCELADO', 0)", emp, suc)
+        Dim marzo = Sub(f As Form)
+                        Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
+                        Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 1)
+                        Privado(Of DateTimePicker)(f, "dtpFin").Value = New Date(2026, 3, 31)
+                    End Sub
+
+        Dim prestamos As New repPrestamosEmpleados()
+        prestamos.Show()
+        marzo(prestamos)
+        Privado(Of ComboBox)(prestamos, "cboEstado").SelectedItem = "TODOS"
+        Pulsar(prestamos, "btnConsultar")
+        Assert.StartsWith("Prestamos: 1    Monto: ", Privado(Of Label)(prestamos, "lblResumen").Text)
+        Assert.Equal(400D, CDec(Privado(Of DataGridView)(prestamos, "dgvPrestamos").Rows(0).Cells("pagado").Value))
+        prestamos.Close()
+
+        Dim adelantos As New repAdelantosEmpleados()
+        adelantos.Show()
+        marzo(adelantos)
+        Privado(Of ComboBox)(adelantos, "cboEstado").SelectedItem = "APLICADOS"
+        Pulsar(adelantos, "btnConsultar")
+        Dim filas = Privado(Of DataGridView)(adelantos, "dgvAdelantos").Rows.Cast(Of DataGridViewRow)()
+        Assert.Equal({300D}, filas.Select(Function(r) CDec(r.Cells("cantidad").Value)))
+        adelantos.Close()
+
+        ' Reporte general: la baja solo aparece al pedirla; se imprime en vista previa.
+        Dim general As New repEmpleadosGeneral()
+        general.Show()
+        Privado(Of ComboBox)(general, "cboSucursal").SelectedValue = suc
+        Assert.Equal(1, Privado(Of DataGridView)(general, "dgvEmpleados").Rows.Count)
+        Privado(Of CheckBox)(general, "chkBajas").Checked = True
+        Assert.Equal(2, Privado(Of DataGridView)(general, "dgvEmpleados").Rows.Count)
+        Dim nombre = ""
+        Assert.Equal(1, Impresion.HojasDeLaVistaPrevia(Sub() Pulsar(general, "btnImprimir"), nombre))
+        general.Close()
+    End Sub
 End Class
