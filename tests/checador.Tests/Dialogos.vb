@@ -13,10 +13,11 @@ Public Module Dialogos
                                            If dialogo IsNot Nothing AndAlso f.Modal AndAlso f.Visible AndAlso atendidos.Add(f) Then dialogo(f)
                                            Continue For
                                        End If
+                                       ' Una sola respuesta por aviso: cerrarlo dos veces deja sin mostrar el siguiente bajo Mono.
+                                       If Not atendidos.Add(f) Then Continue For
                                        Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                                        textos.Add(If(campo?.GetValue(f)?.ToString(), f.Text))
                                        f.DialogResult = respuesta
-                                       f.Close()
                                    Next
                                End Sub
             t.Start()

@@ -25,19 +25,19 @@ Public Class OperacionTests
         f.Close()
     End Sub
 
-    <Fact>
-    Public Sub PermisoQuitadoOcultaElMenuYNiegaLaPantalla()
-        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Ana', 'ana', @p0, 1, 1)", variables.CifrarSHA256("ana123"))
-        Dim id = BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='ana'")
-        BaseDePrueba.Ejecutar("INSERT INTO permisos (formulario_id, usuario_id, puede_abrir) SELECT f.id, @p0, 1 FROM formularios f WHERE f.nombre_formulario IN ('repAsistencia','sincronizarRelojes')", id)
-        For Each abierta In Application.OpenForms.OfType(Of MDIParent1)().ToList()
-            abierta.Close()
-        Next
+    ''' <summary>Entra por la ventana de acceso y devuelve las entradas del menu que ve el usuario.</summary>
+    Private Shared Function MenuAlEntrar(usuario As String, clave As String, ByRef mdi As MDIParent1) As List(Of String)
+        ' La ventana principal anterior se esconde y se suelta, sin cerrarla: cerrarla termina el programa (Application.Exit).
+        Dim formas = checador.My.MyProject.Forms
+        Dim campo = formas.GetType().GetField("m_MDIParent1", BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance)
+        DirectCast(campo.GetValue(formas), Form)?.Hide()
+        campo.SetValue(formas, Nothing)
         Dim login As New PLoginForm1()
         login.Show()
-        login.usuario.Text = "ana" : login.contraseña.Text = "ana123" : login.OK.Enabled = True
+        login.usuario.Text = usuario : login.contraseña.Text = clave : login.OK.Enabled = True
         Dialogos.Capturar(Sub() login.OK.PerformClick())
-        Dim mdi = Application.OpenForms.OfType(Of MDIParent1)().Single()
+        login.Dispose()
+        mdi = checador.My.MyProject.Forms.MDIParent1
         Dim visibles As New List(Of String)
         Dim recorrer As Action(Of ToolStripItemCollection) = Nothing
         recorrer = Sub(items)
@@ -47,11 +47,21 @@ Public Class OperacionTests
                        Next
                    End Sub
         recorrer(mdi.MenuStrip.Items)
+        Return visibles
+    End Function
+
+    <Fact>
+    Public Sub PermisoQuitadoOcultaElMenuYNiegaLaPantalla()
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Ana', 'ana', @p0, 1, 1)", variables.CifrarSHA256("ana123"))
+        Dim id = BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='ana'")
+        BaseDePrueba.Ejecutar("INSERT INTO permisos (formulario_id, usuario_id, puede_abrir) SELECT f.id, @p0, 1 FROM formularios f WHERE f.nombre_formulario IN ('repAsistencia','sincronizarRelojes')", id)
+        Dim mdi As MDIParent1 = Nothing
+        Dim visibles = MenuAlEntrar("ana", "ana123", mdi)
         Assert.Contains("Reporte de asistencia", visibles)
         Assert.DoesNotContain("Jefes", visibles)
         Dim msgs = Dialogos.Capturar(Sub() Sesion.AbrirFormularioConPermiso("crudJefes", New crudJefes(), mdi, True))
         Assert.Contains(msgs, Function(m) m.StartsWith("No tienes permiso para abrir Jefes"))
-        mdi.Close()
+        mdi.Hide()
     End Sub
 
     <Fact>
@@ -101,5 +111,78 @@ Public Class OperacionTests
         guardar("vieja1")
         Assert.Equal(variables.CifrarSHA256("nueva22"), BaseDePrueba.Ejecutar("SELECT password_hash FROM usuarios WHERE usuario='beto'"))
         f.Close()
+    End Sub
+    <Fact>
+    Public Sub UsuarioCreadoEditadoDesactivadoYBorrado()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc usuarios')")
+        Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        Dim f As New frmUsuarios()
+        f.Show()
+        Dim capturar = Sub(usuario As String)
+                           Pulsar(f, "btnNuevo")
+                           Privado(Of TextBox)(f, "txtNombre").Text = "Carla" : Privado(Of TextBox)(f, "txtUsuario").Text = usuario
+                           Privado(Of TextBox)(f, "txtPwd").Text = "clave123" : Privado(Of TextBox)(f, "txtPwdConfirm").Text = "clave123"
+                           Dim lista = Privado(Of CheckedListBox)(f, "clbSucursales")
+                           lista.SetItemChecked(lista.Items.Cast(Of Object)().ToList().FindIndex(Function(i) CInt(CallByName(i, "Id", CallType.Get)) = suc), True)
+                       End Sub
+        capturar("carla")
+        Assert.Equal({"Usuario creado correctamente."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+        Dim id = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='carla'"))
+        Assert.Equal(suc, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT sucursal_id FROM usuario_sucursales WHERE usuario_id=@p0", id)))
+        Assert.True(Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM permisos WHERE usuario_id=@p0", id)) > 0)
+        capturar("carla")
+        Assert.Equal({"Ese nombre de usuario ya está en uso."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+
+        Privado(Of ComboBox)(f, "cmbUsuarios").SelectedValue = id
+        Privado(Of TextBox)(f, "txtPaterno").Text = "Ruiz"
+        Assert.Equal({"Usuario actualizado."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+        Assert.Equal("Ruiz|1", BaseDePrueba.Ejecutar("SELECT CONCAT(paterno,'|',status) FROM usuarios WHERE id=@p0", id))
+        Privado(Of ComboBox)(f, "cmbUsuarios").SelectedValue = id
+        Dialogos.Capturar(Sub() Pulsar(f, "btnToggle"), DialogResult.Yes)
+        Assert.Equal(0, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT status FROM usuarios WHERE id=@p0", id)))
+        Dialogos.Capturar(Sub() Pulsar(f, "btnEliminar"), DialogResult.Yes)
+        Assert.Equal(0L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM usuarios WHERE id=@p0", id))
+        Assert.Equal(0L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM permisos WHERE usuario_id=@p0", id))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PermisosYSucursalesDesdeSuPantallaSeVenAlEntrar()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc permisos')")
+        Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Dora', 'dora', @p0, 1, 1)", variables.CifrarSHA256("dora123"))
+        Dim id = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='dora'"))
+        ' La pantalla la usa el superadministrador.
+        Dim f As permisos = Nothing
+        Dim abrir = Sub()
+                        Sesion.UsuarioActualID = 1
+                        f = New permisos()
+                        f.Show()
+                        Privado(Of ComboBox)(f, "ComboBox1").SelectedValue = id
+                    End Sub
+        Dim marcar = Sub(grid As String, columna As String, filtro As Func(Of DataGridViewRow, Boolean), valor As Boolean)
+                         Dim dgv = Privado(Of DataGridView)(f, grid)
+                         dgv.Rows.Cast(Of DataGridViewRow)().First(filtro).Cells(columna).Value = valor
+                     End Sub
+        Dim esJefes = Function(r As DataGridViewRow) CStr(DirectCast(r.DataBoundItem, DataRowView)("nombre_formulario")) = "crudJefes"
+        abrir()
+        marcar("DataGridView1", "chkPermiso", esJefes, True)
+        Assert.Equal(1L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM permisos p JOIN formularios f ON f.id=p.formulario_id WHERE p.usuario_id=@p0 AND f.nombre_formulario='crudJefes'", id))
+        ' Alcance: solo una sucursal.
+        Privado(Of CheckBox)(f, "CheckBoxTodasSucursales").Checked = False
+        marcar("DataGridViewSucursales", "chkSucursal", Function(r) CInt(r.Cells("id").Value) = suc, True)
+        Assert.Equal("0|" & suc, BaseDePrueba.Ejecutar("SELECT CONCAT(u.acceso_todas_sucursales,'|',s.sucursal_id) FROM usuarios u JOIN usuario_sucursales s ON s.usuario_id=u.id WHERE u.id=@p0", id))
+        f.Close()
+        Dim mdi As MDIParent1 = Nothing
+        Assert.Contains("Jefes", MenuAlEntrar("dora", "dora123", mdi))
+        Assert.Equal({suc}, Sesion.SucursalesPermitidas)
+        mdi.Hide()
+        ' Quitado en la pantalla, ya no se ve al volver a entrar.
+        abrir()
+        marcar("DataGridView1", "chkPermiso", esJefes, False)
+        f.Close()
+        Assert.DoesNotContain("Jefes", MenuAlEntrar("dora", "dora123", mdi))
+        mdi.Hide()
+        Sesion.AccesoTodasSucursales = True     ' como la deja la base de pruebas para las demas
     End Sub
 End Class
