@@ -185,4 +185,36 @@ Public Class OperacionTests
         mdi.Hide()
         Sesion.AccesoTodasSucursales = True     ' como la deja la base de pruebas para las demas
     End Sub
+    <Fact>
+    Public Sub ModuloApagadoYPrendidoDesdeSuPantalla()
+        Dim f As New modulosSistema()
+        f.Show()
+        Dim guardar = Sub(encendido As Boolean)
+                          Privado(Of Dictionary(Of String, CheckBox))(f, "_casillas")("rh").Checked = encendido
+                          Dim avisos = Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar"), DialogResult.Yes)
+                          Assert.True(avisos.Last().StartsWith("Módulos guardados."), String.Join("|", avisos))
+                      End Sub
+        guardar(False)
+        Assert.False(EmpresaConfiguracion.RhHabilitado())
+        guardar(True)
+        Assert.True(EmpresaConfiguracion.RhHabilitado())
+        f.Close()
+    End Sub
+    <Fact>
+    Public Sub AccesosDeUnUsuarioConSuHistorial()
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Eva', 'eva', @p0, 1, 1)", variables.CifrarSHA256("eva123"))
+        Dim mdi As MDIParent1 = Nothing
+        MenuAlEntrar("eva", "eva123", mdi)
+        mdi.Hide()
+        Sesion.UsuarioActualID = 1
+        Dim f As New repUsuariosAccesos()
+        f.Show()
+        Privado(Of TextBox)(f, "txtBuscar").Text = "eva"
+        Pulsar(f, "btnBuscar")
+        Dim usuarios = Privado(Of DataGridView)(f, "dgvUsuarios")
+        Assert.Equal("eva|Activo|True", String.Join("|", usuarios.Rows(0).Cells("usuario").Value, usuarios.Rows(0).Cells("estado").Value, Not IsDBNull(usuarios.Rows(0).Cells("ultimo_acceso").Value)))
+        Llamar(f, "dgvUsuarios_CellClick", Nothing, New DataGridViewCellEventArgs(0, 0))
+        Assert.Equal("Sí", Privado(Of DataGridView)(f, "dgvHistorial").Rows(0).Cells("exito_texto").Value)
+        f.Close()
+    End Sub
 End Class
