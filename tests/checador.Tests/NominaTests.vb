@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>Prenomina: calculo de una semana con checadas, horario y una regla.</summary>
 <Collection("bd")>
 Public Class NominaTests
@@ -45,7 +43,7 @@ Public Class NominaTests
 
 
         ' Cerrar aplica el descuento del prestamo; reabrir lo revierte.
-        Dim cierre = Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {True}), DialogResult.Yes)
+        Dim cierre = Dialogos.Capturar(Sub() Llamar(f, "GuardarPrenomina", True), DialogResult.Yes)
         Dim idPre = Privado(Of Integer)(f, "prenominaActualId")
         Assert.Equal("CERRADA", BaseDePrueba.Ejecutar("SELECT estado FROM prenominas WHERE id=@p0", idPre))
         Assert.Equal(750D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
@@ -60,7 +58,7 @@ Public Class NominaTests
                      Privado(Of DataGridView)(rep, "dgvConceptos").Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", {"empleado", "concepto", "resultado", "importe"}.Select(Function(k) r.Cells(k).Value.ToString()))))
         rep.Close()
         Using cn = BaseDePrueba.Abrir(), tx = cn.BeginTransaction()
-            f.GetType().GetMethod("RevertirCierrePrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {cn, tx, idPre})
+            Llamar(f, "RevertirCierrePrenomina", cn, tx, idPre)
             tx.Commit()
         End Using
         Assert.Equal(1000D, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT saldo_pendiente FROM prestamos_empleados WHERE id_empleado_real=@p0", a)))
@@ -69,7 +67,7 @@ Public Class NominaTests
         ' Cerrar con "Todas" las sucursales se niega.
         Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = 0
         Assert.Contains("Para cerrar prenomina debes seleccionar una sucursal especifica. No se puede cerrar con 'Todas'.",
-                        Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {True})))
+                        Dialogos.Capturar(Sub() Llamar(f, "GuardarPrenomina", True)))
         Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
 
         ' Justificar la falta y el retardo de B, darle un bono de una sola vez, diferir el prestamo de A y guardar el avance.
@@ -95,7 +93,7 @@ Public Class NominaTests
                                                                              d.Controls.OfType(Of TextBox)().First().Text = "Semana corta"
                                                                              d.DialogResult = DialogResult.OK
                                                                          End Sub)
-        Dialogos.Capturar(Sub() f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {False}), DialogResult.Yes)
+        Dialogos.Capturar(Sub() Llamar(f, "GuardarPrenomina", False), DialogResult.Yes)
         dt = Privado(Of DataTable)(f, "prenominaCompleta")
         Assert.Equal("6|0|0|200.00|0.00|1600.00", cifras(fila(a)))
         Assert.Equal("6|0|0|275.00|0.00|1675.00", cifras(fila(b)))
@@ -129,8 +127,8 @@ Public Class NominaTests
         Dim vacia = Dialogos.Capturar(Sub()
                                           Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2020, 3, 2)
                                           BaseDePrueba.Ejecutar("UPDATE empleadosreal SET activo=0 WHERE id_sucursal=@p0", suc)
-                                          f.GetType().GetMethod("CalcularPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {0, 0})
-                                          f.GetType().GetMethod("GuardarPrenomina", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {False})
+                                          Llamar(f, "CalcularPrenomina", 0, 0)
+                                          Llamar(f, "GuardarPrenomina", False)
                                       End Sub)
         Assert.Contains("No hay prenomina para guardar.", vacia)
         f.Close()

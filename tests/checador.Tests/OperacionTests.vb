@@ -14,7 +14,7 @@ Public Class OperacionTests
         Dim f As New repAsistencia()
         f.Show()
         f.ComboBox1.SelectedValue = suc
-        f.GetType().GetMethod("CargarEmpleados", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {suc})
+        Llamar(f, "CargarEmpleados", suc)
         f.ComboBox2.SelectedValue = emp
         f.DateTimePicker1.Value = New Date(2026, 3, 3) : f.DateTimePicker2.Value = New Date(2026, 3, 4)
         Dim msgs = Dialogos.Capturar(Sub() f.Button1.PerformClick())
@@ -82,11 +82,10 @@ Public Class OperacionTests
         Try
             Dim f As New frmUsuarios()
             f.Show()
-            Dim pulsar = Sub(nombre As String) f.GetType().GetMethod(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
-            pulsar("btnNuevo_Click")
+            Pulsar(f, "btnNuevo")
             Privado(Of TextBox)(f, "txtNombre").Text = "Extra" : Privado(Of TextBox)(f, "txtUsuario").Text = "extra"
             Privado(Of TextBox)(f, "txtPwd").Text = "clave123" : Privado(Of TextBox)(f, "txtPwdConfirm").Text = "clave123"
-            Dim msgs = Dialogos.Capturar(Sub() pulsar("btnGuardar_Click"))
+            Dim msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar"))
             Assert.Contains(msgs, Function(m) m.StartsWith("Tu licencia permite " & usuarios & " usuario"))
             Assert.Equal(0, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM usuarios WHERE usuario='extra'")))
             f.Close()
@@ -103,7 +102,7 @@ Public Class OperacionTests
         Dim guardar = Sub(actual As String)
                           Privado(Of TextBox)(f, "txtActual").Text = actual
                           Privado(Of TextBox)(f, "txtNueva").Text = "nueva22" : Privado(Of TextBox)(f, "txtConfirmar").Text = "nueva22"
-                          Dialogos.Capturar(Sub() f.GetType().GetMethod("Guardar", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty}))
+                          Dialogos.Capturar(Sub() Llamar(f, "Guardar", Nothing, EventArgs.Empty))
                       End Sub
         guardar("equivocada")
         Assert.Equal("La contraseña actual no es correcta.", Privado(Of Label)(f, "lblAviso").Text)
