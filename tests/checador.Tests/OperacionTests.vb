@@ -216,4 +216,50 @@ Public Class OperacionTests
         Assert.Equal("Sí", Privado(Of DataGridView)(f, "dgvHistorial").Rows(0).Cells("exito_texto").Value)
         f.Close()
     End Sub
+    <Fact>
+    Public Sub DatosDeLaEmpresaSolicitudLicenciaFalsaYRevocacion()
+        Dim inicio = BaseDePrueba.Ejecutar("SELECT fecha_inicio_licencia FROM empresa_configuracion WHERE id=1")
+        Dim f As New configuracionEmpresa()
+        f.Show()
+        Privado(Of TextBox)(f, "txtNombre").Text = "Abarrotes del Centro"
+        Privado(Of TextBox)(f, "txtRfc").Text = "ACE010101AB1"
+        Assert.Equal({"Configuracion guardada."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+        Assert.Equal("Abarrotes del Centro|ACE010101AB1|EVALUACION", BaseDePrueba.Ejecutar("SELECT CONCAT(nombre,'|',rfc,'|',estado_licencia) FROM empresa_configuracion WHERE id=1"))
+        ' Solicitud de licencia: se guarda donde el usuario escoge en el dialogo.
+        Dim carpeta = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "checador_licencia")).FullName
+        Dim solicitud = IO.Path.Combine(carpeta, "solicitud.req")
+        IO.File.Delete(solicitud)
+        Dim msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnGenerarSerie"), dialogo:=Sub(d)
+                                                                                 Dim nombre = d.Controls.OfType(Of Control)().SelectMany(Function(c) Todos(c)).OfType(Of ComboBox)().First(Function(c) c.Text = "solicitud_checador.req")
+                                                                                 nombre.Text = solicitud
+                                                                                 DirectCast(d.AcceptButton, Button).PerformClick()
+                                                                             End Sub)
+        Assert.Equal("Solicitud generada correctamente.", msgs.Single().Substring(0, 33))
+        Assert.Equal("CHECADOR-REQUEST-1", IO.File.ReadLines(solicitud).First())
+        ' Una licencia que no verifica se rechaza al soltarla en la pantalla, sin tocar la configuracion.
+        Dim lic = IO.Path.Combine(carpeta, "falsa.lic")
+        IO.File.WriteAllText(lic, "CHECADOR-LICENSE-3" & Environment.NewLine & "empresa=QQ==")
+        msgs = Dialogos.Capturar(Sub() Llamar(f, "configuracionEmpresa_DragDrop", f, New DragEventArgs(New DataObject(DataFormats.FileDrop, {lic}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)))
+        Assert.Equal({"La licencia no incluye el campo equipo."}, msgs)
+        Assert.Equal("EVALUACION", BaseDePrueba.Ejecutar("SELECT estado_licencia FROM empresa_configuracion WHERE id=1"))
+        ' Revocar: queda REVOCADA y el programa se cierra (Application.Exit).
+        Try
+            msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnRevocarLicencia"), DialogResult.Yes)
+            Assert.Equal("Licencia revocada. El sistema se cerrara ahora.", msgs.Last().Split(ChrW(13), ChrW(10))(0))
+            Assert.Equal("REVOCADA", BaseDePrueba.Ejecutar("SELECT estado_licencia FROM empresa_configuracion WHERE id=1"))
+            Assert.True(f.IsDisposed)
+        Finally
+            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET estado_licencia='EVALUACION', fecha_inicio_licencia=@p0 WHERE id=1", inicio)
+            ' La salida pedida deja un aviso de cierre pendiente; una ventana modal vacia lo recibe.
+            Using vacia As New Form(), t As New Timer() With {.Interval = 2000}
+                AddHandler t.Tick, Sub() vacia.Close()
+                t.Start()
+                vacia.ShowDialog()
+            End Using
+        End Try
+    End Sub
+
+    Private Shared Function Todos(c As Control) As IEnumerable(Of Control)
+        Return {c}.Concat(c.Controls.Cast(Of Control)().SelectMany(Function(h) Todos(h)))
+    End Function
 End Class
