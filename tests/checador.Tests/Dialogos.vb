@@ -26,6 +26,16 @@ Public Module Dialogos
         Return textos
     End Function
 
+    ''' <summary>Responde un dialogo de abrir o guardar archivo con la ruta dada (se escribe en su nombre de archivo).</summary>
+    Public Function Archivo(ruta As String) As Action(Of Form)
+        Return Sub(d)
+                   Dim todos As Func(Of Control, IEnumerable(Of Control)) = Nothing
+                   todos = Function(c) {c}.Concat(c.Controls.Cast(Of Control)().SelectMany(todos))
+                   todos(d).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = ruta
+                   DirectCast(d.AcceptButton, Button).PerformClick()
+               End Sub
+    End Function
+
     ''' <summary>Un campo o propiedad privada de una pantalla (sus controles no son publicos).</summary>
     Public Function Privado(Of T)(obj As Object, nombre As String) As T
         Dim tipo = obj.GetType()

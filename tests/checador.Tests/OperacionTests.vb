@@ -229,11 +229,7 @@ Public Class OperacionTests
         Dim carpeta = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "checador_licencia")).FullName
         Dim solicitud = IO.Path.Combine(carpeta, "solicitud.req")
         IO.File.Delete(solicitud)
-        Dim msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnGenerarSerie"), dialogo:=Sub(d)
-                                                                                 Dim nombre = d.Controls.OfType(Of Control)().SelectMany(Function(c) Todos(c)).OfType(Of ComboBox)().First(Function(c) c.Text = "solicitud_checador.req")
-                                                                                 nombre.Text = solicitud
-                                                                                 DirectCast(d.AcceptButton, Button).PerformClick()
-                                                                             End Sub)
+        Dim msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnGenerarSerie"), dialogo:=Archivo(solicitud))
         Assert.Equal("Solicitud generada correctamente.", msgs.Single().Substring(0, 33))
         Assert.Equal("CHECADOR-REQUEST-1", IO.File.ReadLines(solicitud).First())
         ' Una licencia que no verifica se rechaza al soltarla en la pantalla, sin tocar la configuracion.
@@ -259,7 +255,4 @@ Public Class OperacionTests
         End Try
     End Sub
 
-    Private Shared Function Todos(c As Control) As IEnumerable(Of Control)
-        Return {c}.Concat(c.Controls.Cast(Of Control)().SelectMany(Function(h) Todos(h)))
-    End Function
 End Class
