@@ -22,6 +22,10 @@ Public Class OperacionTests
         Dim filas = f.DataGridView1.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("Retardo").Value?.ToString() & "/" & r.Cells("Observacion").Value?.ToString()).ToList()
         Assert.Equal({"00:25/Retardo", "/Falta"}, filas.ToArray())
         Assert.Equal("0|1|1", f.TextBox1.Text & "|" & f.TextBox2.Text & "|" & f.TextBox3.Text)
+        ' Imprimir: el empleado consultado; Imprimir todo: cada empleado de la sucursal y el resumen.
+        Dim documento = ""
+        Assert.Equal(1, HojasDeLaVistaPrevia(Sub() f.Button2.PerformClick(), documento))
+        Assert.Equal(2, HojasDeLaVistaPrevia(Sub() f.Button3.PerformClick(), documento))
         f.Close()
     End Sub
 
