@@ -202,6 +202,17 @@ Public Class OperacionTests
         guardar(True)
         Assert.True(EmpresaConfiguracion.RhHabilitado())
         f.Close()
+        ' Un modulo que la licencia no incluye no se puede prender.
+        BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_fiscal=0 WHERE id=1")
+        Try
+            f = New modulosSistema()
+            f.Show()
+            Dim fiscal = Privado(Of Dictionary(Of String, CheckBox))(f, "_casillas")("fiscal")
+            Assert.False(fiscal.Enabled OrElse fiscal.Checked)
+            f.Close()
+        Finally
+            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_fiscal=1 WHERE id=1")
+        End Try
     End Sub
     <Fact>
     Public Sub AccesosDeUnUsuarioConSuHistorial()
