@@ -36,6 +36,11 @@ Public Module Dialogos
                End Sub
     End Function
 
+    ''' <summary>Las filas de una rejilla, cada una con las columnas dadas unidas por "|".</summary>
+    Public Function Filas(grid As DataGridView, ParamArray columnas() As String) As String()
+        Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", columnas.Select(Function(c) Convert.ToString(r.Cells(c).Value)))).ToArray()
+    End Function
+
     ''' <summary>Un campo o propiedad privada de una pantalla (sus controles no son publicos).</summary>
     Public Function Privado(Of T)(obj As Object, nombre As String) As T
         Dim tipo = obj.GetType()

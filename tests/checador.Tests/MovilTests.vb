@@ -33,7 +33,7 @@ Public Class MovilTests
         Privado(Of DateTimePicker)(a, "dtpDesde").Value = New Date(2026, 7, 8) : Privado(Of DateTimePicker)(a, "dtpHasta").Value = New Date(2026, 7, 8)
         Pulsar(a, "btnBuscar")
         Dim auditoria = Privado(Of DataGridView)(a, "grid")
-        Assert.Equal({"○ Validado", "◐ Biométrico + revisión", "● Biométrico automático"}, auditoria.Rows.Cast(Of DataGridViewRow)().Select(Function(f) CStr(f.Cells("metodo").Value)).ToArray())
+        Assert.Equal({"○ Validado", "◐ Biométrico + revisión", "● Biométrico automático"}, Filas(auditoria, "metodo"))
         auditoria.CurrentCell = auditoria.Rows(1).Cells("metodo")
         Assert.Equal("61.0%|ana", Privado(Of Label)(a, "lblPuntajeVal").Text & "|" & Privado(Of Label)(a, "lblUsuarioVal").Text)
         Assert.NotNull(Privado(Of PictureBox)(a, "fotoPanel").Image)

@@ -55,7 +55,7 @@ Public Class NominaTests
         Privado(Of DateTimePicker)(rep, "dtpInicio").Value = New Date(2026, 3, 1)
         Privado(Of DateTimePicker)(rep, "dtpFin").Value = New Date(2026, 3, 31)
         Assert.Equal({"Puntual A|Puntualidad|Ganado|200.00", "Puntual A|Prestamo|Aplicado|250.00", "Tarde B|Puntualidad|Perdido|0.00", "Tarde B|Descuento por faltas|Aplicado|233.33"},
-                     Privado(Of DataGridView)(rep, "dgvConceptos").Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", {"empleado", "concepto", "resultado", "importe"}.Select(Function(k) r.Cells(k).Value.ToString()))))
+                     Filas(Privado(Of DataGridView)(rep, "dgvConceptos"), "empleado", "concepto", "resultado", "importe"))
         rep.Close()
         Using cn = BaseDePrueba.Abrir(), tx = cn.BeginTransaction()
             Llamar(f, "RevertirCierrePrenomina", cn, tx, idPre)

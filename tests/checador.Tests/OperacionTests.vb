@@ -245,7 +245,7 @@ Public Class OperacionTests
         Dim solicitud = IO.Path.Combine(carpeta, "solicitud.req")
         IO.File.Delete(solicitud)
         Dim msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnGenerarSerie"), dialogo:=Archivo(solicitud))
-        Assert.Equal("Solicitud generada correctamente.", msgs.Single().Substring(0, 33))
+        Assert.StartsWith("Solicitud generada correctamente.", msgs.Single())
         Assert.Equal("CHECADOR-REQUEST-1", IO.File.ReadLines(solicitud).First())
         ' Una licencia que no verifica se rechaza al soltarla en la pantalla, sin tocar la configuracion.
         Dim lic = IO.Path.Combine(carpeta, "falsa.lic")
@@ -256,7 +256,7 @@ Public Class OperacionTests
         ' Revocar: queda REVOCADA y el programa se cierra (Application.Exit).
         Try
             msgs = Dialogos.Capturar(Sub() Pulsar(f, "btnRevocarLicencia"), DialogResult.Yes)
-            Assert.Equal("Licencia revocada. El sistema se cerrara ahora.", msgs.Last().Split(ChrW(13), ChrW(10))(0))
+            Assert.StartsWith("Licencia revocada. El sistema se cerrara ahora." & Environment.NewLine, msgs.Last())
             Assert.Equal("REVOCADA", BaseDePrueba.Ejecutar("SELECT estado_licencia FROM empresa_configuracion WHERE id=1"))
             Assert.True(f.IsDisposed)
         Finally

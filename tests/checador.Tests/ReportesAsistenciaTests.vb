@@ -25,10 +25,10 @@ Public Class ReportesAsistenciaTests
         Privado(Of DateTimePicker)(f, "DateTimePickerFecha").Value = New Date(2026, 3, 10)
         Privado(Of ComboBox)(f, "ComboBoxSucursales").SelectedValue = suc
         Dim grid = Privado(Of DataGridView)(f, "DataGridViewEmpleados")
-        Dim filas = Function() grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("nombre_completo").Value.ToString() & "|" & r.Cells("hora_checada").Value.ToString() & "|" & r.Cells("estado").Value.ToString()).ToArray()
-        Assert.Equal({"Abre Norte|08:05:00|En tiempo", "Tarde Norte|08:25:00|Retardo", "Falta Norte||Falta"}, filas())
+        Dim visibles = Function() Filas(grid, "nombre_completo", "hora_checada", "estado")
+        Assert.Equal({"Abre Norte|08:05:00|En tiempo", "Tarde Norte|08:25:00|Retardo", "Falta Norte||Falta"}, visibles())
         Privado(Of ComboBox)(f, "ComboBoxEstado").SelectedValue = "FALTARON"
-        Assert.Equal({"Falta Norte||Falta"}, filas())
+        Assert.Equal({"Falta Norte||Falta"}, visibles())
         Dim documento = ""
         Assert.Equal(1, HojasDeLaVistaPrevia(Sub() Pulsar(f, "btnImprimir"), documento))
         f.Close()
@@ -45,7 +45,7 @@ Public Class ReportesAsistenciaTests
         Privado(Of DateTimePicker)(f, "dtpFin").Value = New Date(2026, 3, 10)
         Privado(Of ComboBox)(f, "cboChecador").SelectedValue = reloj
         Dim grid = Privado(Of DataGridView)(f, "dgvChecadas")
-        Assert.Equal({"Tarde Sur|Reloj Sur|Sí", "Abre Sur|Reloj Sur|Sí"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("empleado").Value & "|" & r.Cells("checador").Value & "|" & r.Cells("homologado").Value).ToArray())
+        Assert.Equal({"Tarde Sur|Reloj Sur|Sí", "Abre Sur|Reloj Sur|Sí"}, Filas(grid, "empleado", "checador", "homologado"))
         Assert.Equal("Registros: 2", Privado(Of Label)(f, "lblResumen").Text)
         ' Rango al reves: se avisa y no se consulta.
         Assert.Equal({"La fecha inicial no puede ser mayor a la fecha final."}, Dialogos.Capturar(Sub() Privado(Of DateTimePicker)(f, "dtpInicio").Value = New Date(2026, 3, 11)))
@@ -65,7 +65,7 @@ Public Class ReportesAsistenciaTests
         Privado(Of ComboBox)(f, "cboSucursal").SelectedValue = suc
         Assert.Equal({"Historico de aperturas actualizado."}, Dialogos.Capturar(Sub() Pulsar(f, "btnActualizarHistorico")))
         Dim grid = Privado(Of DataGridView)(f, "dgvAperturas")
-        Assert.Equal({"08:05:00|Abre Poniente|En tiempo", "||Sin apertura"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("hora_apertura").Value & "|" & r.Cells("encargado").Value & "|" & r.Cells("estado").Value).ToArray())
+        Assert.Equal({"08:05:00|Abre Poniente|En tiempo", "||Sin apertura"}, Filas(grid, "hora_apertura", "encargado", "estado"))
         Assert.Equal("2026-03-10", BaseDePrueba.Ejecutar("SELECT GROUP_CONCAT(fecha) FROM sucursales_aperturas_diarias WHERE id_sucursal=@p0", suc))
         Dim documento = ""
         Assert.Equal(1, HojasDeLaVistaPrevia(Sub() Pulsar(f, "btnImprimir"), documento))

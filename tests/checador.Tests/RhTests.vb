@@ -7,10 +7,6 @@ Public Class RhTests
         Return PrestamosTests.Empleado(numero, periodo)
     End Function
 
-    Private Shared Function Filas(grid As DataGridView, ParamArray columnas() As String) As String()
-        Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", columnas.Select(Function(c) Convert.ToString(r.Cells(c).Value)))).ToArray()
-    End Function
-
     ''' <summary>Responde un InputBox con el texto dado.</summary>
     Private Shared Function Escribir(texto As String) As Action(Of Form)
         Return Sub(d)
