@@ -48,9 +48,11 @@ Partial Public Class MDIParent1
         If BDConfigToolStripMenuItem Is Nothing Then BDConfigToolStripMenuItem = New ToolStripMenuItem("BDConfig")
 
         ' Each collection is cleared before it is filled, so this method can run again without
-        ' duplicating items. A ToolStripItem belongs to one owner, and adding it to a new
-        ' collection takes it out of its old parent. That is how items leave the main bar and end
-        ' up inside their submenu.
+        ' duplicating items. A ToolStripItem belongs to one owner. The designer's General and
+        ' Reportes menus are emptied first: Mono, unlike .NET, keeps an item's old parent when it
+        ' is only added to a new collection, and then never paints it nor routes its clicks.
+        FileMenu.DropDownItems.Clear()
+        ReportesToolStripMenuItem.DropDownItems.Clear()
         HelpMenu.DropDownItems.Clear()
         HelpMenu.DropDownItems.Add(AboutToolStripMenuItem)
         HelpMenu.DropDownItems.Add(New ToolStripSeparator())

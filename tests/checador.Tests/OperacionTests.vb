@@ -55,6 +55,24 @@ Public Class OperacionTests
     End Function
 
     <Fact>
+    Public Sub CadaEntradaDelMenuPerteneceAlMenuQueLaMuestra()
+        Dim mdi As MDIParent1 = Nothing
+        MenuAlEntrar("admin", "admin123", mdi)
+        ' Bajo Mono una entrada movida de otro menu sin sacarla antes no se pinta ni recibe clics.
+        Dim revisar As Action(Of ToolStrip) = Nothing
+        revisar = Sub(barra)
+                      barra.PerformLayout()
+                      For Each it As ToolStripItem In barra.Items.Cast(Of ToolStripItem)().Where(Function(i) i.Available)
+                          Assert.True(it.GetCurrentParent() Is barra, it.Text)
+                          If TypeOf it Is ToolStripMenuItem Then revisar(DirectCast(it, ToolStripMenuItem).DropDown)
+                      Next
+                  End Sub
+        revisar(mdi.MenuStrip)
+        Assert.Equal({"Checadores", "Móvil", "Nómina", "Fiscal", "Recursos Humanos", "Kepler", "Sistema", "Ayuda"}, mdi.MenuStrip.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text.Replace("&", "")).ToArray())
+        mdi.Hide()
+    End Sub
+
+    <Fact>
     Public Sub PermisoQuitadoOcultaElMenuYNiegaLaPantalla()
         BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Ana', 'ana', @p0, 1, 1)", variables.CifrarSHA256("ana123"))
         Dim id = BaseDePrueba.Ejecutar("SELECT id FROM usuarios WHERE usuario='ana'")
