@@ -154,8 +154,9 @@ Partial Public Class MDIParent1
         AsegurarPermisoFormularioSimple("repConceptosNominaGanados", "Reporte de bonos y deducciones")
         AsegurarPermisoFormularioSimple("repEmpleadosGeneral", "Reporte general de empleados")
         ' When a module is disabled, its permissions are not registered and its forms are hidden
-        ' by name. Enabling it later registers them on the next start.
+        ' by name. Enabling it later reactivates and registers them on the next start.
         If EmpresaConfiguracion.MovilHabilitado() Then
+            ReactivarFormulariosDeModulo(FormulariosMovil)
             AsegurarPermisoFormularioSimple("revisionChecadasMoviles", "Revisión de checadas móviles")
             AsegurarPermisoFormularioSimple("auditoriaChecadasMoviles", "Auditoría de checadas móviles")
         Else
@@ -166,6 +167,7 @@ Partial Public Class MDIParent1
         AsegurarPermisoFormularioSimple("keplerVinculos", "Vínculos de cajeros y conceptos (Kepler)")
         AsegurarPermisoFormularioSimple("keplerConexion", "Conexión a Kepler")
         If EmpresaConfiguracion.RhHabilitado() Then
+            ReactivarFormulariosDeModulo(FormulariosRh)
             AsegurarPermisoFormularioSimple("rhTiposIncidencia", "Tipos de incidencia")
             AsegurarPermisoFormularioSimple("rhDocumentoTipos", "Tipos de documento del expediente")
             AsegurarPermisoFormularioSimple("rhPerfilPuesto", "Perfil del puesto")
@@ -199,6 +201,7 @@ Partial Public Class MDIParent1
             OcultarFormulariosDeModulo(FormulariosRh)
         End If
         If EmpresaConfiguracion.FiscalHabilitado() Then
+            ReactivarFormulariosDeModulo(FormulariosFiscales)
             AsegurarPermisoFormularioSimple("fiscalModulo", "Módulo Fiscal (timbrado de nómina)")
             AsegurarPermisoFormularioSimple("catEmpleadosFiscal", "Catálogo fiscal de empleados")
             AsegurarPermisoFormularioSimple("capturaSbcEmpleado", "Captura de SBC por empleado")

@@ -379,7 +379,7 @@ Partial Public Class MDIParent1
     End Sub
 
 
-    Private Sub OcultarFormulariosDeModulo(formularios As String())
+    Private Sub OcultarFormulariosDeModulo(formularios As String(), Optional activo As Integer = 0)
         Try
             ' A Nothing or empty array returns before any connection is opened. Otherwise the IN
             ' list would be empty and the SQL invalid.
@@ -390,31 +390,31 @@ Partial Public Class MDIParent1
             Dim lista = String.Join(",", formularios.Select(Function(f, idx) "@f" & idx))
             Using conn As MySqlConnection = ObtenerConexion()
                 conn.Open()
-                ' Permission rows are deleted first, then the forms are flagged inactive. The two
-                ' statements run separately, so a failure in the second leaves the permissions
-                ' already deleted.
-                Using cmdPermiso As New MySqlCommand("DELETE p FROM permisos p JOIN formularios f ON f.id = p.formulario_id WHERE f.nombre_formulario IN (" & lista & ")", conn)
-                    For idx As Integer = 0 To formularios.Length - 1
-                        cmdPermiso.Parameters.AddWithValue("@f" & idx, formularios(idx))
-                    Next
-                    cmdPermiso.ExecuteNonQuery()
-                End Using
-                Using cmdForm As New MySqlCommand("UPDATE formularios SET activo = 0 WHERE nombre_formulario IN (" & lista & ")", conn)
-                    ' Each command owns its own parameter collection, so the same names are added
-                    ' again for the second statement.
+                ' The forms are flagged inactive. The users' permission rows stay: an inactive form
+                ' is left out of every session (cargarPerfiles) and of the permissions screen, and
+                ' switching the module back on (activo = 1) returns them as they were.
+                Using cmdForm As New MySqlCommand("UPDATE formularios SET activo = @activo WHERE nombre_formulario IN (" & lista & ")", conn)
+                    cmdForm.Parameters.AddWithValue("@activo", activo)
                     For idx As Integer = 0 To formularios.Length - 1
                         cmdForm.Parameters.AddWithValue("@f" & idx, formularios(idx))
                     Next
                     cmdForm.ExecuteNonQuery()
                 End Using
             End Using
-            ' The session cache is cleared only after both statements succeed. If anything throws,
+            ' The session cache is cleared only after the statement succeeds. If anything throws,
             ' the empty Catch leaves the cache unchanged and shows no error.
-            For Each nombre In formularios
-                Sesion.Permisos.Remove(nombre)
-            Next
+            If activo = 0 Then
+                For Each nombre In formularios
+                    Sesion.Permisos.Remove(nombre)
+                Next
+            End If
         Catch
         End Try
+    End Sub
+
+    ''' <summary>A module switched back on: its forms are active again, with the permissions kept.</summary>
+    Private Sub ReactivarFormulariosDeModulo(formularios As String())
+        OcultarFormulariosDeModulo(formularios, activo:=1)
     End Sub
 
     ''' <summary>

@@ -81,7 +81,7 @@ Module Sesion
             SELECT f.nombre_formulario, p.puede_abrir 
             FROM permisos p 
             JOIN formularios f ON f.id = p.formulario_id 
-            WHERE p.usuario_id = @id"
+            WHERE p.usuario_id = @id AND IFNULL(f.activo, 1) = 1"
 
             Dim cmd As New MySqlCommand(sql, conn)
             cmd.Parameters.AddWithValue("@id", UsuarioActualID)

@@ -57,8 +57,8 @@ Friend Module modActualizacionApp
         End If
 
         ' Ya estamos en la mas reciente: avisar y salir.
-        If Not EsMasNueva(info.Version, "3.574") Then
-            MessageBox.Show("Esta instalacion ya tiene la version mas reciente (3.574).", "Actualizacion", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        If Not EsMasNueva(info.Version, ModVersionApp.VersionApp) Then
+            MessageBox.Show("Esta instalacion ya tiene la version mas reciente (" & ModVersionApp.VersionApp & ").", "Actualizacion", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
 
@@ -120,7 +120,7 @@ Friend Module modActualizacionApp
         ' Timeouts are in milliseconds, so 10 seconds become 10000.
         req.Timeout = SegundosEsperaConsulta * 1000
         req.ReadWriteTimeout = SegundosEsperaConsulta * 1000
-        req.UserAgent = "Checador/3.574"
+        req.UserAgent = "Checador/" & ModVersionApp.VersionApp
 
         Dim cuerpo As String
         Dim datos As Dictionary(Of String, Object)
@@ -259,7 +259,7 @@ Friend Module modActualizacionApp
 
         Dim req As HttpWebRequest = CType(WebRequest.Create(info.Url), HttpWebRequest)
         ' Allows 60 seconds to get a response and 5 minutes for each read of the body.
-        req.Method = "GET" : req.Timeout = 60000 : req.ReadWriteTimeout = 300000 : req.UserAgent = "Checador/3.574"
+        req.Method = "GET" : req.Timeout = 60000 : req.ReadWriteTimeout = 300000 : req.UserAgent = "Checador/" & ModVersionApp.VersionApp
 
         Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
             Dim total As Long = resp.ContentLength

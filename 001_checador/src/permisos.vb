@@ -185,6 +185,8 @@ Public Class permisos
                 Next
                 Dim adapter As New MySqlDataAdapter(cmd)
                 Dim dt As New DataTable()
+                ' Columna booleana desde antes de llenar: con el 0/1 entero la casilla no se ve marcada.
+                dt.Columns.Add("tiene_permiso", GetType(Boolean))
                 adapter.Fill(dt)
 
                 ' Convertir el campo de permiso a booleano para el checkbox
@@ -194,7 +196,9 @@ Public Class permisos
 
                 With DataGridView1
                     ' Columns are cleared and regenerated on every reload. Only the two columns
-                    ' added here are shown.
+                    ' added here are shown. The current cell goes first: Mono's Clear would leave it
+                    ' after its row is gone (Index was out of range).
+                    .CurrentCell = Nothing
                     .Columns.Clear()
                     .AutoGenerateColumns = False
                     .DataSource = dt
@@ -314,6 +318,11 @@ Public Class permisos
         End If
     End Sub
 
+    ' Mono cambia la casilla sin marcar la celda como sucia: se confirma en el mismo clic.
+    Private Sub Casilla_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick, DataGridViewSucursales.CellContentClick
+        DirectCast(sender, DataGridView).CommitEdit(DataGridViewDataErrorContexts.Commit)
+    End Sub
+
     ''' <summary>
     ''' Grants or revokes one form for one user. A grant inserts a row only if none exists for the
     ''' pair, so repeated clicks never add a second row. A revoke deletes every row for the pair.
@@ -414,6 +423,7 @@ Public Class permisos
 
                 Dim adapter As New MySqlDataAdapter(cmd)
                 Dim dt As New DataTable()
+                dt.Columns.Add("tiene_permiso", GetType(Boolean))
                 adapter.Fill(dt)
 
                 Dim todasSucursalesUsuario As Boolean = False

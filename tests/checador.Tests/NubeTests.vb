@@ -48,12 +48,18 @@ Public Class NubeTests
             Dim publicar = Sub(version As String, huella As String) File.WriteAllText(Path.Combine(carpeta, "Checador.json"),
                 "{""producto"":""Checador"",""version"":""" & version & """,""url"":""" & portal.Base & "/descargas/Checador-3.700-setup.exe"",""sha256"":""" & huella & """,""tamano_bytes"":" & instalador.Length & "}")
 
-            publicar("3.574", sha)
-            Assert.Contains(Dialogos.Capturar(Sub() modActualizacionApp.RevisarAPeticion(Nothing)), Function(m) m.Contains("ya tiene la version mas reciente"))
+            ' La version instalada es la del programa: solo una mayor se ofrece.
+            publicar(ModVersionApp.VersionApp, sha)
+            Assert.Equal({"Esta instalacion ya tiene la version mas reciente (3.698)."}, Dialogos.Capturar(Sub() modActualizacionApp.RevisarAPeticion(Nothing)))
 
             publicar("3.700", sha)
+            Dim ofrecida = ""
+            Dialogos.Capturar(Sub() modActualizacionApp.RevisarAPeticion(Nothing), dialogo:=Sub(d)
+                                                                                                 ofrecida = d.GetType().Name
+                                                                                                 d.Close()
+                                                                                             End Sub)
+            Assert.Equal("frmActualizacionDisponible", ofrecida)
             Dim info = modActualizacionApp.Consultar("Checador")
-            Assert.True(modActualizacionApp.EsMasNueva(info.Version, "3.574"))
             Assert.Equal(instalador, File.ReadAllBytes(modActualizacionApp.DescargarInstalador(info, Nothing)))
 
             publicar("3.700", New String("0"c, 64))

@@ -181,14 +181,26 @@ Public Class OperacionTests
                         f.Show()
                         Privado(Of ComboBox)(f, "ComboBox1").SelectedValue = id
                     End Sub
+        ' Como un clic en la casilla: entra en edicion, cambia y la rejilla avisa el clic.
         Dim marcar = Sub(grid As String, columna As String, filtro As Func(Of DataGridViewRow, Boolean), valor As Boolean)
                          Dim dgv = Privado(Of DataGridView)(f, grid)
-                         dgv.Rows.Cast(Of DataGridViewRow)().First(filtro).Cells(columna).Value = valor
+                         Dim celda = dgv.Rows.Cast(Of DataGridViewRow)().First(filtro).Cells(columna)
+                         dgv.CurrentCell = celda
+                         dgv.BeginEdit(False)
+                         DirectCast(celda, IDataGridViewEditingCell).EditingCellFormattedValue = valor
+                         Assert.Empty(Dialogos.Capturar(Sub() Llamar(f, "Casilla_CellContentClick", dgv, New DataGridViewCellEventArgs(celda.ColumnIndex, celda.RowIndex))))
                      End Sub
         Dim esJefes = Function(r As DataGridViewRow) CStr(DirectCast(r.DataBoundItem, DataRowView)("nombre_formulario")) = "crudJefes"
+        Dim jefes = Function() BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM permisos p JOIN formularios f ON f.id=p.formulario_id WHERE p.usuario_id=@p0 AND f.nombre_formulario='crudJefes'", id)
         abrir()
         marcar("DataGridView1", "chkPermiso", esJefes, True)
-        Assert.Equal(1L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM permisos p JOIN formularios f ON f.id=p.formulario_id WHERE p.usuario_id=@p0 AND f.nombre_formulario='crudJefes'", id))
+        Assert.Equal(1L, jefes())
+        ' El permiso guardado se ve marcado; quitarlo y volver a darlo guarda cada cambio.
+        Assert.Equal(True, Privado(Of DataGridView)(f, "DataGridView1").Rows.Cast(Of DataGridViewRow)().First(esJefes).Cells("chkPermiso").Value)
+        marcar("DataGridView1", "chkPermiso", esJefes, False)
+        Assert.Equal(0L, jefes())
+        marcar("DataGridView1", "chkPermiso", esJefes, True)
+        Assert.Equal(1L, jefes())
         ' Alcance: solo una sucursal.
         Privado(Of CheckBox)(f, "CheckBoxTodasSucursales").Checked = False
         marcar("DataGridViewSucursales", "chkSucursal", Function(r) CInt(r.Cells("id").Value) = suc, True)
@@ -220,6 +232,29 @@ Public Class OperacionTests
         guardar(True)
         Assert.True(EmpresaConfiguracion.RhHabilitado())
         f.Close()
+        ' Fiscal apagado y vuelto a prender: al entrar, su menu regresa con los permisos que habia.
+        BaseDePrueba.Ejecutar("INSERT INTO usuarios (nombre, usuario, password_hash, acceso_todas_sucursales, status) VALUES ('Fito', 'fito', @p0, 1, 1)", variables.CifrarSHA256("fito123"))
+        Dim mdi As MDIParent1 = Nothing
+        Dim moduloFiscal = Sub(encendido As Boolean)
+                              f = New modulosSistema()
+                              f.Show()
+                              Privado(Of Dictionary(Of String, CheckBox))(f, "_casillas")("fiscal").Checked = encendido
+                              Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar"), DialogResult.Yes)
+                              f.Close()
+                          End Sub
+        Dim entradasFiscales = Function(usuario As String, clave As String)
+                                   MenuAlEntrar(usuario, clave, mdi)
+                                   mdi.Hide()
+                                   Dim menu = Privado(Of ToolStripMenuItem)(mdi, "FiscalToolStripMenuItem")
+                                   If Not mdi.MenuStrip.Items.Contains(menu) Then Return -1
+                                   Return menu.DropDownItems.OfType(Of ToolStripMenuItem)().Count(Function(i) i.Available)
+                               End Function
+        Assert.Equal(8, entradasFiscales("admin", "admin123"))
+        BaseDePrueba.Ejecutar("INSERT INTO permisos (formulario_id, usuario_id, puede_abrir) SELECT f.id, u.id, 1 FROM formularios f, usuarios u WHERE f.nombre_formulario='timbrarPrenomina' AND u.usuario='fito'")
+        moduloFiscal(False)
+        Assert.Equal({-1, -1}, {entradasFiscales("admin", "admin123"), entradasFiscales("fito", "fito123")})
+        moduloFiscal(True)
+        Assert.Equal({8, 1}, {entradasFiscales("admin", "admin123"), entradasFiscales("fito", "fito123")})
         ' Un modulo que la licencia no incluye no se puede prender.
         BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_fiscal=0 WHERE id=1")
         Try
