@@ -191,11 +191,11 @@ Public Class FormCatalogo
         If err <> "" Then Throw New InvalidOperationException(err)
         Using cn = ObtenerConexion()
             cn.Open()
-            ' En un alta, lo que se deja vacio toma el valor por omision de la columna.
+            ' En un alta y en un cambio, lo que se deja vacio toma el valor por omision de la columna.
             Dim valores = Campos.Select(Function(c) (c.Columna, Valor:=Leer(c))).Where(Function(v) idActual > 0 OrElse Not IsDBNull(v.Valor)).ToList()
             Dim sql = If(idActual = 0,
                 "INSERT INTO `" & Tabla & "` (" & String.Join(",", valores.Select(Function(v) "`" & v.Columna & "`")) & ") VALUES (" & String.Join(",", valores.Select(Function(v, i) "@p" & i)) & ")",
-                "UPDATE `" & Tabla & "` SET " & String.Join(",", valores.Select(Function(v, i) "`" & v.Columna & "`=@p" & i)) & " WHERE id=@id")
+                "UPDATE `" & Tabla & "` SET " & String.Join(",", valores.Select(Function(v, i) "`" & v.Columna & "`=" & If(IsDBNull(v.Valor), "DEFAULT", "@p" & i))) & " WHERE id=@id")
             Using cmd As New MySqlCommand(sql, cn)
                 For i = 0 To valores.Count - 1
                     cmd.Parameters.AddWithValue("@p" & i, valores(i).Valor)

@@ -43,7 +43,7 @@ Partial Public Class configuracionEmpresa
         CrearEtiqueta("RFC", 25, 190) : txtRfc.Location = New Point(180, 186) : txtRfc.Size = New Size(180, 24) : txtRfc.CharacterCasing = CharacterCasing.Upper
         CrearEtiqueta("Edicion", 25, 235) : cboVersion.Location = New Point(180, 231) : cboVersion.Size = New Size(180, 24) : cboVersion.DropDownStyle = ComboBoxStyle.DropDownList : cboVersion.Items.AddRange(New Object() {"ESCRITORIO", "MOVIL", "FISCAL", "RH", "EMPRESARIAL"})
         CrearEtiqueta("Version sistema", 380, 235) : txtVersionSistema.Location = New Point(490, 231) : txtVersionSistema.Size = New Size(115, 24)
-        CrearEtiqueta("Estado", 25, 275) : cboEstadoLicencia.Location = New Point(180, 271) : cboEstadoLicencia.Size = New Size(180, 24) : cboEstadoLicencia.DropDownStyle = ComboBoxStyle.DropDownList : cboEstadoLicencia.Items.AddRange(New Object() {"EVALUACION", "ACTIVO"})
+        CrearEtiqueta("Estado", 25, 275) : cboEstadoLicencia.Location = New Point(180, 271) : cboEstadoLicencia.Size = New Size(180, 24) : cboEstadoLicencia.DropDownStyle = ComboBoxStyle.DropDownList : cboEstadoLicencia.Items.AddRange(New Object() {"EVALUACION", "ACTIVO", "REVOCADA"})
         CrearEtiqueta("Serie de licencia", 25, 315) : txtSerie.Location = New Point(180, 311) : txtSerie.Size = New Size(300, 24) : txtSerie.ReadOnly = True
 
         pnlVps.Location = New Point(0, 450) : pnlVps.Size = New Size(640, 72) : pnlVps.BorderStyle = BorderStyle.None
@@ -322,8 +322,8 @@ Partial Public Class configuracionEmpresa
                             If cboVersion.SelectedIndex < 0 Then cboVersion.SelectedIndex = 0
                             txtVersionSistema.Text = reader("version_sistema").ToString()
                             cboEstadoLicencia.SelectedItem = reader("estado_licencia").ToString()
-                            ' A stored state outside EVALUACION/ACTIVO, such as REVOCADA written
-                            ' by btnRevocarLicencia, ends up showing EVALUACION here.
+                            ' REVOCADA, written by btnRevocarLicencia, is listed too, so saving
+                            ' this screen keeps it. Any other stored state shows EVALUACION.
                             If cboEstadoLicencia.SelectedIndex < 0 Then cboEstadoLicencia.SelectedIndex = 0
                             txtSerie.Text = reader("serie_licencia").ToString()
                             licenciaEquipo = If(IsDBNull(reader("licencia_equipo")), "", reader("licencia_equipo").ToString())
@@ -332,9 +332,6 @@ Partial Public Class configuracionEmpresa
                             ' value is clamped. For example, 250000 becomes 100000.
                             nudLimite.Value = Math.Min(nudLimite.Maximum, Math.Max(nudLimite.Minimum, Convert.ToDecimal(reader("limite_empleados"))))
                             chkMovil.Checked = Convert.ToInt32(reader("permite_movil")) = 1
-                            ' Only the upper bound is applied here. The control's minimum is 0.
-                            nudDiasElegibilidad.Value = Math.Min(nudDiasElegibilidad.Maximum,
-                                                        CDec(modElegibilidadPrestamo.DiasConfigurados(conn)))
                             chkFiscal.Checked = Convert.ToInt32(reader("permite_fiscal")) = 1
                             chkRh.Checked = Convert.ToInt32(reader("permite_rh")) = 1
                             licenciaFormato = Convert.ToInt32(reader("licencia_formato"))
@@ -354,6 +351,10 @@ Partial Public Class configuracionEmpresa
                         End If
                     End Using
                 End Using
+                ' Read once the reader above is closed: the connection allows one open reader.
+                ' Only the upper bound is applied here. The control's minimum is 0.
+                nudDiasElegibilidad.Value = Math.Min(nudDiasElegibilidad.Maximum,
+                                            CDec(modElegibilidadPrestamo.DiasConfigurados(conn)))
                 ' Rows with a NULL activo count as active.
                 Using cmd As New MySqlCommand("SELECT COUNT(*) FROM empleadosreal WHERE IFNULL(activo,1)=1", conn)
                     lblEmpleados.Text = "Activos actuales: " & Convert.ToInt32(cmd.ExecuteScalar()).ToString()

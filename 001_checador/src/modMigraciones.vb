@@ -1162,8 +1162,10 @@ Module modMigraciones
             ' the password out of the process arguments. --force keeps dumping after an object
             ' fails, and --result-file has mysqldump write the file itself instead of going
             ' through a redirected stdout. Any double quotes in the database name are stripped so
-            ' they cannot close the quoted argument early.
-            psi.Arguments = $"--defaults-extra-file=""{rutaConfig}"" --routines --triggers --force --result-file=""{rutaRespaldo}"" ""{Convert.ToString(variables.bd).Replace("""", "")}"""
+            ' they cannot close the quoted argument early. --hex-blob writes binary columns (logo,
+            ' photos, documents) as hex, so the restore, which reads the dump as text, gets them
+            ' back byte for byte.
+            psi.Arguments = $"--defaults-extra-file=""{rutaConfig}"" --routines --triggers --hex-blob --force --result-file=""{rutaRespaldo}"" ""{Convert.ToString(variables.bd).Replace("""", "")}"""
             psi.UseShellExecute = False
             psi.CreateNoWindow = True
             psi.RedirectStandardError = True

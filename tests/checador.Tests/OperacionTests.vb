@@ -291,8 +291,14 @@ Public Class OperacionTests
         f.Show()
         Privado(Of TextBox)(f, "txtNombre").Text = "Abarrotes del Centro"
         Privado(Of TextBox)(f, "txtRfc").Text = "ACE010101AB1"
+        Privado(Of NumericUpDown)(f, "nudDiasElegibilidad").Value = 28
         Assert.Equal({"Configuracion guardada."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
-        Assert.Equal("Abarrotes del Centro|ACE010101AB1|EVALUACION", BaseDePrueba.Ejecutar("SELECT CONCAT(nombre,'|',rfc,'|',estado_licencia) FROM empresa_configuracion WHERE id=1"))
+        Assert.Equal("Abarrotes del Centro|ACE010101AB1|EVALUACION|28", BaseDePrueba.Ejecutar("SELECT CONCAT(nombre,'|',rfc,'|',estado_licencia,'|',dias_elegibilidad_prestamo) FROM empresa_configuracion WHERE id=1"))
+        ' Guardar otra vez desde la pantalla reabierta conserva los dias.
+        Dim otra As New configuracionEmpresa()
+        otra.Show()
+        Assert.Equal(28D, Privado(Of NumericUpDown)(otra, "nudDiasElegibilidad").Value)
+        otra.Close()
         ' Solicitud de licencia: se guarda donde el usuario escoge en el dialogo.
         Dim carpeta = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "checador_licencia")).FullName
         Dim solicitud = IO.Path.Combine(carpeta, "solicitud.req")
@@ -312,14 +318,20 @@ Public Class OperacionTests
             Assert.StartsWith("Licencia revocada. El sistema se cerrara ahora." & Environment.NewLine, msgs.Last())
             Assert.Equal("REVOCADA", BaseDePrueba.Ejecutar("SELECT estado_licencia FROM empresa_configuracion WHERE id=1"))
             Assert.True(f.IsDisposed)
-        Finally
-            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET estado_licencia='EVALUACION', fecha_inicio_licencia=@p0 WHERE id=1", inicio)
             ' La salida pedida deja un aviso de cierre pendiente; una ventana modal vacia lo recibe.
             Using vacia As New Form(), t As New Timer() With {.Interval = 2000}
                 AddHandler t.Tick, Sub() vacia.Close()
                 t.Start()
                 vacia.ShowDialog()
             End Using
+            ' Guardar la pantalla de la empresa no la vuelve evaluacion: el siguiente acceso sigue negado.
+            f = New configuracionEmpresa()
+            f.Show()
+            Assert.Equal({"Configuracion guardada."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+            f.Close()
+            Assert.True(Not EmpresaConfiguracion.LicenciaVigente() AndAlso EmpresaConfiguracion.LicenciaRevocada())
+        Finally
+            BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET estado_licencia='EVALUACION', fecha_inicio_licencia=@p0 WHERE id=1", inicio)
         End Try
     End Sub
 

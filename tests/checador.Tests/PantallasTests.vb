@@ -36,6 +36,28 @@ Public Class PantallasTests
     End Sub
 
     <Fact>
+    Public Sub SucursalEditadaSinYConPeriodoDePago()
+        Dim f As New crudSucursales()
+        f.Show()
+        f.Poner(C(f, "nombre"), "Sucursal Sur")
+        Dim id = f.Guardar()
+        ' Sin periodo elegido, el cambio deja el de omision de la columna.
+        f.Poner(C(f, "domicilio"), "Av. Sur 1") : f.Poner(C(f, "id_periodo_default"), Nothing)
+        Assert.Equal(id, f.Guardar())
+        Assert.Equal("Av. Sur 1|2", BaseDePrueba.Ejecutar("SELECT CONCAT(domicilio,'|',id_periodo_default) FROM sucursales WHERE id=@p0", id))
+        f.Close()
+        BaseDePrueba.Ejecutar("INSERT INTO periodos (descripcion) VALUES ('CATORCENAL SUR')")
+        Dim periodo = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM periodos"))
+        f = New crudSucursales()
+        f.Show()
+        f.Mostrar(id)
+        f.Poner(C(f, "id_periodo_default"), periodo)
+        f.Guardar()
+        Assert.Equal(periodo, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id_periodo_default FROM sucursales WHERE id=@p0", id)))
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub EmpleadoCreadoEditadoYListado()
         BaseDePrueba.Ejecutar("INSERT INTO empleadosch (numero_checada, nombre) VALUES (8801, 'JULIA RELOJ')")
         Dim alta As New catEmpleadosReal(Nothing)

@@ -54,12 +54,23 @@ Public Class SistemaTests
     <Fact>
     Public Sub RespaldoYRestauracion()
         BaseDePrueba.Ejecutar("INSERT INTO puestos_empleado (descripcion) VALUES ('Respaldo original')")
+        ' Columnas binarias: logo, foto de un empleado y un documento del expediente.
+        Dim binario = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
+        Dim logoAntes = BaseDePrueba.Ejecutar("SELECT logo FROM empresa_configuracion WHERE id=1")
+        BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET logo=@p0 WHERE id=1", binario)
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, foto, activo) VALUES ('Con foto', @p0, 1)", binario)
+        Dim emp = BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal")
+        BaseDePrueba.Ejecutar("INSERT INTO rh_empleado_documentos (id_empleado_real, id_documento_tipo, archivo_blob) VALUES (@p0, 1, @p1)", emp, binario)
         Dim msg As String = ""
         Dim ruta = modMigraciones.IntentarRespaldoAutomatico(msg)
         Assert.True(ruta <> "", msg)
         BaseDePrueba.Ejecutar("UPDATE puestos_empleado SET descripcion='Cambiado' WHERE descripcion='Respaldo original'")
         modAdminSistema.EjecutarRestaurarDesdeArchivo(ruta, False)
         Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM puestos_empleado WHERE descripcion='Respaldo original'")))
+        Assert.Equal(binario, BaseDePrueba.Ejecutar("SELECT logo FROM empresa_configuracion WHERE id=1"))
+        Assert.Equal(binario, BaseDePrueba.Ejecutar("SELECT foto FROM empleadosreal WHERE id=@p0", emp))
+        Assert.Equal(binario, BaseDePrueba.Ejecutar("SELECT archivo_blob FROM rh_empleado_documentos WHERE id_empleado_real=@p0", emp))
+        BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET logo=@p0 WHERE id=1", logoAntes)
     End Sub
 
     <Fact>
