@@ -72,7 +72,9 @@ Public Partial Class buscarChecadoresRed
         grid.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ip", .HeaderText = "IP", .FillWeight = 22})
         grid.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "serial", .HeaderText = "Serial", .FillWeight = 26})
         grid.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "estado", .HeaderText = "Que es", .FillWeight = 62})
-        grid.Columns.Add(New DataGridViewLinkColumn() With {.Name = "accion", .HeaderText = "", .FillWeight = 26, .TrackVisitedState = False})
+        grid.Columns.Add(New DataGridViewLinkColumn() With {.Name = "accion", .HeaderText = "", .FillWeight = 26})
+        ' Set once the column is in the grid: Mono's setter walks the grid's rows.
+        DirectCast(grid.Columns("accion"), DataGridViewLinkColumn).TrackVisitedState = False
 
         Me.Controls.AddRange(New Control() {lblRed, txtRedes, btnBuscar, barra, lblEstado, grid})
 

@@ -444,8 +444,9 @@ Public Class sincronizarRelojes
                     End Select
                 Next
 
-                ' This overwrites estado, leidos and nuevos on every row, including the ADMS,
-                ' cellular and unreachable rows set above. Rows with no punches in lista get 0.
+                ' This overwrites estado, leidos and nuevos on every row, including the ADMS and
+                ' cellular rows set above; an unreachable clock keeps SIN CONEXION. Rows with no
+                ' punches in lista get 0.
                 ActualizarResumenGrid1(lista)
 
                 For Each f As DataGridViewRow In DataGridView1.Rows
@@ -1255,6 +1256,8 @@ Public Class sincronizarRelojes
         Next
 
         For Each fila As DataGridViewRow In DataGridView1.Rows
+            ' A clock that did not answer has nothing processed: it keeps SIN CONEXION.
+            If Convert.ToString(fila.Cells("estado").Value) = "SIN CONEXION" Then Continue For
             Dim nombre As String = fila.Cells("nombre").Value.ToString()
             If leidosPorReloj.ContainsKey(nombre) Then
                 fila.Cells("leidos").Value = leidosPorReloj(nombre)
