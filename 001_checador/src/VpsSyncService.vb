@@ -654,7 +654,8 @@ Public Module VpsSyncService
             End Using
             If idLocal > 0 Then
                 ' Local data wins on update: each field is filled only when empty (sueldo 0 counts
-                ' as empty). checa_movil is the exception and always takes the cloud value.
+                ' as empty; a TIME column is empty only when NULL: comparing it with '' is refused in
+                ' strict mode). checa_movil is the exception and always takes the cloud value.
                 ' activo, checa and dia_descanso are never changed by this update.
                 sql = "UPDATE empleadosreal SET " &
                       "  nombre      = IF(TRIM(IFNULL(nombre,''))='', @nom, nombre), " &
@@ -662,8 +663,8 @@ Public Module VpsSyncService
                       "  id_sucursal = IFNULL(id_sucursal, @suc), " &
                       "  checa_movil = @movil, " &
                       "  genero      = IFNULL(genero, @genero), " &
-                      "  hora_entrada= IF(hora_entrada IS NULL OR hora_entrada='', @he, hora_entrada), " &
-                      "  hora_salida = IF(hora_salida  IS NULL OR hora_salida ='', @hs, hora_salida), " &
+                      "  hora_entrada= IFNULL(hora_entrada, @he), " &
+                      "  hora_salida = IFNULL(hora_salida, @hs), " &
                       "  sueldo      = IF(IFNULL(sueldo,0)=0, @sueldo, sueldo) " &
                       " WHERE id=@idLocal"
             Else
@@ -858,6 +859,15 @@ Public Module VpsSyncService
                         cmd.Parameters.AddWithValue("@suc", NullOr(reg.idSucursalReloj))
                         cmd.Parameters.AddWithValue("@idCliente", reg.idClienteMovil)
                         nuevas += cmd.ExecuteNonQuery()
+                    End Using
+                    ' The mobile punch (checadas_moviles, pulled earlier in the run) is linked to its
+                    ' attendance row and lends it its selfie; the mobile audit reads both.
+                    Using cmd As New MySql.Data.MySqlClient.MySqlCommand(
+                        "UPDATE checadas c JOIN checadas_moviles cm ON cm.id_cliente = c.id_cliente_movil " &
+                        " SET cm.id_checada = c.id, c.foto_evidencia_movil = IFNULL(c.foto_evidencia_movil, cm.foto_evidencia) " &
+                        " WHERE c.id_cliente_movil = @idCliente", cn)
+                        cmd.Parameters.AddWithValue("@idCliente", reg.idClienteMovil)
+                        cmd.ExecuteNonQuery()
                     End Using
                 End If
             Next

@@ -34,4 +34,49 @@ Public Class VpsTests
             EmpresaConfiguracion.GuardarConfigVps("", "")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SincronizacionCompletaActualizaEmpleadoYEnlazaLaAuditoria()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc VPS')")
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, apellido, numero_empleado, sueldo, id_sucursal, activo) VALUES ('Ana', '', 'VPS-1', 0, (SELECT MAX(id) FROM sucursales), 1)")
+        Dim foto As Byte()
+        Using bmp As New Bitmap(8, 8), ms As New MemoryStream()
+            bmp.Save(ms, Imaging.ImageFormat.Png)
+            foto = ms.ToArray()
+        End Using
+        Dim recibido = Date.Now.AddMinutes(-30).ToString("yyyy-MM-ddTHH:mm:ss")
+        Dim moviles As New List(Of Object), integradas As New List(Of Object)
+        For i = 1 To 3
+            moviles.Add(New Dictionary(Of String, Object) From {{"idCliente", "vps-m" & i}, {"usuarioSupervisorId", 1}, {"fechaHoraUtc", "2026-08-10T1" & i & ":00:00"},
+                {"latitud", 19.4}, {"longitud", -99.1}, {"precisionMetros", 5}, {"zonaHoraria", "America/Mexico_City"}, {"fotoBase64", Convert.ToBase64String(foto)},
+                {"estadoValidacion", "COINCIDENCIA_ALTA"}, {"puntajeBiometrico", 0.95}, {"fechaRecepcion", recibido}, {"numeroEmpleado", "VPS-1"}})
+            integradas.Add(New Dictionary(Of String, Object) From {{"idClienteMovil", "vps-m" & i}, {"numeroEmpleado", "VPS-1"}, {"numeroChecada", 0},
+                {"fechaHora", "2026-08-10T1" & i & ":00:00"}, {"tipoMarca", 0}, {"fechaDescarga", recibido}})
+        Next
+        Dim empleado As New Dictionary(Of String, Object) From {{"id", 1}, {"nombre", "Otra"}, {"apellido", "Lopez"}, {"numeroEmpleado", "VPS-1"}, {"activo", True},
+            {"checa", True}, {"checaMovil", True}, {"horaEntrada", "08:00:00"}, {"horaSalida", "17:00:00"}, {"sueldo", 350.5}}
+        Dim datos = Path.GetTempFileName()
+        File.WriteAllText(datos, New JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"empleados", {empleado}}, {"checadas", moviles}, {"integradas", integradas}}))
+        Dim vps As New Servicios.Vps(18554, "clave-sync", datos)
+        vps.Iniciar()
+        Try
+            EmpresaConfiguracion.GuardarConfigVps(vps.Base & "/", "clave-sync")
+            Dim r = VpsSyncService.PullCompleto()
+            Assert.Equal(3, r.ChecadasIntegradas)
+        Finally
+            vps.Detener()
+            EmpresaConfiguracion.GuardarConfigVps("", "")
+        End Try
+        ' Lo vacio toma lo del VPS; lo ya capturado se queda.
+        Assert.Equal("Ana|Lopez|350.50|07:30:00", BaseDePrueba.Ejecutar("SELECT CONCAT(nombre,'|',apellido,'|',sueldo,'|',hora_entrada) FROM empleadosreal WHERE numero_empleado='VPS-1'"))
+        Dim a As New auditoriaChecadasMoviles()
+        a.Show()
+        Privado(Of DateTimePicker)(a, "dtpDesde").Value = New Date(2026, 8, 10) : Privado(Of DateTimePicker)(a, "dtpHasta").Value = New Date(2026, 8, 10)
+        Pulsar(a, "btnBuscar")
+        Dim auditoria = Privado(Of DataGridView)(a, "grid")
+        Assert.Equal({"● Biométrico automático|95.0%", "● Biométrico automático|95.0%", "● Biométrico automático|95.0%"}, Filas(auditoria, "metodo", "puntaje_fmt"))
+        auditoria.CurrentCell = auditoria.Rows(0).Cells("metodo")
+        Assert.NotNull(Privado(Of PictureBox)(a, "fotoPanel").Image)
+        a.Close()
+    End Sub
 End Class
