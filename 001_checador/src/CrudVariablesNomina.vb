@@ -247,7 +247,7 @@ Public Class crudVariablesNomina
         txtDescripcion.Text = fila.Cells("descripcion").Value.ToString()
         cboTipoDato.Text = fila.Cells("tipo_dato").Value.ToString()
         cboOrigen.Text = fila.Cells("origen").Value.ToString()
-        chkActivo.Checked = (CInt(fila.Cells("activo").Value) = 1)
+        chkActivo.Checked = Convert.ToBoolean(fila.Cells("activo").Value)
         btnGuardar.Enabled = False
         btnActualizar.Enabled = True
         ' Only the opposite of the stored status is offered, so an active row can be deactivated

@@ -230,9 +230,9 @@ Public Class crudPuestosEmpleado
     Private Sub CargarDetalle(fila As DataGridViewRow)
         idSeleccionado = CInt(fila.Cells("id").Value)
         txtDescripcion.Text = fila.Cells("descripcion").Value.ToString()
-        ' The hidden column holds the stored 0/1 value. The buttons below follow the stored state,
-        ' not later ticks of the checkbox.
-        chkActivo.Checked = (CInt(fila.Cells("activo").Value) = 1)
+        ' The hidden column holds the stored flag (TINYINT(1), read as Boolean). The buttons
+        ' below follow the stored state, not later ticks of the checkbox.
+        chkActivo.Checked = Convert.ToBoolean(fila.Cells("activo").Value)
 
         btnGuardar.Enabled = False
         btnActualizar.Enabled = True

@@ -403,7 +403,7 @@ Partial Public Class crudReglasNomina
         txtValorAccion.Text = fila.Cells("valor_accion").Value.ToString()
         ' The state comes from the stored row, not from the check box. Changing chkActivo by hand
         ' only takes effect through Actualizar, while Desactivar and Activar act on what is saved.
-        chkActivo.Checked = CInt(fila.Cells("activo").Value) = 1
+        chkActivo.Checked = Convert.ToBoolean(fila.Cells("activo").Value)
         btnGuardar.Enabled = False
         btnActualizar.Enabled = True
         btnDesactivar.Enabled = chkActivo.Checked

@@ -140,6 +140,12 @@ End Class
 Public Class CatalogosNominaTests
     <Fact>
     Public Sub PuestoJefeVariableReglaConceptoYPeriodo()
+        ' Editar un registro activo lo deja activo; uno inactivo, inactivo.
+        Dim editar = Sub(f As Form, grid As String, id As Integer)
+                         Dim g = Privado(Of DataGridView)(f, grid)
+                         Llamar(f, grid & "_CellClick", Nothing, New DataGridViewCellEventArgs(0, g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id").Value) = id).Index))
+                         Dialogos.Capturar(Sub() Llamar(f, "Actualizar"))
+                     End Sub
         Dim puestos As New crudPuestosEmpleado()
         puestos.Show()
         Privado(Of TextBox)(puestos, "txtDescripcion").Text = "Cajero"
@@ -153,6 +159,14 @@ Public Class CatalogosNominaTests
         Llamar(puestos, "Actualizar")
         Assert.Equal("Cajero A", BaseDePrueba.Ejecutar("SELECT puesto FROM empleadosreal WHERE nombre='Con puesto'"))
         puestos.Close()
+        Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT activo FROM puestos_empleado WHERE id=@p0", idPuesto)))
+        BaseDePrueba.Ejecutar("INSERT INTO puestos_empleado (descripcion, activo) VALUES ('Puesto retirado', 0)")
+        Dim idRetirado = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM puestos_empleado"))
+        puestos = New crudPuestosEmpleado()
+        puestos.Show()
+        editar(puestos, "dgvPuestos", idRetirado)
+        puestos.Close()
+        Assert.Equal(0, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT activo FROM puestos_empleado WHERE id=@p0", idRetirado)))
 
         BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc jefes')")
         Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
@@ -177,7 +191,9 @@ Public Class CatalogosNominaTests
         Privado(Of ComboBox)(variablesF, "cboTipoDato").SelectedItem = "NUMERO"
         Privado(Of ComboBox)(variablesF, "cboOrigen").SelectedItem = "CAPTURA_NOMINA"
         Llamar(variablesF, "Guardar")
+        editar(variablesF, "dgvVariables", Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM variables_nomina WHERE nombre='horas_extra'")))
         variablesF.Close()
+        Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT activo FROM variables_nomina WHERE nombre='horas_extra'")))
 
         Dim reglas As New crudReglasNomina()
         reglas.Show()
@@ -187,8 +203,10 @@ Public Class CatalogosNominaTests
         Privado(Of TextBox)(reglas, "txtValorCondicion").Text = "5"
         Privado(Of ComboBox)(reglas, "cboAccion").SelectedItem = "PAGAR_CONCEPTO"
         Llamar(reglas, "Guardar")
-        reglas.Close()
         Dim idRegla = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM reglas_nomina WHERE nombre='Paga extra desde 5 horas'"))
+        editar(reglas, "dgvReglas", idRegla)
+        reglas.Close()
+        Assert.Equal(1, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT activo FROM reglas_nomina WHERE id=@p0", idRegla)))
         Assert.Equal("horas_extra >= 5 PAGAR_CONCEPTO", BaseDePrueba.Ejecutar("SELECT CONCAT(c.campo,' ',c.operador,' ',c.valor,' ',a.accion) FROM reglas_nomina_condiciones c JOIN reglas_nomina_acciones a ON a.id_regla=c.id_regla WHERE c.id_regla=@p0", idRegla))
 
         Dim conceptos As New crudConceptosNomina()
