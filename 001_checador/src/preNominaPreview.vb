@@ -286,9 +286,12 @@ Partial Public Class preNominaPreview
                 Dim concepto As String = row("concepto").ToString()
                 Dim importe As Decimal = ValorDecimal(row("importe"))
                 Dim observacion As String = row("observacion").ToString()
-                ' Concepts with origin ASISTENCIA are left out of these grids. The attendance grid
-                ' and the absence deduction are built from the summary columns instead.
-                If origen.Equals("ASISTENCIA", StringComparison.OrdinalIgnoreCase) Then
+                ' Concepts with origin ASISTENCIA, PRESTAMO or ADELANTO are left out of these grids.
+                ' The attendance grid and the absence, loan and advance deductions are built from
+                ' the summary columns instead.
+                If origen.Equals("ASISTENCIA", StringComparison.OrdinalIgnoreCase) OrElse
+                   origen.Equals("PRESTAMO", StringComparison.OrdinalIgnoreCase) OrElse
+                   origen.Equals("ADELANTO", StringComparison.OrdinalIgnoreCase) Then
                     Continue For
                 End If
                 ' A tipo that is neither a perception nor a deduction is dropped from both grids.

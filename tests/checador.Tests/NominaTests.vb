@@ -39,6 +39,15 @@ Public Class NominaTests
                                                     {"bonos", "descuento_faltas", "neto"}.Select(Function(k) CDec(r(k)).ToString("0.00"))))
         Assert.Equal("6|0|0|200.00|0.00|1350.00", cifras(fila(a)))
         Assert.Equal(250D, CDec(fila(a)("prestamos")))
+        ' En la vista previa el prestamo de A sale una sola vez entre sus deducciones.
+        Dim deducciones As String() = Nothing
+        Dialogos.Capturar(Sub() Llamar(f, "MostrarVistaPrevia", False), dialogo:=Sub(d)
+                                                                               Dim emps = Privado(Of DataGridView)(d, "dgvEmpleados")
+                                                                               emps.CurrentCell = emps.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_empleado").Value) = a).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+                                                                               deducciones = Filas(Privado(Of DataGridView)(d, "dgvDeducciones"), "concepto", "importe")
+                                                                               d.Close()
+                                                                           End Sub)
+        Assert.Equal({"Prestamos|250"}, deducciones)
         Assert.Equal("5|1|1|0.00|233.33|1166.67", cifras(fila(b)))      ' 1400 / 6 dias por la falta
 
 
