@@ -62,9 +62,10 @@ Module modCatalogosNominaFiscal
     ''' </summary>
     Public Sub InsertarMapeoConceptosFiscalesBase(cn As MySql.Data.MySqlClient.MySqlConnection)
         Dim existe As Boolean
-        Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT COUNT(*) FROM nomina_fiscal_conceptos_mapeo", cn)
-            ' existe is True when the mapping table is empty. The five seed rows go in only then,
-            ' so a table holding any row, even an unrelated one, gets none of them.
+        Using cmd As New MySql.Data.MySqlClient.MySqlCommand("SELECT COUNT(*) FROM nomina_fiscal_conceptos_mapeo WHERE NOT (origen_especial <=> 'ASISTENCIA' AND concepto_especial <=> 'Festivo trabajado')", cn)
+            ' existe is True when the mapping table holds no row but the Festivo trabajado one,
+            ' which the table set-up adds first on a new install. The five seed rows go in only
+            ' then, so a table holding any other row gets none of them.
             existe = Convert.ToInt32(cmd.ExecuteScalar()) = 0
         End Using
         If existe Then

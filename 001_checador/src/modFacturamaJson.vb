@@ -131,9 +131,10 @@ Module modFacturamaJson
                 {"Code", o.Codigo},
                 {"Description", o.Descripcion},
                 {"Amount", o.Importe}}
-            ' For subsidy lines, the subnode repeats the line's own Importe as its Amount.
+            ' For subsidy lines, the subnode carries the subsidy caused: the informative amount of
+            ' the minimum-wage case (whose line Importe is 0), otherwise the line's own Importe.
             If o.Codigo = "002" Then
-                linea.Add("EmploymentSubsidy", New Dictionary(Of String, Object) From {{"Amount", o.Importe}})
+                linea.Add("EmploymentSubsidy", New Dictionary(Of String, Object) From {{"Amount", o.SubsidioCausadoInformativo.GetValueOrDefault(o.Importe)}})
             End If
             otrosPagos.Add(linea)
         Next

@@ -79,20 +79,43 @@ Public Class FiscalTests
             BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET es_default=0")
             BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_config (es_default, rfc_emisor, nombre_emisor, regimen_fiscal_emisor, codigo_postal_expedicion, serie, facturama_usuario, facturama_password, activo) " &
                                   "VALUES (1, 'EKU9003173C9', 'EMPRESA PRUEBA', '601', '37000', 'N', 'usuario-pac', 'secreto', 1)")
-            BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, apellido, numero_empleado, RFC, CURP, fecha_ingreso, activo) VALUES ('Rosa', 'Timbre', '77', 'XAXX010101000', 'XEXX010101MNEXXXA8', '2024-01-01', 1)")
-            Dim emp = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal"))
-            BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_empleados (id_empleado_real, codigo_postal, entidad_federativa) VALUES (@p0, '37000', 'GUA')", emp)
-            BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_sbc_historico (id_empleado_real, sbc, vigente_desde) VALUES (@p0, 550, '2024-01-01')", emp)
+            ' Empleados dados de alta en su pantalla, con fecha de ingreso, RFC, CURP y NSS.
+            Dim alta = Function(nombre As String, numero As String)
+                           Dim f As New catEmpleadosReal(Nothing)
+                           f.Show()
+                           For Each v In {("nombre", CObj(nombre)), ("apellido", "Timbre"), ("numero_empleado", numero), ("fecha_ingreso", New Date(2024, 1, 1)),
+                                          ("RFC", "XAXX010101000"), ("CURP", "XEXX010101MNEXXXA8"), ("NSS", "12345678901")}
+                               f.Poner(f.Campos.First(Function(c) c.Columna = v.Item1), v.Item2)
+                           Next
+                           Dim id = f.Guardar()
+                           f.Close()
+                           BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_empleados (id_empleado_real, codigo_postal, entidad_federativa) VALUES (@p0, '37000', 'GUA')", id)
+                           BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_sbc_historico (id_empleado_real, sbc, vigente_desde) VALUES (@p0, 550, '2024-01-01')", id)
+                           Return id
+                       End Function
+            Dim emp = alta("Rosa", "77"), conFalta = alta("Beto", "78")
             BaseDePrueba.Ejecutar("INSERT INTO prenominas (id_periodo, id_sucursal, fecha_inicio, fecha_fin, estado) VALUES (1, 0, '2026-03-07', '2026-03-13', 'CERRADA')")
             Dim pre = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM prenominas"))
-            BaseDePrueba.Ejecutar("INSERT INTO prenomina_detalle (id_prenomina, id_empleado_real, empleado, tipo_pago, sueldo_base, dias_trabajados, neto) VALUES (@p0, @p1, 'Rosa Timbre', 'SEMANAL', 3500, 7, 3500)", pre, emp)
+            ' Rosa gana 300 diarios los 7 dias; Beto falto un dia.
+            BaseDePrueba.Ejecutar("INSERT INTO prenomina_detalle (id_prenomina, id_empleado_real, empleado, tipo_pago, sueldo_base, dias_trabajados, neto) VALUES (@p0, @p1, 'Rosa Timbre', 'SEMANAL', 2100, 7, 2100), (@p0, @p2, 'Beto Timbre', 'SEMANAL', 3500, 6, 3000)", pre, emp, conFalta)
+            BaseDePrueba.Ejecutar("INSERT INTO prenomina_detalle_conceptos (id_prenomina, id_empleado_real, id_concepto_nomina, concepto, tipo, origen, importe) VALUES (@p0, @p1, 0, 'Descuento por faltas', 'DEDUCCION', 'ASISTENCIA', 500)", pre, conFalta)
             Using cn = BaseDePrueba.Abrir()
+                ' Con su fecha de ingreso, Rosa tiene periodos de vacaciones de ley.
+                modRhVacacionesLey.SembrarEsquemaLey(cn)
+                modRhVacacionesLey.GenerarPeriodos(cn, 0, New Date(2026, 3, 13))
+                Assert.True(Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM rh_vacacion_periodos WHERE id_empleado_real=@p0", emp)) > 0)
+                Dim faltas = modFacturamaTimbres.TimbrarYGuardar(cn, pre, conFalta, "prueba")
+                Assert.True(faltas.Exitoso, faltas.MensajeError)
                 Dim r = modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba")
                 Assert.True(r.Exitoso, r.MensajeError)
-                Dim uuid = BaseDePrueba.Ejecutar("SELECT uuid FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND estado='TIMBRADO'", pre).ToString()
+                Dim uuid = BaseDePrueba.Ejecutar("SELECT uuid FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND id_empleado_real=@p1 AND estado='TIMBRADO'", pre, emp).ToString()
                 Dim pdf = DirectCast(BaseDePrueba.Ejecutar("SELECT pdf FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid), Byte())
+                Dim xml = BaseDePrueba.Ejecutar("SELECT xml FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid).ToString()
                 Assert.Contains(uuid, TextoDelPdf(pdf))
-                Assert.Contains(uuid, BaseDePrueba.Ejecutar("SELECT xml FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid).ToString())
+                Assert.Contains(uuid, xml)
+                ' Salario minimo: el subsidio causado va en el XML y en el PDF.
+                Assert.Contains("SubsidioCausado=""123.34""", xml)
+                Assert.Contains("123.34", TextoDelPdf(pdf))
 
                 BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET facturama_password='otra' WHERE rfc_emisor='EKU9003173C9'")
                 Assert.False(modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba").Exitoso)
