@@ -95,7 +95,7 @@ Public Class estadoTimbresFiscal
             ' the previous temp file.
             Dim ruta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cfdi_" & CStr(id.Value) & ".xml")
             System.IO.File.WriteAllText(ruta, xml)
-            Process.Start(ruta)  ' el visor XML predeterminado del sistema lo abre
+            AbrirArchivo(ruta)  ' el visor XML predeterminado del sistema lo abre
         End Using
     End Sub
 
@@ -108,8 +108,18 @@ Public Class estadoTimbresFiscal
             If bytesPdf Is Nothing Then Return
             Dim ruta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cfdi_" & CStr(id.Value) & ".pdf")
             System.IO.File.WriteAllBytes(ruta, bytesPdf)
-            Process.Start(ruta)  ' abre el PDF con el visor predeterminado
+            AbrirArchivo(ruta)  ' abre el PDF con el visor predeterminado
         End Using
+    End Sub
+
+    ' The file stays in the temp folder when no program can open it.
+    Private Sub AbrirArchivo(ruta As String)
+        Try
+            Process.Start(ruta)
+        Catch ex As Exception
+            MessageBox.Show("No fue posible abrir el archivo: " & ex.Message & Environment.NewLine & ruta, Me.Text,
+                MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
     End Sub
 
     ' Regresa el texto del archivo (o Nothing); si aun no estaba en BD se obtiene

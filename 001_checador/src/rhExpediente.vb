@@ -112,7 +112,11 @@ Public Class rhExpediente
             MessageBox.Show("El documento no tiene archivo.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        Process.Start(New ProcessStartInfo(ruta) With {.UseShellExecute = True})
+        Try
+            Process.Start(New ProcessStartInfo(ruta) With {.UseShellExecute = True})
+        Catch ex As Exception
+            MessageBox.Show("No fue posible abrir el archivo: " & ex.Message & Environment.NewLine & ruta, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
     End Sub
 
     Protected Overrides Sub Desactivar()

@@ -115,6 +115,12 @@ Public Class rhJornadas
                 While rd.Read() : marcas.Add(rd.GetDateTime(0).TimeOfDay) : End While
             End Using
         End Using
+        ' Un permiso activo del empleado que cubre el dia: la jornada queda ligada a el.
+        Dim idPermiso As Object
+        Using cmd As New MySqlCommand("SELECT id FROM permisos_empleados WHERE id_empleado_real=@e AND estado='ACTIVO' AND @f BETWEEN fecha_inicio AND fecha_fin ORDER BY id DESC LIMIT 1", cn)
+            cmd.Parameters.AddWithValue("@e", idEmpleado) : cmd.Parameters.AddWithValue("@f", fecha.Date)
+            idPermiso = If(cmd.ExecuteScalar(), DBNull.Value)
+        End Using
         Dim dia = modMarcasDelDia.ClasificarDia(marcas, New modMarcasDelDia.ConfigJornada With {
             .LimiteLlegada = entrada.Add(TimeSpan.FromMinutes(tolerancia)), .EntradaValidaMin = entradaValida,
             .HoraSalida = salida, .ValidaComida = True})
@@ -126,22 +132,22 @@ Public Class rhJornadas
             extra = Math.Max(0, CInt(Math.Floor((m.Salida - salida).TotalMinutes)))
         End If
         If marcas.Count = 0 Then
-            estado = If(descanso, "DESCANSO", "FALTA")
+            estado = If(descanso, "DESCANSO", If(IsDBNull(idPermiso), "FALTA", "PERMISO"))
         ElseIf Not m.JornadaMedible Then
             estado = "INCOMPLETA"
         Else
             estado = If(retardo > 0, "RETARDO", "COMPLETA")
         End If
-        Using cmd As New MySqlCommand("INSERT INTO rh_jornadas (id_empleado_real, fecha, id_turno, entrada_real, salida_real, minutos_trabajados, minutos_retardo, minutos_extra, estado, recalculada_at) " &
-                                      "VALUES (@e,@f,@t,@en,@sa,@tr,@re,@ex,@es,NOW()) ON DUPLICATE KEY UPDATE id_turno=IF(cerrada=1,id_turno,@t), entrada_real=IF(cerrada=1,entrada_real,@en), " &
+        Using cmd As New MySqlCommand("INSERT INTO rh_jornadas (id_empleado_real, fecha, id_turno, entrada_real, salida_real, minutos_trabajados, minutos_retardo, minutos_extra, estado, id_permiso_empleado, recalculada_at) " &
+                                      "VALUES (@e,@f,@t,@en,@sa,@tr,@re,@ex,@es,@p,NOW()) ON DUPLICATE KEY UPDATE id_turno=IF(cerrada=1,id_turno,@t), entrada_real=IF(cerrada=1,entrada_real,@en), " &
                                       "salida_real=IF(cerrada=1,salida_real,@sa), minutos_trabajados=IF(cerrada=1,minutos_trabajados,@tr), minutos_retardo=IF(cerrada=1,minutos_retardo,@re), " &
-                                      "minutos_extra=IF(cerrada=1,minutos_extra,@ex), estado=IF(cerrada=1,estado,@es), recalculada_at=IF(cerrada=1,recalculada_at,NOW())", cn)
+                                      "minutos_extra=IF(cerrada=1,minutos_extra,@ex), estado=IF(cerrada=1,estado,@es), id_permiso_empleado=IF(cerrada=1,id_permiso_empleado,@p), recalculada_at=IF(cerrada=1,recalculada_at,NOW())", cn)
             cmd.Parameters.AddWithValue("@e", idEmpleado) : cmd.Parameters.AddWithValue("@f", fecha.Date)
             cmd.Parameters.AddWithValue("@t", If(idTurno > 0, CObj(idTurno), DBNull.Value))
             cmd.Parameters.AddWithValue("@en", If(m.TieneEntrada, CObj(fecha.Date.Add(m.Entrada)), DBNull.Value))
             cmd.Parameters.AddWithValue("@sa", If(m.TieneSalida, CObj(fecha.Date.Add(m.Salida)), DBNull.Value))
             cmd.Parameters.AddWithValue("@tr", Math.Max(0, trabajados)) : cmd.Parameters.AddWithValue("@re", retardo)
-            cmd.Parameters.AddWithValue("@ex", extra) : cmd.Parameters.AddWithValue("@es", estado)
+            cmd.Parameters.AddWithValue("@ex", extra) : cmd.Parameters.AddWithValue("@es", estado) : cmd.Parameters.AddWithValue("@p", idPermiso)
             cmd.ExecuteNonQuery()
         End Using
     End Sub

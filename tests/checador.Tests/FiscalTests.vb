@@ -116,6 +116,18 @@ Public Class FiscalTests
                 ' Salario minimo: el subsidio causado va en el XML y en el PDF.
                 Assert.Contains("SubsidioCausado=""123.34""", xml)
                 Assert.Contains("123.34", TextoDelPdf(pdf))
+                ' Ver XML / Ver PDF: el archivo queda en la carpeta temporal y, si no hay con que abrirlo, se avisa.
+                Dim estado As New estadoTimbresFiscal()
+                estado.Show()
+                Dim timbres = Privado(Of DataGridView)(estado, "dgvTimbres")
+                Dim idTimbre = BaseDePrueba.Ejecutar("SELECT id FROM nomina_fiscal_timbres WHERE uuid=@p0", uuid)
+                timbres.CurrentCell = timbres.Rows.Cast(Of DataGridViewRow)().First(Function(f) Convert.ToInt64(f.Cells("id").Value) = Convert.ToInt64(idTimbre)).Cells("id")
+                For Each ver In {"btnVerXml", "btnVerPdf"}
+                    Dim avisos = Dialogos.Capturar(Sub() Pulsar(estado, ver))
+                    Assert.True(avisos.All(Function(m) m.StartsWith("No fue posible abrir el archivo: ")), String.Join("|", avisos))
+                Next
+                estado.Close()
+                Assert.True(File.Exists(Path.Combine(Path.GetTempPath(), "cfdi_" & idTimbre.ToString() & ".pdf")))
 
                 BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET facturama_password='otra' WHERE rfc_emisor='EKU9003173C9'")
                 Assert.False(modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba").Exitoso)

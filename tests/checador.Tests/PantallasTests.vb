@@ -162,6 +162,8 @@ Public Class PantallasTests
         ex.Poner(C(ex, "id_documento_tipo"), BaseDePrueba.Ejecutar("SELECT id FROM rh_documento_tipos WHERE clave='INE'"))
         ex.PonerArchivo(archivo)
         Dim idDoc = ex.Guardar()
+        ' Ver: sin programa con que abrirlo, se avisa y la pantalla sigue.
+        Assert.All(Dialogos.Capturar(Sub() Llamar(ex, "Ver", idDoc)), Sub(m) Assert.StartsWith("No fue posible abrir el archivo: ", m))
         ex.Close()
         Assert.Equal(bytes, File.ReadAllBytes(rhExpediente.ArchivoATemporal(idDoc)))
 
@@ -183,6 +185,10 @@ Public Class PantallasTests
             Assert.Equal("550|20|30|RETARDO", BaseDePrueba.Ejecutar("SELECT CONCAT(minutos_trabajados,'|',minutos_retardo,'|',minutos_extra,'|',estado) FROM rh_jornadas WHERE id_empleado_real=@p0 AND fecha='2026-03-02'", emp))
             rhJornadas.Recalcular(cn, emp, New Date(2026, 3, 3))
             Assert.Equal("FALTA", BaseDePrueba.Ejecutar("SELECT estado FROM rh_jornadas WHERE id_empleado_real=@p0 AND fecha='2026-03-03'", emp))
+            ' Un dia cubierto por un permiso activo queda ligado a el y no es falta.
+            BaseDePrueba.Ejecutar("INSERT INTO permisos_empleados (id_empleado_real, id_sucursal, tipo, fecha_inicio, fecha_fin, dias, estado) VALUES (@p0, 0, 'PERMISO', '2026-03-04', '2026-03-04', 1, 'ACTIVO')", emp)
+            rhJornadas.Recalcular(cn, emp, New Date(2026, 3, 4))
+            Assert.Equal("PERMISO|1", BaseDePrueba.Ejecutar("SELECT CONCAT(j.estado,'|',j.id_permiso_empleado=p.id) FROM rh_jornadas j JOIN permisos_empleados p ON p.id_empleado_real=j.id_empleado_real WHERE j.id_empleado_real=@p0 AND j.fecha='2026-03-04'", emp))
         End Using
     End Sub
 End Class
