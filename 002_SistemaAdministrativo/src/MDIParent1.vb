@@ -15,6 +15,7 @@ Public Class MDIParent1
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         AsegurarTablas()
+        RepQuejasn.MdiParent = Me
         RepQuejasn.Show()
     End Sub
 

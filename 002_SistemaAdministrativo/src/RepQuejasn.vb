@@ -1,7 +1,8 @@
 Public Class RepQuejasn
 
     Private Sub ReporteQuejasn_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Me.MdiParent = MDIParent1
+        ' MdiParent is set by whoever shows the list, before Show: set here, Mono runs Load twice
+        ' and paints a disposed form.
         ' Setting the index raises SelectedIndexChanged, which already loads the "Activos" list
         ' before the query below runs.
         ComboBox1.SelectedIndex = 1
@@ -31,12 +32,13 @@ Public Class RepQuejasn
     Private Sub DataGridView1_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick
     End Sub
 
-    Private Sub DataGridView1_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentDoubleClick
+    Private Sub DataGridView1_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellDoubleClick
         cerrar = 0
         ' Column 7 is reportesn.idreporte from the SELECT column order, so reordering that SELECT
         ' changes which value is read here.
         idquejasn = DataGridView1.Item(7, DataGridView1.CurrentRow.Index).Value()
 
+        modReportesn.MdiParent = MDIParent1
         modReportesn.Show()
         Me.Close()
     End Sub

@@ -14,7 +14,6 @@ Public Class modReportesn
 
     Protected Overrides Sub OnLoad(e As EventArgs)
         Text = "Reporte " & idquejasn : ClientSize = New Size(680, 340)
-        MdiParent = MDIParent1
         cboStatus.Items.AddRange({"Activo", "En proceso", "Terminado"})
         Controls.AddRange({lblCliente, New Label() With {.Text = "Estado", .Location = New Point(16, 63), .AutoSize = True}, cboStatus,
                            New Label() With {.Text = "Detalle", .Location = New Point(16, 99), .AutoSize = True}, txtDetalle,
@@ -56,6 +55,7 @@ Public Class modReportesn
     End Sub
 
     Private Sub VolverALaLista()
+        RepQuejasn.MdiParent = MDIParent1
         RepQuejasn.Show()
         Close()
     End Sub

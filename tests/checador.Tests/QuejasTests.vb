@@ -19,14 +19,23 @@ Public Class QuejasTests
         Assert.Equal(2, filas.Count)
         Assert.All(filas, Sub(r) Assert.Equal("1", r.Cells(0).Value.ToString()))
 
-        variables.idquejasn = filas(0).Cells(7).Value.ToString()
+        ' Doble clic en la queja: se abre con su cliente (una sola carga) dentro de la ventana principal.
+        Dim elegida = filas(0).Cells(7).Value.ToString()
+        Llamar(lista, "DataGridView1_CellDoubleClick", lista.DataGridView1, New DataGridViewCellEventArgs(1, filas(0).Index))
+        Application.DoEvents()
+        Assert.Equal(elegida, variables.idquejasn.ToString())
         Dim rep = Adm.My.MyProject.Forms.modReportesn
-        rep.Show()
+        Assert.Same(mdi, rep.MdiParent)
+        Assert.StartsWith("Ana Ruiz   Tel. 555", rep.lblCliente.Text)
+        Assert.Equal({"Activo", "En proceso", "Terminado"}, rep.cboStatus.Items.Cast(Of String)().ToArray())
         Assert.Equal(1, rep.cboStatus.SelectedIndex)
         rep.cboStatus.SelectedIndex = 2
         rep.txtDetalle.Text = "Resuelto en sitio"
         rep.Guardar()
+        Application.DoEvents()
         Assert.Equal("2|Resuelto en sitio|1", BaseDePrueba.Ejecutar("SELECT CONCAT(status,'|',detalle,'|',fecha_termino IS NOT NULL) FROM reportesn WHERE idreporte=@p0", variables.idquejasn))
+        ' De vuelta en la lista, con su filtro.
+        Assert.Same(mdi, Adm.My.MyProject.Forms.RepQuejasn.MdiParent)
         mdi.Close()
     End Sub
 End Class
