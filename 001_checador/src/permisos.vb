@@ -185,14 +185,10 @@ Public Class permisos
                 Next
                 Dim adapter As New MySqlDataAdapter(cmd)
                 Dim dt As New DataTable()
-                ' Columna booleana desde antes de llenar: con el 0/1 entero la casilla no se ve marcada.
+                ' El permiso llega como 0/1 entero: la columna se declara booleana antes de llenar,
+                ' para que la casilla se vea marcada.
                 dt.Columns.Add("tiene_permiso", GetType(Boolean))
                 adapter.Fill(dt)
-
-                ' Convertir el campo de permiso a booleano para el checkbox
-                For Each row As DataRow In dt.Rows
-                    row("tiene_permiso") = (Convert.ToInt32(row("tiene_permiso")) = 1)
-                Next
 
                 With DataGridView1
                     ' Columns are cleared and regenerated on every reload. Only the two columns
@@ -433,10 +429,6 @@ Public Class permisos
                     ' the stored flag is.
                     todasSucursalesUsuario = Convert.ToBoolean(dt.Rows(0)("acceso_todas_sucursales"))
                 End If
-
-                For Each filaTemp As DataRow In dt.Rows
-                    filaTemp("tiene_permiso") = (Convert.ToInt32(filaTemp("tiene_permiso")) = 1)
-                Next
 
                 ' Set while cargandoSucursales is true, so CheckedChanged does not write the
                 ' loaded value back.
