@@ -85,6 +85,7 @@ Public Module CambiosEnVivo
         Dim marcaCapturada As Long = CambiosEnVivo.Marca
 
         Dim recargarYSincronizar As Action = Sub()
+                                                 Dim marcaAntes As Long = CambiosEnVivo.Marca
                                                  Try
                                                      RecargarConservandoSeleccion(formulario, recargar)
                                                  Catch
@@ -93,7 +94,7 @@ Public Module CambiosEnVivo
                                                      ' reload throws. A failed reload is therefore not
                                                      ' retried on every later activation, and the title
                                                      ' loses any notice.
-                                                     marcaCapturada = CambiosEnVivo.Marca
+                                                     marcaCapturada = marcaAntes
                                                      formulario.Text = tituloOriginal
                                                  End Try
                                              End Sub
