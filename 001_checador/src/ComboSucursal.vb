@@ -246,7 +246,9 @@ Public Class BuscarEmpleadoForm
         Next
         Controls.Add(grid)
 
-        AddHandler grid.CellDoubleClick, AddressOf Seleccionar
+        AddHandler grid.CellDoubleClick, Sub(s, e)
+                                             If e.RowIndex >= 0 Then Seleccionar(s, e)
+                                         End Sub
         AddHandler grid.KeyDown, Sub(s, e)
                                      If e.KeyCode = Keys.Enter Then Seleccionar(s, e)
                                  End Sub
