@@ -114,7 +114,7 @@ Public Class FormatoImpreso
         Catch ex As Exception
             MessageBox.Show("No fue posible preparar la impresión: " & ex.Message, "Imprimir", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
-            ' Fonts are released even when the preview fails. They are not set back to Nothing.
+            ' Fonts are released even when the preview fails. They are set back to Nothing.
             SoltarFuentes()
         End Try
     End Sub
@@ -133,6 +133,7 @@ Public Class FormatoImpreso
         If fSeccion IsNot Nothing Then fSeccion.Dispose()
         If fChica IsNot Nothing Then fChica.Dispose()
         If fFirma IsNot Nothing Then fFirma.Dispose()
+        fEtiqueta = Nothing : fTexto = Nothing : fSeccion = Nothing : fChica = Nothing : fFirma = Nothing
     End Sub
 
     'Resumen de cómo caen las hojas, sólo para pruebas: una cadena por hoja con los renglones, si trae firmas y si trae contenido.
@@ -170,6 +171,7 @@ Public Class FormatoImpreso
         'márgenes en centésimas de pulgada: izquierdo, derecho, arriba y abajo
         AddHandler doc.QueryPageSettings, Sub(s, q) q.PageSettings.Margins = New Margins(70, 60, 60, 55)
         AddHandler doc.PrintPage, AddressOf PintarPagina
+        AddHandler doc.EndPrint, Sub() SoltarFuentes()
         ' BeginPrint also clears the state in case the previous pass stopped before its last
         ' sheet.
         AddHandler doc.BeginPrint, Sub()
