@@ -226,7 +226,8 @@ Partial Public Class MDIParent1
                 modSuperadmin.AsegurarUsuarioAdmin(conn)
                 Sesion.cargarPerfiles(conn)
             End Using
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No fue posible cargar los permisos del usuario: " & ex.Message, "Sistema", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         ' El menu de usuarios abre la gestion de usuarios al hacer clic;
         ' se limpian sus items en cada carga.
