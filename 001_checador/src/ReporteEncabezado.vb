@@ -47,7 +47,9 @@ Public Module ReporteEncabezado
                                     ' Copying into a new Bitmap frees the image from the
                                     ' MemoryStream. Image.FromStream needs its stream to stay open
                                     ' for the image's lifetime.
-                                    _logo = New Bitmap(Image.FromStream(ms))
+                                    Using tmp As Image = Image.FromStream(ms)
+                                        _logo = New Bitmap(tmp)
+                                    End Using
                                 End Using
                             End If
                         End If
@@ -132,7 +134,9 @@ Public Module ReporteEncabezado
         End Using
 
         ' ── Línea separadora ──
-        g.DrawLine(New Pen(Color.FromArgb(80, 80, 80), 1.5F), bounds.Left, afterLogo, bounds.Right, afterLogo)
+        Using pSep As New Pen(Color.FromArgb(80, 80, 80), 1.5F)
+            g.DrawLine(pSep, bounds.Left, afterLogo, bounds.Right, afterLogo)
+        End Using
         afterLogo += 8
 
         Return afterLogo
@@ -213,7 +217,9 @@ Public Module ReporteEncabezado
                                           Next
 
                                           ' Encabezado de columnas
-                                          g.FillRectangle(New SolidBrush(Color.FromArgb(226, 238, 247)), e.MarginBounds.Left, y, e.MarginBounds.Width, rUI)
+                                          Using bgH As New SolidBrush(Color.FromArgb(226, 238, 247))
+                                              g.FillRectangle(bgH, e.MarginBounds.Left, y, e.MarginBounds.Width, rUI)
+                                          End Using
                                           Dim cX As Single = e.MarginBounds.Left
                                           For i = 0 To cols.Count - 1
                                               Dim rc As New RectangleF(cX + 2, y + 2, widths(i) - 4, rUI)
@@ -221,7 +227,9 @@ Public Module ReporteEncabezado
                                               g.DrawString(cols(i).HeaderText, fHeader, Brushes.Black, rc, sf)
                                               cX += widths(i)
                                           Next
-                                          g.DrawLine(New Pen(Color.SteelBlue, 1.2F), e.MarginBounds.Left, y + rUI, e.MarginBounds.Right, y + rUI)
+                                          Using pHdr As New Pen(Color.SteelBlue, 1.2F)
+                                              g.DrawLine(pHdr, e.MarginBounds.Left, y + rUI, e.MarginBounds.Right, y + rUI)
+                                          End Using
                                           y += rUI
 
                                           ' Filas de datos
