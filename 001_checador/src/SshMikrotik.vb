@@ -5,10 +5,12 @@ Public Class SshMikrotik
 
     Public Function Connect(host As String, username As String, password As String, Optional port As Integer = 22) As Boolean
         Try
+            Disconnect()
             sshClient = New SshClient(host, port, username, password)
             sshClient.Connect()
             Return sshClient.IsConnected
         Catch ex As Exception
+            Disconnect()
             Return False
         End Try
     End Function
@@ -17,7 +19,9 @@ Public Class SshMikrotik
         Try
             ' Only standard output is returned; any failure, including a call before Connect,
             ' comes back as text starting "ERROR: ", never thrown.
-            Return sshClient.RunCommand(command).Result
+            Using cmd = sshClient.RunCommand(command)
+                Return cmd.Result
+            End Using
         Catch ex As Exception
             Return "ERROR: " & ex.Message
         End Try
@@ -25,8 +29,10 @@ Public Class SshMikrotik
 
     Public Sub Disconnect()
         ' Allows calls when Connect never ran or failed.
-        If sshClient IsNot Nothing AndAlso sshClient.IsConnected Then
-            sshClient.Disconnect()
+        If sshClient IsNot Nothing Then
+            If sshClient.IsConnected Then sshClient.Disconnect()
+            sshClient.Dispose()
+            sshClient = Nothing
         End If
     End Sub
 End Class
