@@ -714,7 +714,9 @@ Public Module VpsSyncService
             modEstructuraTablas.AsegurarTabla(cn, "relojes")
             For Each ch As ChecadorSyncDto In resp.registros
                 If String.IsNullOrWhiteSpace(ch.sn) Then Continue For
-                Dim idSuc As Object = ResolverSucursalLocal(cn, ch.idSucursal, ch.sucursal)
+                Dim idSucLocal As Integer? = ch.idSucursal
+                If idSucLocal.HasValue Then idSucLocal = TraducirSucursalLocal(idSucLocal.Value)
+                Dim idSuc As Object = ResolverSucursalLocal(cn, idSucLocal, ch.sucursal)
                 ' Any tipo other than CELULAR, including empty, is stored as ADMS.
                 Dim esCelular As Boolean = String.Equals(ch.tipo, "CELULAR", StringComparison.OrdinalIgnoreCase)
                 Dim tipo As String = If(esCelular, "CELULAR", "ADMS")
@@ -842,7 +844,9 @@ Public Module VpsSyncService
                 Else
                     ' The mobile clock is looked up or created only for resolved records, so
                     ' pending ones never create relojes rows.
-                    idReloj = ObtenerRelojMovilLocal(cn, reg.idSucursalReloj)
+                    Dim sucLocal As Integer? = reg.idSucursalReloj
+                    If sucLocal.HasValue Then sucLocal = TraducirSucursalLocal(sucLocal.Value)
+                    idReloj = ObtenerRelojMovilLocal(cn, sucLocal)
                     ' INSERT IGNORE with the unique key uq_checadas_cliente_movil means a punch
                     ' re-downloaded because of the bookmark rule adds 0 to nuevas instead of a
                     ' duplicate row.
@@ -850,13 +854,13 @@ Public Module VpsSyncService
                         "INSERT IGNORE INTO checadas (numero_checada, id_empleado, fecha_hora, tipo_marca, id_reloj, " &
                         "  id_sucursal_reloj, es_excepcion, origen_registro, id_cliente_movil) " &
                         " VALUES (@num, @emp, @fecha, @tipo, @reloj, @suc, @exc, 'MOVIL', @idCliente)", cn)
-                        cmd.Parameters.AddWithValue("@exc", EsChecadaDeOtraSucursal(cn, idEmp, NullOr(reg.idSucursalReloj)))
+                        cmd.Parameters.AddWithValue("@exc", EsChecadaDeOtraSucursal(cn, idEmp, NullOr(sucLocal)))
                         cmd.Parameters.AddWithValue("@num", reg.numeroChecada)
                         cmd.Parameters.AddWithValue("@emp", idEmp)
                         cmd.Parameters.AddWithValue("@fecha", reg.fechaHora)
                         cmd.Parameters.AddWithValue("@tipo", reg.tipoMarca)
                         cmd.Parameters.AddWithValue("@reloj", idReloj)
-                        cmd.Parameters.AddWithValue("@suc", NullOr(reg.idSucursalReloj))
+                        cmd.Parameters.AddWithValue("@suc", NullOr(sucLocal))
                         cmd.Parameters.AddWithValue("@idCliente", reg.idClienteMovil)
                         nuevas += cmd.ExecuteNonQuery()
                     End Using
@@ -1112,9 +1116,9 @@ Public Module VpsSyncService
                 ' An existing mobile punch is overwritten only while it is still open locally: no
                 ' employee assigned and state not VALIDADA or DESCARTADA. It also needs the
                 ' incoming copy to bring a resolved employee (@empleado) or be DESCARTADA itself.
-                ' Bare column names read the stored row; @empleado and @estado are the incoming
-                ' values. Once a punch is resolved here, later downloads never change it.
-                Const condResolver As String = "(id_empleado_real IS NULL AND estado_validacion NOT IN ('VALIDADA','DESCARTADA') AND (@empleado IS NOT NULL OR @estado = 'DESCARTADA'))"
+                ' @abierta is read from the stored row before the upsert; @empleado and @estado
+                ' are the incoming values. Once a punch is resolved here, later downloads never change it.
+                Const condResolver As String = "(@abierta = 1 AND (@empleado IS NOT NULL OR @estado = 'DESCARTADA'))"
                 For Each m As CheckadaMovilDto In resp.registros
                     ' An invalid base64 photo throws here and aborts the whole batch, unlike
                     ' PullFotosEmpleados, which skips one employee.
@@ -1137,9 +1141,18 @@ Public Module VpsSyncService
                     If Not String.IsNullOrWhiteSpace(m.usuarioSupervisorLogin) AndAlso usuarios.ContainsKey(m.usuarioSupervisorLogin) Then
                         idSupervisor = usuarios(m.usuarioSupervisorLogin)
                     End If
-                    ' MySQL applies these SET assignments left to right, and each later IF sees
-                    ' columns already changed by earlier ones. id_empleado_real is assigned last
-                    ' so that every condition before it still reads the stored employee.
+                    Dim abierta As Integer = 1
+                    Using cmd As New MySql.Data.MySqlClient.MySqlCommand(
+                        "SELECT IF(id_empleado_real IS NULL AND estado_validacion NOT IN ('VALIDADA','DESCARTADA'), 1, 0) FROM checadas_moviles WHERE id_cliente=@id LIMIT 1", cn)
+                        cmd.Parameters.AddWithValue("@id", m.idCliente)
+                        Dim o As Object = cmd.ExecuteScalar()
+                        If o IsNot Nothing AndAlso Not IsDBNull(o) Then
+                            abierta = Convert.ToInt32(o)
+                        End If
+                    End Using
+                    ' MySQL applies these SET assignments left to right, and each later IF would
+                    ' see columns already changed by earlier ones, so the open state of the
+                    ' stored row is read once above and passed as @abierta.
                     Using cmd As New MySql.Data.MySqlClient.MySqlCommand(
                         "INSERT INTO checadas_moviles (id_cliente,usuario_supervisor_id,id_sucursal,id_empleado_real,fecha_hora_utc, " &
                         " latitud,longitud,precision_metros,zona_horaria,foto_evidencia, " &
@@ -1161,6 +1174,7 @@ Public Module VpsSyncService
                         cmd.Parameters.AddWithValue("@usuario", idSupervisor)
                         cmd.Parameters.AddWithValue("@sucursal", NullOr(m.idSucursal))
                         cmd.Parameters.AddWithValue("@empleado", idEmp)
+                        cmd.Parameters.AddWithValue("@abierta", abierta)
                         cmd.Parameters.AddWithValue("@fecha", m.fechaHoraUtc)
                         cmd.Parameters.AddWithValue("@lat", m.latitud)
                         cmd.Parameters.AddWithValue("@lon", m.longitud)
@@ -1283,7 +1297,7 @@ Public Module VpsSyncService
                         dto.apellido = If(IsDBNull(rd("apellido")), Nothing, rd("apellido").ToString())
                         dto.numeroEmpleado = rd("numero_empleado").ToString()
                         dto.idSucursal = Convert.ToInt32(rd("id_sucursal"))
-                        dto.activo = Convert.ToBoolean(rd("activo"))
+                        dto.activo = IsDBNull(rd("activo")) OrElse Convert.ToBoolean(rd("activo"))
                         ' A NULL checa is sent as True and a NULL checa_movil as False, matching
                         ' the defaults in PushEmpleadosPendientes.
                         dto.checa = IsDBNull(rd("checa")) OrElse Convert.ToBoolean(rd("checa"))
@@ -1333,7 +1347,9 @@ Public Module VpsSyncService
         req.ContentType = "application/json"
         req.ContentLength = datos.Length
         req.Timeout = 30000
-        req.GetRequestStream().Write(datos, 0, datos.Length)
+        Using st As Stream = req.GetRequestStream()
+            st.Write(datos, 0, datos.Length)
+        End Using
         Using req.GetResponse()
         End Using
     End Sub
@@ -1537,23 +1553,26 @@ Public Module VpsSyncService
                     LogMsg(log, "Subiendo empleados al VPS (id " & CStr(desde + 1L) & " al " & CStr(maxId) & ")…")
                     ultimo = desde
                     Dim enviadosLote As Integer = 0
+                    Dim huboFallo As Boolean = False
                     For Each emp As EmpleadoPushDto In lote
-                        ' A failed post is logged and the loop continues; ultimo only moves on a
-                        ' successful post.
+                        ' A failed post is logged and the loop continues; ultimo only moves on
+                        ' successful posts that come before any failure in the batch.
                         Try
                             LlamarApiPost(url & "/api/sync/empleado", clave, ser.Serialize(emp))
                             enviados += 1
                             enviadosLote += 1
-                            ultimo = emp.id
+                            If Not huboFallo Then ultimo = emp.id
                         Catch ex As Exception
+                            huboFallo = True
                             LogMsg(log, "Aviso: empleado id " & CStr(emp.id) & " — " & ex.Message)
                         End Try
                     Next
-                    ' If nothing in the batch was accepted, stop. Otherwise the same batch would
-                    ' be read again forever.
+                    ' If nothing in the batch was accepted, or a post failed, stop. Otherwise the
+                    ' same batch would be read again forever.
                     If ultimo > desde Then
                         GuardarWatermark(cn, "empleados", ultimo, enviadosLote)
                         desde = ultimo
+                        If huboFallo Then Exit Do
                     Else
                         Exit Do
                     End If
@@ -1776,8 +1795,8 @@ Public Module VpsSyncService
         Dim relojes As New List(Of Integer)()
         Dim afectadas As Integer
         Using cmd As New MySql.Data.MySqlClient.MySqlCommand(
-            "SELECT DISTINCT id_reloj FROM checadas WHERE id_empleado IS NULL AND TRIM(CAST(numero_checada AS CHAR)) = TRIM(@num) AND id_reloj IS NOT NULL", cn)
-            cmd.Parameters.AddWithValue("@num", numeroEmpleado.Trim())
+            "SELECT DISTINCT id_reloj FROM checadas WHERE id_empleado IS NULL AND numero_checada = @pin AND id_reloj IS NOT NULL", cn)
+            cmd.Parameters.AddWithValue("@pin", pin)
             Using rd As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
                 While rd.Read()
                     relojes.Add(Convert.ToInt32(rd(0)))
@@ -1815,9 +1834,9 @@ Public Module VpsSyncService
         ' This assignment is not limited to the clocks above; it covers all unassigned punches
         ' with the number.
         Using cmd As New MySql.Data.MySqlClient.MySqlCommand(
-            "UPDATE checadas SET id_empleado=@emp WHERE id_empleado IS NULL AND TRIM(CAST(numero_checada AS CHAR)) = TRIM(@num)", cn)
+            "UPDATE checadas SET id_empleado=@emp WHERE id_empleado IS NULL AND numero_checada = @pin", cn)
             cmd.Parameters.AddWithValue("@emp", idEmpleadoReal)
-            cmd.Parameters.AddWithValue("@num", numeroEmpleado.Trim())
+            cmd.Parameters.AddWithValue("@pin", pin)
             afectadas = cmd.ExecuteNonQuery()
         End Using
         Return afectadas
@@ -1951,7 +1970,7 @@ Public Module VpsSyncService
                 sql = "INSERT INTO checadas (numero_checada, id_empleado, fecha_hora, tipo_marca, id_reloj, id_sucursal_reloj, es_excepcion, fecha_descarga, origen_registro) VALUES (@pin, @emp, @fh, @tipo, @rel, @suc, @exc, NOW(), 'ADMS')"
             End If
             Using cmd As New MySql.Data.MySqlClient.MySqlCommand(sql, cn)
-                cmd.Parameters.AddWithValue("@exc", EsChecadaDeOtraSucursal(cn, idEmp, idSuc))
+                cmd.Parameters.AddWithValue("@exc", EsChecadaDeOtraSucursal(cn, idEmp, If(idSuc = 0, DBNull.Value, CObj(idSuc))))
                 cmd.Parameters.AddWithValue("@pin", pin)
                 If idEmp IsNot Nothing Then
                     cmd.Parameters.AddWithValue("@emp", idEmp)
@@ -1959,7 +1978,7 @@ Public Module VpsSyncService
                 cmd.Parameters.AddWithValue("@fh", fechaHora)
                 cmd.Parameters.AddWithValue("@tipo", reg.tipoMarca)
                 cmd.Parameters.AddWithValue("@rel", idReloj)
-                cmd.Parameters.AddWithValue("@suc", idSuc)
+                cmd.Parameters.AddWithValue("@suc", If(idSuc = 0, DBNull.Value, CObj(idSuc)))
                 Dim filas As Integer = cmd.ExecuteNonQuery()
                 insertadas += filas
                 If idEmp Is Nothing Then
