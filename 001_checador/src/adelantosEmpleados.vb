@@ -303,6 +303,7 @@ Public Class adelantosEmpleados
                     End Using
                     dgvAdelantos.DataSource = dt
                 End Using
+                ActualizarConteo(cn)
             End Using
         Catch ex As Exception
             MessageBox.Show("No se pudieron cargar adelantos: " & ex.Message, "Adelantos", MessageBoxButtons.OK, MessageBoxIcon.Error)
