@@ -233,7 +233,7 @@ Public Class auditoriaChecadasMoviles
             grid.DataSource = Nothing
             grid.DataSource = dt
             lblTotalVal.Text = dt.Rows.Count.ToString() & " registros"
-            LimpiarDetalle()
+            grid_SelectionChanged(grid, EventArgs.Empty)
 
             ' Colorear filas según el método
             For Each gridRow As DataGridViewRow In grid.Rows
