@@ -84,7 +84,11 @@ Public Class capturaSbcEmpleado
         Catch ex As Exception
             MessageBox.Show("Error al cargar el empleado: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
-        CargarHistorial()
+        Try
+            CargarHistorial()
+        Catch ex As Exception
+            MessageBox.Show("Error al cargar el historial: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
     End Sub
 
     Private Sub CargarHistorial()
@@ -149,15 +153,19 @@ Public Class capturaSbcEmpleado
                            Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then
             Exit Sub
         End If
-        Using cn As MySqlConnection = ObtenerConexion()
-            cn.Open()
-            ' This is a soft delete. The row stays and reloads with activo=0.
-            Using cmd As New MySqlCommand("UPDATE nomina_fiscal_sbc_historico SET activo=0 WHERE id=@id", cn)
-                ' The value is read as Long to match the Int64 parameter.
-                cmd.Parameters.Add("@id", MySqlDbType.Int64).Value = CLng(dgvHistorial.CurrentRow.Cells("id").Value)
-                cmd.ExecuteNonQuery()
+        Try
+            Using cn As MySqlConnection = ObtenerConexion()
+                cn.Open()
+                ' This is a soft delete. The row stays and reloads with activo=0.
+                Using cmd As New MySqlCommand("UPDATE nomina_fiscal_sbc_historico SET activo=0 WHERE id=@id", cn)
+                    ' The value is read as Long to match the Int64 parameter.
+                    cmd.Parameters.Add("@id", MySqlDbType.Int64).Value = CLng(dgvHistorial.CurrentRow.Cells("id").Value)
+                    cmd.ExecuteNonQuery()
+                End Using
             End Using
-        End Using
-        CargarHistorial()
+            CargarHistorial()
+        Catch ex As Exception
+            MessageBox.Show("Error al desactivar: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
     End Sub
 End Class
