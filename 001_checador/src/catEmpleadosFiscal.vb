@@ -186,8 +186,8 @@ Public Class catEmpleadosFiscal
                     cboRegimeType.SelectedValue = rd("regime_type")
                     cboTipoJornada.SelectedValue = rd("tipo_jornada")
                     cboRiesgoPuesto.SelectedValue = rd("riesgo_puesto")
-                    ' entidad_federativa may be NULL in the table, so DBNull is mapped to Nothing.
-                    cboEntidadFederativa.SelectedValue = If(rd("entidad_federativa") Is DBNull.Value, Nothing, rd("entidad_federativa"))
+                    ' entidad_federativa may be NULL in the table, so DBNull clears the selection.
+                    If rd("entidad_federativa") Is DBNull.Value Then cboEntidadFederativa.SelectedIndex = -1 Else cboEntidadFederativa.SelectedValue = rd("entidad_federativa")
                     txtCodigoPostal.Text = If(rd("codigo_postal") Is DBNull.Value, "", rd("codigo_postal").ToString())
                     cboContratoTipo.SelectedValue = rd("contrato_tipo_sat")
                     ' The 0/1 column values become False/True.
