@@ -27,10 +27,14 @@ Public Class catalogoEmpleados
         ' photo load depend on them.
         tablaBiometriaDisponible = ExisteTablaBiometria()
 
-        Using cn As MySqlConnection = variables.ObtenerConexion()
-            cn.Open()
-            columnaFotoDisponible = modEsquemaBD.ExisteColumna(cn, "empleadosreal", "foto")
-        End Using
+        Try
+            Using cn As MySqlConnection = variables.ObtenerConexion()
+                cn.Open()
+                columnaFotoDisponible = modEsquemaBD.ExisteColumna(cn, "empleadosreal", "foto")
+            End Using
+        Catch
+            columnaFotoDisponible = False
+        End Try
 
         PrepararFormulario()
         'Búsqueda al teclear: se dispara sola cada vez que cambia el texto de la caja.
@@ -253,7 +257,7 @@ Public Class catalogoEmpleados
                                                     "IF(IFNULL(e.checa,1) = 1, 'Sí', 'No') AS checa, " &
                                                     ClausulaPerfilBiometrico() &
                                                     "IFNULL(e.telefono,'') AS telefono, " &
-                                                    "IF(e.activo = 1, 'Sí', 'No') AS activo " &
+                                                    "IF(IFNULL(e.activo,1) = 1, 'Sí', 'No') AS activo " &
                                                     "FROM empleadosreal e " &
                                                     "LEFT JOIN sucursales s ON s.id = e.id_sucursal " &
                                                     "LEFT JOIN puestos_empleado p ON p.id = e.id_puesto " &
@@ -399,7 +403,7 @@ Public Class catalogoEmpleados
         ' The order sets precedence: an active profile beats pending, which beats missing photo.
         Return "CASE WHEN eb.id_empleado_real IS NOT NULL THEN 'Sí' " &
                "WHEN bp.id_empleado_real IS NOT NULL THEN 'Pendiente' " &
-               "WHEN e.foto IS NULL OR OCTET_LENGTH(e.foto) = 0 THEN 'Sin foto' " &
+               If(columnaFotoDisponible, "WHEN e.foto IS NULL OR OCTET_LENGTH(e.foto) = 0 THEN 'Sin foto' ", "") &
                "ELSE 'No' END AS perfil_biometrico, "
     End Function
 
