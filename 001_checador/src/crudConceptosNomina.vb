@@ -289,6 +289,8 @@ Public Class crudConceptosNomina
             End Using
         Catch ex As Exception
             MessageBox.Show("No se pudieron cargar reglas de nomina: " & ex.Message, "Reglas", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            If Not dt.Columns.Contains("id") Then dt.Columns.Add("id", GetType(Integer))
+            If Not dt.Columns.Contains("nombre") Then dt.Columns.Add("nombre", GetType(String))
         End Try
         cboRegla.DataSource = dt
         cboRegla.DisplayMember = "nombre"
