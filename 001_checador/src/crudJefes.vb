@@ -9,6 +9,7 @@ Public Class crudJefes
     ''' </summary>
     Private idSeleccionado As Integer = 0
     Private idUltimoGuardado As Integer = 0
+    Private idFiltroGrid As Integer = 0
 
     Private Sub crudJefes_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The grid columns must exist before CargarGrid binds data to them.
@@ -195,6 +196,7 @@ Public Class crudJefes
     ''' 0 means no employee filter; any positive value limits the grid to that employee.
     ''' </summary>
     Private Sub CargarGrid(Optional idEmpleadoFiltro As Integer = 0)
+        idFiltroGrid = idEmpleadoFiltro
         Try
             Using cn = ObtenerConexion()
                 cn.Open()
@@ -333,9 +335,9 @@ Public Class crudJefes
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
-            ' This reads the employee before LimpiarCampos clears it, so the reload keeps the
-            ' current filter. Swapping these two lines would show every row.
-            CargarGrid(ValorEnteroCombo(cmbEmpleado))
+            ' The reload reuses the employee filter the grid was last loaded with, so it keeps the
+            ' current filter even though a row click changed the employee combo.
+            CargarGrid(idFiltroGrid)
             LimpiarCampos()
         Catch ex As Exception
             MessageBox.Show("Error al cambiar estatus: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
