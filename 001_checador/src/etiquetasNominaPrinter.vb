@@ -37,9 +37,10 @@ Public Class etiquetasNominaPrinter
 
     Public Sub New(dtResumen As DataTable)
 
-        ' Sorting is by text, so a numero of "10" sorts before "2".
+        ' Within each sucursal, numero sorts by numeric value, so "2" comes before "10".
         filas = dtResumen.AsEnumerable().
                 OrderBy(Function(f) f("sucursal").ToString(), StringComparer.CurrentCultureIgnoreCase).
+                ThenBy(Function(f) ClaveNumero(f("numero"))).
                 ThenBy(Function(f) f("numero").ToString(), StringComparer.CurrentCultureIgnoreCase).ToList()
         empresa = ReporteEncabezado.NombreEmpresa()
 
@@ -53,6 +54,12 @@ Public Class etiquetasNominaPrinter
         documento.OriginAtMargins = False
 
     End Sub
+
+    Private Shared Function ClaveNumero(valor As Object) As Decimal
+        Dim n As Decimal
+        If Decimal.TryParse(Convert.ToString(valor), n) Then Return n
+        Return Decimal.MaxValue
+    End Function
 
     Public Sub MostrarVistaPrevia(owner As IWin32Window)
 
