@@ -177,6 +177,7 @@ Public Class fiscalModulo
         ' Rows are stacked by y. With y starting at 16, the issuer row sits at 16, the default
         ' checkbox at 48, and the RFC row at 78. After that each field adds 36.
         Dim y As Integer = 16
+        tabConfig.AutoScroll = True
 
         ' Fila de selección/alta de emisor (permite tener varios y uno predeterminado).
         AddRow(tabConfig, "Emisor", cboEmisor, y, 400)
@@ -270,7 +271,8 @@ Public Class fiscalModulo
             Using cn As MySqlConnection = variables.ObtenerConexion()
                 cn.Open()
                 ' ORDER BY es_default DESC puts the default issuer first, so selecting index 0
-                ' below picks it when one exists. A NULL RFC is shown as "(sin RFC)".
+                ' below picks it when the current issuer is not in the list. A NULL RFC is
+                ' shown as "(sin RFC)".
                 Using cmd As New MySqlCommand("SELECT id, CONCAT(IFNULL(rfc_emisor,'(sin RFC)'), ' — ', IFNULL(nombre_emisor,''), IF(es_default=1,'  [predeterminado]',''), IF(activo=1,'','  (inactivo)')) AS etiqueta, es_default FROM nomina_fiscal_config ORDER BY es_default DESC, rfc_emisor", cn)
                     Using da As New MySqlDataAdapter(cmd)
                         da.Fill(dt)
@@ -283,10 +285,14 @@ Public Class fiscalModulo
             cboEmisor.DataSource = dt
 
             If dt.Rows.Count > 0 Then
-                cboEmisor.SelectedIndex = 0
+                Dim indice As Integer = 0
+                For i As Integer = 0 To dt.Rows.Count - 1
+                    If CInt(dt.Rows(i)("id")) = idConfigActual Then indice = i
+                Next
+                cboEmisor.SelectedIndex = indice
                 ' The id is read from the table directly because the selection handler is
                 ' suppressed while cargandoEmisor is True.
-                idConfigActual = CInt(dt.Rows(0)("id"))
+                idConfigActual = CInt(dt.Rows(indice)("id"))
             Else
                 idConfigActual = 0
             End If
@@ -424,8 +430,8 @@ Public Class fiscalModulo
                 If chkEsDefault.Checked Then modFacturamaEmisor.MarcarComoDefault(cn, idDestino)
                 idConfigActual = idDestino
             End Using
-            ' Reloading the list selects index 0 again and overwrites idConfigActual. After
-            ' saving, the form therefore shows the first issuer in default-first order.
+            ' Reloading the list keeps idConfigActual selected when it is still in the list.
+            ' After saving, the form therefore shows the issuer that was just saved.
             CargarListaEmisores()
             MessageBox.Show("Configuración guardada.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
