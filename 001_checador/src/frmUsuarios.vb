@@ -269,7 +269,10 @@ Public Class frmUsuarios
                     End Using
                 End Using
             End Using
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("Error al cargar sucursales del usuario: " & ex.Message)
+            btnGuardar.Enabled = False
+            Return
         End Try
 
         For i As Integer = 0 To clbSucursales.Items.Count - 1
@@ -322,8 +325,8 @@ Public Class frmUsuarios
         End Try
         txtPwd.Clear()
         txtPwdConfirm.Clear()
-        CargarSucursalesUsuario(id)
         HabilitarCampos(True)
+        CargarSucursalesUsuario(id)
         ActualizarBotonesAccion()
     End Sub
 
