@@ -307,6 +307,14 @@ Partial Public Class mapeoConceptosFiscal
             MessageBox.Show("Este tratamiento requiere catálogo y código SAT.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
+        If requiereCodigo AndAlso cboCatalogoSat.SelectedItem.ToString() <> If(tratamiento = "PERCEPCION_SAT", "PERCEPTIONS", "DEDUCTIONS") Then
+            MessageBox.Show("El catálogo SAT no corresponde al tratamiento fiscal.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
+        If rbCatalogo.Checked AndAlso cboConcepto.SelectedValue Is Nothing Then
+            MessageBox.Show("Selecciona el concepto del catálogo.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
         If rbEspecial.Checked AndAlso (String.IsNullOrWhiteSpace(txtOrigenEspecial.Text) OrElse String.IsNullOrWhiteSpace(txtConceptoEspecial.Text)) Then
             MessageBox.Show("Captura origen y concepto especial.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
