@@ -135,6 +135,7 @@ Friend Module modActualizacionApp
                                       CType(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.NotFound
             ' Only 404 means "nothing published". Any other HTTP status, timeout or network error
             ' propagates to RevisarAPeticion.
+            ex.Response.Close()
             Return Nothing
         End Try
 
