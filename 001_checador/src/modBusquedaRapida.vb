@@ -25,6 +25,7 @@ Public Module modBusquedaRapida
         ' Funcionalidad: toda busqueda debe indicar que existe y como activarla.
         Dim tip As New ToolTip()
         tip.SetToolTip(btn, textoAyuda)
+        AddHandler btn.Disposed, Sub(s As Object, e As EventArgs) tip.Dispose()
         Return btn
     End Function
 
