@@ -223,6 +223,8 @@ Module modCalculoFiscalNomina
             End Using
         End Using
 
+        Dim importePrevioClave As New Dictionary(Of String, Decimal)
+        Dim exentoPrevioClave As New Dictionary(Of String, Decimal)
         For Each c In conceptos
             ' INFO lines and zero amounts are skipped before the mapping lookup, so they never
             ' need a mapping row.
@@ -246,10 +248,20 @@ Module modCalculoFiscalNomina
             Select Case mapeo.Tratamiento
                 Case "PERCEPCION_SAT"
                     Dim gravado As Decimal, exento As Decimal
+                    ' Lines of this receipt with the same SAT key are evaluated together, so
+                    ' they share one cap.
+                    Dim claveAcum As String = If(mapeo.CodigoSat, "")
+                    Dim importePrevio As Decimal = 0D, exentoPrevio As Decimal = 0D
+                    importePrevioClave.TryGetValue(claveAcum, importePrevio)
+                    exentoPrevioClave.TryGetValue(claveAcum, exentoPrevio)
                     ' On False, AplicarExencion has already added its error to r.Errores.
-                    If Not AplicarExencion(cn, mapeo, c.concepto, c.importe, idEmpleadoReal, r.FechaPago, r.DiasPeriodo, gravado, exento, r.Errores) Then
+                    If Not AplicarExencion(cn, mapeo, c.concepto, importePrevio + c.importe, idEmpleadoReal, r.FechaPago, r.DiasPeriodo, gravado, exento, r.Errores) Then
                         Continue For ' ya se agregó el error, no armamos línea incompleta
                     End If
+                    exento = Math.Min(c.importe, Math.Max(0D, exento - exentoPrevio))
+                    gravado = c.importe - exento
+                    importePrevioClave(claveAcum) = importePrevio + c.importe
+                    exentoPrevioClave(claveAcum) = exentoPrevio + exento
                     ' Prenóminas cerradas ANTES de la v3.25 no guardaban el
                     ' desglose de horas/días de horas extra -- el complemento de
                     ' Nómina exige más atributos para "019" que solo el
@@ -310,8 +322,8 @@ Module modCalculoFiscalNomina
         If r.IsrRetenido > 0D Then
             r.Deducciones.Add(New LineaFiscal With {.Codigo = "002", .Descripcion = "ISR", .Importe = r.IsrRetenido})
         End If
-        If r.Subsidio > 0D Then
-            r.OtrosPagos.Add(New LineaFiscal With {.Codigo = "002", .Descripcion = "Subsidio para el empleo (efectivamente entregado al trabajador).", .Importe = r.Subsidio})
+        If r.SubsidioEntregado > 0D Then
+            r.OtrosPagos.Add(New LineaFiscal With {.Codigo = "002", .Descripcion = "Subsidio para el empleo (efectivamente entregado al trabajador).", .Importe = r.SubsidioEntregado})
         End If
 
         ' IMSS obrero -- base diaria = SBC real capturado por el usuario, NO se
