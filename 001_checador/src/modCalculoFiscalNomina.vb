@@ -128,6 +128,9 @@ Module modCalculoFiscalNomina
         Public Property Fundamento As String
     End Class
 
+    ' Exento ya asignado en la corrida actual, por clave SAT con tope anual o semanal.
+    Private exentoEnCorrida As New Dictionary(Of String, Decimal)()
+
     ' ============================================================================
     ' Punto de entrada del Modulo Calculo. La prenomina ya trae todos los montos,
     ' origenes y descripciones de cada concepto, guardados en el snapshot del cierre.
@@ -137,6 +140,7 @@ Module modCalculoFiscalNomina
         ' Returns at the first fatal error with Exitoso left False, so callers must check Exitoso.
         ' The fields filled up to that point are not a usable calculation.
         Dim resultado As New ResultadoCalculoFiscal()
+        exentoEnCorrida.Clear()
 
         ' --- Periodo de la nomina, de la cabecera de la prenomina ---
         Dim fechaInicio As Date
@@ -351,11 +355,13 @@ Module modCalculoFiscalNomina
         ' Subsidio para el empleo del periodo, fuera del trecho del salario minimo (el
         ' trecho ya se reporto antes, en otro pago 002).
         If resultado.Subsidio > 0 AndAlso Not esTrecho Then
-            ' This line carries the full earned subsidy, not SubsidioEntregado.
+            ' This line carries the subsidy actually delivered, SubsidioEntregado, and the earned
+            ' subsidy as SubsidioCausadoInformativo.
             resultado.OtrosPagos.Add(New LineaFiscal() With {
                 .Codigo = "002",
                 .Descripcion = "Subsidio para el empleo (efectivamente entregado al trabajador).",
-                .Importe = resultado.Subsidio
+                .Importe = resultado.SubsidioEntregado,
+                .SubsidioCausadoInformativo = resultado.Subsidio
             })
         End If
 
@@ -491,22 +497,25 @@ Module modCalculoFiscalNomina
                 End If
 
                 Dim topeExento As Decimal
+                Dim enCorrida As Decimal = 0
+                exentoEnCorrida.TryGetValue(regla.ClaveSat, enCorrida)
                 Select Case regla.PeriodoTope
                     Case "ANUAL"
                         ' Tope anual: descontando lo ya consumido en los timbres previos
                         ' ligados a esta misma clave en el ejercicio (nomina_fiscal_exencion_consumo).
                         Dim topeAnual = Math.Round(regla.VecesUmaDiaria.Value * umaDiaria.Value, 2)
-                        ' Only stamps in TIMBRADO state count. The current run is not counted
-                        ' until RegistrarConsumoExencion records it after stamping, so that step
-                        ' must follow each stamp or later runs will see cap room that is already
-                        ' used.
+                        ' Only stamps in TIMBRADO state count from the database; earlier lines of
+                        ' this same run are taken from exentoEnCorrida. This run reaches the
+                        ' database only when RegistrarConsumoExencion records it after stamping, so
+                        ' that step must follow each stamp or later runs will see cap room that is
+                        ' already used.
                         Dim yaConsumido = ObtenerExencionConsumida(cn, idEmpleadoReal, fechaPago.Year, regla.ClaveSat)
-                        topeExento = Math.Max(0, topeAnual - yaConsumido)
+                        topeExento = Math.Max(0, topeAnual - yaConsumido - enCorrida)
                     Case "SEMANAL"
                         ' Example: a 15-day period is 2.142857 weeks. With 5 UMA and a daily UMA
                         ' of 100.00, the cap is 1,071.43.
                         Dim semanas = diasPeriodo / 7D
-                        topeExento = Math.Round(regla.VecesUmaDiaria.Value * umaDiaria.Value * semanas, 2)
+                        topeExento = Math.Max(0, Math.Round(regla.VecesUmaDiaria.Value * umaDiaria.Value * semanas, 2) - enCorrida)
                     Case "POR_EVENTO"
                         ' Tope por evento (cada domingo laborado) - no hay dato en la prenomina para calcular
                         errores.Add("La clave SAT " & regla.ClaveSat & " ('" & nombreConcepto & "') tiene un tope por evento (" & regla.Fundamento & "): la exención es por cada domingo efectivamente laborado, dato que la prenómina no desglosa hoy. No se puede calcular sin ese dato.")
@@ -522,6 +531,7 @@ Module modCalculoFiscalNomina
                 exento = Math.Min(baseExenta, topeExento)
                 If exento < 0 Then exento = 0
                 gravado = importe - exento
+                exentoEnCorrida(regla.ClaveSat) = enCorrida + exento
                 Return True
 
             Case Else
