@@ -123,7 +123,7 @@ Module modCatalogosNominaFiscal
         ' resolves to the 2025 row, and the January subsidy row depends on that. valor_mensual is
         ' valor_diario × 30.4 (117.31 × 30.4 = 3566.22). All three values are stored as given;
         ' nothing here recomputes one from another.
-        EjNQ(cn, "INSERT INTO nomina_fiscal_uma_valores (vigente_desde, valor_diario, valor_mensual, valor_anual) VALUES ('2025-02-01', 113.14, 3439.46, 41296.10),('2026-02-01', 117.31, 3566.22, 42794.64)")
+        EjNQ(cn, "INSERT INTO nomina_fiscal_uma_valores (vigente_desde, valor_diario, valor_mensual, valor_anual) VALUES ('2025-02-01', 113.14, 3439.46, 41273.52),('2026-02-01', 117.31, 3566.22, 42794.64)")
         ' The two subsidy rows split at the UMA change. January 2026 takes 15.59% of the 2025
         ' monthly UMA (3439.46 × 15.59% = 536.21). From February, the row with vigente_hasta NULL
         ' stays open and takes 15.02% of the monthly UMA in force (3566.22 × 15.02% = 535.65).
