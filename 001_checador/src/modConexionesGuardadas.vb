@@ -61,8 +61,10 @@ Public Module modConexionesGuardadas
             Dim espera As String = If(segundosEspera > 0,
                                       String.Format("Connection Timeout={0};", segundosEspera),
                                       "")
-            Return String.Format("Server={0};Port={1};Database={2};Uid={3};Pwd={4};SslMode=Preferred;{5}",
-                          Servidor, Puerto, BaseDatos, Usuario, Clave, espera)
+            Dim pwd As New System.Data.Common.DbConnectionStringBuilder()
+            pwd("Pwd") = If(Clave, "")
+            Return String.Format("Server={0};Port={1};Database={2};Uid={3};{4};SslMode=Preferred;{5}",
+                          Servidor, Puerto, BaseDatos, Usuario, pwd.ConnectionString, espera)
         End Function
 
         Public Overrides Function ToString() As String
@@ -108,9 +110,9 @@ Public Module modConexionesGuardadas
     ''' y lo migra automáticamente al nuevo formato.
     ''' </summary>
     Public Function Cargar() As ConfiguracionConexiones
-        Try
-            If File.Exists(RutaArchivo) Then
-                Dim raw As String = File.ReadAllText(RutaArchivo).Trim()
+        If File.Exists(RutaArchivo) Then
+            Dim raw As String = File.ReadAllText(RutaArchivo).Trim()
+            Try
                 If CifradoConfiguracion.EsContenidoCifrado(raw) Then
                     raw = CifradoConfiguracion.Descifrar(raw)
                 End If
@@ -119,10 +121,10 @@ Public Module modConexionesGuardadas
                 If cfg IsNot Nothing AndAlso cfg.Conexiones.Count > 0 Then
                     Return cfg
                 End If
-            End If
-        Catch
-            ' JSON ausente o corrupto: cae en la migración.
-        End Try
+            Catch
+                ' Contenido corrupto: cae en la migración; un archivo que no se pudo leer no.
+            End Try
+        End If
 
         ' Migration always yields exactly one connection, with defaults if there is no legacy
         ' file. Cargar therefore never returns Nothing or an empty list.
