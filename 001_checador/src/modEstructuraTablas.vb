@@ -130,10 +130,10 @@ Friend Module modEstructuraTablas
             .Columnas = New Dictionary(Of String, String) From {
                 {"tomada", "ALTER TABLE vacaciones_empleados ADD COLUMN tomada TINYINT(1) NOT NULL DEFAULT 0 AFTER estado"},
                 {"pagada", "ALTER TABLE vacaciones_empleados ADD COLUMN pagada TINYINT(1) NOT NULL DEFAULT 0 AFTER tomada"},
+                {"observaciones", "ALTER TABLE vacaciones_empleados ADD COLUMN observaciones VARCHAR(255) NULL"},
                 {"motivo_cancelacion", "ALTER TABLE vacaciones_empleados ADD COLUMN motivo_cancelacion VARCHAR(255) NULL AFTER observaciones"},
                 {"tomada_at", "ALTER TABLE vacaciones_empleados ADD COLUMN tomada_at DATETIME NULL AFTER motivo_cancelacion"},
                 {"pagada_at", "ALTER TABLE vacaciones_empleados ADD COLUMN pagada_at DATETIME NULL AFTER tomada_at"},
-                {"observaciones", "ALTER TABLE vacaciones_empleados ADD COLUMN observaciones VARCHAR(255) NULL"},
                 {"usuario_id", "ALTER TABLE vacaciones_empleados ADD COLUMN usuario_id INT NULL"},
                 {"usuario", "ALTER TABLE vacaciones_empleados ADD COLUMN usuario VARCHAR(100) NULL"},
                 {"created_at", "ALTER TABLE vacaciones_empleados ADD COLUMN created_at DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP"},
@@ -465,7 +465,7 @@ Friend Module modEstructuraTablas
             .Columnas = New Dictionary(Of String, String) From {
                 {"factor", "ALTER TABLE conceptos_nomina ADD COLUMN factor DECIMAL(12,2) NOT NULL DEFAULT 0"},
                 {"id_periodo", "ALTER TABLE conceptos_nomina ADD COLUMN id_periodo INT NULL"},
-                {"removible", "ALTER TABLE conceptos_nomina ADD COLUMN removible TINYINT(1) NOT NULL DEFAULT 1 AFTER editable_prenomina"}
+                {"removible", "ALTER TABLE conceptos_nomina ADD COLUMN removible TINYINT(1) NOT NULL DEFAULT 1"}
             },
             .PostAlterAcciones = Sub(cn)
                                     ' Al agregar editable_prenomina, marcar editables los conceptos de captura
