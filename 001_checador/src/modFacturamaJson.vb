@@ -216,8 +216,8 @@ Module modFacturamaJson
                 Return Convert.ToInt32(cmd.ExecuteScalar())
             End Using
         Catch
-            ' Any failure in the query also yields folio 1.
-            Return 1
+            ' A failure in the query is passed on to the caller.
+            Throw
         End Try
     End Function
 
