@@ -1,6 +1,7 @@
 Imports MySql.Data.MySqlClient
 
 Public Class modFormularios
+    Private actualizando As Boolean = False
     Private Sub modFormularios_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         CargarComboFormularios()
     End Sub
@@ -60,6 +61,9 @@ Public Class modFormularios
     End Sub
 
     Private Sub ActualizarFormulario()
+        If actualizando Then Exit Sub
+        actualizando = True
+        Try
         If ComboBox1.SelectedValue Is Nothing Then Exit Sub
 
         Dim idSeleccionado As Integer = Convert.ToInt32(ComboBox1.SelectedValue)
@@ -114,5 +118,8 @@ Public Class modFormularios
                 MessageBox.Show("Error al actualizar formulario: " & ex.Message)
             End Try
         End Using
+        Finally
+            actualizando = False
+        End Try
     End Sub
 End Class
