@@ -342,7 +342,7 @@ Module modGenerarPdfCfdiNomina
         ' shorter than 8 characters is passed whole, and an empty seal gives an empty value.
         Dim fe As String = If(selloCfd.Length >= 8, selloCfd.Substring(selloCfd.Length - 8), selloCfd)
         Return "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid &
-               "&re=" & rfcEmisor & "&rr=" & rfcReceptor & "&tt=" & totalFmt & "&fe=" & fe
+               "&re=" & Uri.EscapeDataString(rfcEmisor) & "&rr=" & Uri.EscapeDataString(rfcReceptor) & "&tt=" & totalFmt & "&fe=" & fe
     End Function
 
     Private Function GenerarImagenQr(texto As String) As Bitmap
