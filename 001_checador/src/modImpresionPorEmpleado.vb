@@ -114,6 +114,7 @@ Public Module modImpresionPorEmpleado
                                       Using fNombre As New Font("Arial", 9.5, FontStyle.Bold), fDetalle As New Font("Arial", 7.5), fConcepto As New Font("Arial", 8.5), fAporte As New Font("Arial", 8.5, FontStyle.Bold)
                                           Dim izquierdo As Single = ev.MarginBounds.Left
                                           Dim derecho As Single = ev.MarginBounds.Right
+                                          Dim inicio As Single = y
                                           ' Every row, the employee header and the totals line are
                                           ' measured in multiples of this value. The fit check
                                           ' above only holds while the drawing below keeps to the
@@ -134,8 +135,9 @@ Public Module modImpresionPorEmpleado
                                               ' advancing indice, so the block is drawn whole at
                                               ' the top of the next page. Example: with altoLinea
                                               ' 15 and 3 concepts, 15×5 + 15×1.6 + 10 = 109 points
-                                              ' are reserved.
-                                              If y + alto > ev.MarginBounds.Bottom Then
+                                              ' are reserved. A block taller than an empty page is
+                                              ' drawn anyway, since no later page would hold it.
+                                              If y + alto > ev.MarginBounds.Bottom AndAlso y > inicio Then
                                                   ev.HasMorePages = True
                                                   Return
                                               End If
