@@ -462,7 +462,7 @@ Public Module modKepler
             For Each dv As DataRow In inf.Devoluciones.Rows
                 If dv("suc").ToString().Trim() <> suc Then Continue For
                 If CDate(dv("fecha")).Date <> fecha Then Continue For
-                Dim dvFolio As String = "D:" & dv("folio").ToString()
+                Dim dvFolio As String = "D:" & suc & "|" & dv("folio").ToString()
                 If usadas.Contains(dvFolio) Then Continue For
                 Dim dvImporte As Decimal = Dec(dv("importe")), usuario As String = $"{dv("usuario")} {dv("hora")}".Trim()
                 ' Strength 1 is a refund, on the shift's date, of a sale from an earlier day whose
