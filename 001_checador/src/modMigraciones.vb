@@ -401,8 +401,8 @@ Module modMigraciones
             .NumeroEsquema = 20,
             .VersionApp = "2.55",
             .Descripcion = "adelantos_empleados (observaciones, created_at, updated_at) y adelantos_empleados_movimientos (observaciones): ya estaban en el catálogo oficial (Actualizar estructura BD las cubría) pero el self-heal de adelantosEmpleados.vb (que corre cada vez que se abre esa pantalla o Prenómina) nunca las agregaba solo — auditoría preventiva.",
-            .TablaClave = "adelantos_empleados_movimientos",
-            .ColumnaClave = "observaciones",
+            .TablaClave = "adelantos_empleados",
+            .ColumnaClave = "updated_at",
             .Sqls = New String() {
                 "ALTER TABLE adelantos_empleados ADD COLUMN observaciones VARCHAR(255) NULL AFTER cantidad",
                 "ALTER TABLE adelantos_empleados ADD COLUMN created_at DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP",
