@@ -78,7 +78,7 @@ Module modPeriodoNomina
     Friend Function MotivoCierreAnticipado(inicio As Date, fin As Date, abreDomingo As Boolean, hoy As Date) As String
         ' The message applies only between the last working day and fin. Once fin has passed, or
         ' before the last working day, this returns an empty string.
-        If fin <= hoy OrElse Not PeriodoConcluido(inicio, fin, abreDomingo, hoy) Then Return ""
+        If fin.Date < hoy.Date OrElse Not PeriodoConcluido(inicio, fin, abreDomingo, hoy) Then Return ""
         Return "El periodo termina el " & fin.ToString("dd/MM/yyyy") &
                ", pero esta sucursal no abre en domingo: su ultimo dia con trabajo fue el " &
                UltimoDiaLaborable(inicio, fin, abreDomingo).ToString("dd/MM/yyyy") & "."
