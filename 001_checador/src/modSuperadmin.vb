@@ -102,12 +102,13 @@ Module modSuperadmin
             End Using
             ' This only runs when id 1 has a different name. Its old hash is replaced by the
             ' sentinel, so no portal-validated hash counts as cached. When id 1 already is
-            ' superadmin, its cached hash and status are kept.
+            ' superadmin, its cached hash is kept.
             Using cmd As New MySqlCommand("UPDATE usuarios SET usuario = @sa, password_hash = @sinCache, status = 1 WHERE id = 1 AND usuario <> @sa", cn)
                 cmd.Parameters.AddWithValue("@sa", UsuarioSuperadmin)
                 cmd.Parameters.AddWithValue("@sinCache", HashSuperadminSinCache)
                 cmd.ExecuteNonQuery()
             End Using
+            EjecutarSilencioso(cn, "UPDATE usuarios SET status = 1 WHERE id = 1")
             ' Da a superadmin permiso sobre cada formulario activo que aún no tenga.
             EjecutarSilencioso(cn,
                 "INSERT INTO permisos (formulario_id, usuario_id, puede_abrir) SELECT f.id, 1, 1 FROM formularios f WHERE f.activo = 1 AND NOT EXISTS (SELECT 1 FROM permisos p WHERE p.formulario_id = f.id AND p.usuario_id = 1)")
