@@ -69,8 +69,8 @@ Public Module modTablasFiscalesPortal
             Return r
         End If
 
-        ' No transaction is used: rows inserted before an exception remain, and a later run skips
-        ' them as duplicates.
+        ' Only each ISR bracket table is imported in a transaction: other rows inserted before an
+        ' exception remain, and a later run skips them as duplicates.
         Try
             Using cn = variables.ObtenerConexion()
                 cn.Open()
@@ -213,11 +213,14 @@ Public Module modTablasFiscalesPortal
                     ' skipped, so an existing table is never extended.
                     If Existe(cn, "SELECT COUNT(*) FROM nomina_fiscal_isr_tablas WHERE periodicidad=@p AND vigente_desde=@d", "@p", periodicidad, "@d", desde) Then Return 0
                     Dim n = 0
-                    For Each el In DirectCast(c("filas"), IEnumerable)
-                        Dim f = DirectCast(el, Dictionary(Of String, Object))
-                        n += Ejecutar(cn, "INSERT INTO nomina_fiscal_isr_tablas (periodicidad, vigente_desde, limite_inferior, limite_superior, cuota_fija, porcentaje_excedente, activo) VALUES (@p,@d,@li,@ls,@cf,@pe,1)",
-                            "@p", periodicidad, "@d", desde, "@li", Dec(f, "limite_inferior"), "@ls", Dec(f, "limite_superior"), "@cf", Dec(f, "cuota_fija"), "@pe", Dec(f, "porcentaje_excedente"))
-                    Next
+                    Using tx As MySqlTransaction = cn.BeginTransaction()
+                        For Each el In DirectCast(c("filas"), IEnumerable)
+                            Dim f = DirectCast(el, Dictionary(Of String, Object))
+                            n += Ejecutar(cn, "INSERT INTO nomina_fiscal_isr_tablas (periodicidad, vigente_desde, limite_inferior, limite_superior, cuota_fija, porcentaje_excedente, activo) VALUES (@p,@d,@li,@ls,@cf,@pe,1)",
+                                "@p", periodicidad, "@d", desde, "@li", Dec(f, "limite_inferior"), "@ls", Dec(f, "limite_superior"), "@cf", Dec(f, "cuota_fija"), "@pe", Dec(f, "porcentaje_excedente"))
+                        Next
+                        tx.Commit()
+                    End Using
                     Return n
                 End If
                 ' Unknown table names are ignored and add nothing.
