@@ -136,12 +136,14 @@ Module modelo
     ''' </summary>
     Public Sub funcionConsulta(kuery As String)
             conexion.Open()
-            comando.Connection = conexion
-            adapter.SelectCommand = comando
-            comando.CommandText = kuery
-            comando.ExecuteNonQuery()
-            comando.CommandTimeout = 0
-            adapter.Fill(consulta)
-            conexion.Close()
+            Try
+                comando.Connection = conexion
+                adapter.SelectCommand = comando
+                comando.CommandText = kuery
+                comando.CommandTimeout = 0
+                adapter.Fill(consulta)
+            Finally
+                conexion.Close()
+            End Try
         End Sub
 End Module
