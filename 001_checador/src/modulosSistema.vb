@@ -61,7 +61,17 @@ Public Partial Class modulosSistema
     Private Sub CargarEstado()
         ' CargarEstado runs again after saving, so the old controls and entries are cleared first
         ' to avoid duplicates.
+        Dim fuentesPrevias As New List(Of Font)()
+        For Each chkPrevio As CheckBox In _casillas.Values
+            fuentesPrevias.Add(chkPrevio.Font)
+        Next
+        For i As Integer = grpModulos.Controls.Count - 1 To 0 Step -1
+            grpModulos.Controls(i).Dispose()
+        Next
         grpModulos.Controls.Clear()
+        For Each fuentePrevia As Font In fuentesPrevias
+            fuentePrevia.Dispose()
+        Next
         _casillas.Clear()
         _licenciados.Clear()
 
