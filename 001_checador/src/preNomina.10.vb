@@ -227,10 +227,6 @@ Partial Public Class preNomina
                            MessageBoxIcon.Warning) <> DialogResult.Yes Then Exit Sub
 
         Try
-            ' Eliminar cualquier diferimiento temporal para este empleado
-            _pendingDeferrals.Remove(idEmp)
-            _pendingPrestamoDeferrals.Remove(idEmp)
-
             Using conn As MySqlConnection = variables.ObtenerConexion()
                 conn.Open()
                 ' These run on the same connection before BeginTransaction, so whatever they
@@ -301,6 +297,10 @@ Partial Public Class preNomina
                     trans.Commit()
                 End Using
             End Using
+
+            ' Eliminar cualquier diferimiento temporal para este empleado
+            _pendingDeferrals.Remove(idEmp)
+            _pendingPrestamoDeferrals.Remove(idEmp)
 
             ' Runs only after a successful commit. The recalculation below is limited to this
             ' employee.
