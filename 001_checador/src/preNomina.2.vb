@@ -144,8 +144,8 @@ Partial Public Class preNomina
         btnEtiquetas.Size = New Size(100, 30)
 
         lblResumen.Text = ""
-        lblResumen.Location = New Point(20, 55)
-        lblResumen.Size = New Size(1585, 22)
+        lblResumen.Location = New Point(320, 55)
+        lblResumen.Size = New Size(1285, 22)
         lblResumen.Font = New Font(lblResumen.Font, FontStyle.Bold)
 
         lblEstadoPrenomina.Text = ""
@@ -153,7 +153,6 @@ Partial Public Class preNomina
         lblEstadoPrenomina.Location = New Point(1440, 8)
         lblEstadoPrenomina.Font = New Font("Segoe UI", 30.0F, FontStyle.Bold)
         lblEstadoPrenomina.BackColor = Color.Transparent
-        lblEstadoPrenomina.BringToFront()
 
         dgvPrenomina.Location = New Point(20, 85)
         dgvPrenomina.Size = New Size(1585, 365)
@@ -258,6 +257,7 @@ Partial Public Class preNomina
             btnGuardarPrenomina, btnCerrarPrenomina, btnReabrirPrenomina, btnVistaPrevia, btnVistaResumen,
             btnReciboEmpleado, btnVistaRecibos, btnImprimirRecibos, btnEtiquetas, btnRestablecerEmpleado
         })
+        lblEstadoPrenomina.BringToFront()
     End Sub
 
     ''' <summary>
@@ -345,11 +345,11 @@ Partial Public Class preNomina
                     cboPeriodo.DataSource = dt
                     cboPeriodo.DisplayMember = "descripcion"
                     cboPeriodo.ValueMember = "id"
-                    ' If a period described as 'Semanal' is listed, the selection goes to id 1.
+                    ' If a period described as 'Semanal' is listed, the selection goes to its id.
                     ' Otherwise it goes to the first row, the one with the fewest dias. An empty
                     ' table leaves nothing selected.
                     If dt.Select("descripcion = 'Semanal'").Length > 0 Then
-                        cboPeriodo.SelectedValue = 1
+                        cboPeriodo.SelectedValue = dt.Select("descripcion = 'Semanal'")(0)("id")
                     ElseIf dt.Rows.Count > 0 Then
                         cboPeriodo.SelectedIndex = 0
                     End If
