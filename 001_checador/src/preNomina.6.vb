@@ -235,22 +235,22 @@ Partial Public Class preNomina
                 Dim nextIni = kvp.Value.NextInicio
                 Dim nextFin = kvp.Value.NextFin
 
+                ' Registra movimiento solo para los registros que se postergan ahora.
+                Using cmd As New MySqlCommand("INSERT INTO adelantos_empleados_movimientos(id_adelanto, fecha_movimiento, tipo, importe, referencia, observaciones) SELECT id, @fecha, 'POSTERGADO', 0, 'DIFERIDO-PRENOMINA', @obs FROM adelantos_empleados WHERE id_empleado_real=@emp AND estado='ACTIVO' AND IFNULL(aplicado,0)=0 AND fecha_nomina_inicio=@ini AND fecha_nomina_fin=@fin", cn, tx)
+                    ' The movement is dated at the end of the period the advance leaves.
+                    cmd.Parameters.Add("@fecha", MySqlDbType.Date).Value = fin
+                    cmd.Parameters.Add("@obs", MySqlDbType.VarChar).Value = "Diferido desde prenomina " & inicio.ToString("dd/MM/yyyy") & "-" & fin.ToString("dd/MM/yyyy") & ". Motivo: " & motivo
+                    cmd.Parameters.Add("@emp", MySqlDbType.Int32).Value = idEmp
+                    cmd.Parameters.Add("@ini", MySqlDbType.Date).Value = inicio
+                    cmd.Parameters.Add("@fin", MySqlDbType.Date).Value = fin
+                    cmd.ExecuteNonQuery()
+                End Using
+
                 ' Actualiza todos los adelantos ACTIVO del empleado en ese periodo.
                 Using cmd As New MySqlCommand("UPDATE adelantos_empleados SET postergado=1, fecha_nomina_inicio=@nextIni, fecha_nomina_fin=@nextFin, updated_at=NOW() WHERE id_empleado_real=@emp AND estado='ACTIVO' AND IFNULL(aplicado,0)=0 AND fecha_nomina_inicio=@ini AND fecha_nomina_fin=@fin", cn, tx)
                     cmd.Parameters.Add("@emp", MySqlDbType.Int32).Value = idEmp
                     cmd.Parameters.Add("@ini", MySqlDbType.Date).Value = inicio
                     cmd.Parameters.Add("@fin", MySqlDbType.Date).Value = fin
-                    cmd.Parameters.Add("@nextIni", MySqlDbType.Date).Value = nextIni
-                    cmd.Parameters.Add("@nextFin", MySqlDbType.Date).Value = nextFin
-                    cmd.ExecuteNonQuery()
-                End Using
-
-                ' Registra movimiento solo para los registros postergados.
-                Using cmd As New MySqlCommand("INSERT INTO adelantos_empleados_movimientos(id_adelanto, fecha_movimiento, tipo, importe, referencia, observaciones) SELECT id, @fecha, 'POSTERGADO', 0, 'DIFERIDO-PRENOMINA', @obs FROM adelantos_empleados WHERE id_empleado_real=@emp AND estado='ACTIVO' AND IFNULL(aplicado,0)=0 AND IFNULL(postergado,0)=1 AND fecha_nomina_inicio=@nextIni AND fecha_nomina_fin=@nextFin", cn, tx)
-                    ' The movement is dated at the end of the period the advance leaves.
-                    cmd.Parameters.Add("@fecha", MySqlDbType.Date).Value = fin
-                    cmd.Parameters.Add("@obs", MySqlDbType.VarChar).Value = "Diferido desde prenomina " & inicio.ToString("dd/MM/yyyy") & "-" & fin.ToString("dd/MM/yyyy") & ". Motivo: " & motivo
-                    cmd.Parameters.Add("@emp", MySqlDbType.Int32).Value = idEmp
                     cmd.Parameters.Add("@nextIni", MySqlDbType.Date).Value = nextIni
                     cmd.Parameters.Add("@nextFin", MySqlDbType.Date).Value = nextFin
                     cmd.ExecuteNonQuery()
