@@ -255,6 +255,7 @@ Partial Public Class preNomina
                                               Dim editable As Boolean = ValorBooleano(fila("editable_prenomina"))
                                               numImporte.Enabled = editable
                                               If editable Then
+                                                  numImporte.Value = Math.Min(numImporte.Maximum, Math.Max(numImporte.Minimum, ValorDecimal(fila("valor"))))
                                                   lblImporteInfo.Text = "Fijo del catalogo: " & ValorDecimal(fila("valor")).ToString("N2") & " " & fijoValor & ". Puedes cambiarlo para este bono o esta deduccion."
                                               ElseIf fijoValor.Equals("%", StringComparison.OrdinalIgnoreCase) Then
                                                   lblImporteInfo.Text = "El valor de este concepto es un porcentaje del sueldo, no un importe fijo editable."
