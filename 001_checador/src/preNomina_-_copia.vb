@@ -420,7 +420,7 @@ Partial Public Class preNomina
     End Sub
 
     Private Sub btnImprimirRecibos_Click(sender As Object, e As EventArgs) Handles btnImprimirRecibos.Click
-        MostrarRecibosLote(True)
+        MostrarRecibosLote(False)
     End Sub
 
     Private Sub btnEtiquetas_Click(sender As Object, e As EventArgs) Handles btnEtiquetas.Click
