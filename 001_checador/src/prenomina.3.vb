@@ -235,6 +235,7 @@ Partial Public Class preNomina
                         Dim descuentoMedios As Decimal = NominaSucursalService.AjustarImporte(CalcularDescuentoMediosDias(sueldo, tipoPago, empleadoRow, asistencia), modoRedondeo, decimalesRedondeo)
                         If descuentoMedios > 0 Then
                             AgregarDetalle(detalle, 0, "Turno incompleto", "DEDUCCION", "ASISTENCIA", "Turno menor a jornada", "", 0D, 0D, 0D, "No", "No", descuentoMedios, asistencia.MediosDias & " turno(s) incompleto(s) — medio día c/u", "No")
+                            descuentoFaltas += descuentoMedios
                         End If
                     End If
 

@@ -11,10 +11,14 @@ Public Class NominaTests
                               "('Puntual','A','901',1400,'SEMANAL',@p0,@p1,'08:00','17:00',0,'2025-01-01',1), ('Tarde','B','902',1400,'SEMANAL',@p0,@p1,'08:00','17:00',0,'2025-01-01',1)", per, suc)
         Dim a = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM empleadosreal WHERE numero_empleado='901'"))
         Dim b = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM empleadosreal WHERE numero_empleado='902'"))
+        ' C descuenta turnos incompletos y el martes sale a las 12.
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, apellido, numero_empleado, sueldo, tipo_pago, id_periodo, id_sucursal, hora_entrada, hora_salida, dia_descanso, fecha_ingreso, activo, calcula_turnos_incompletos) VALUES ('Medio','C','903',1400,'SEMANAL',@p0,@p1,'08:00','17:00',0,'2025-01-01',1,1)", per, suc)
+        Dim medio = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT id FROM empleadosreal WHERE numero_empleado='903'"))
         ' Lunes 2 a sabado 7 de marzo: A checa todo a tiempo; B llega tarde el miercoles y falta el sabado.
         For d = 0 To 5
             Dim dia = New Date(2026, 3, 2).AddDays(d)
             BaseDePrueba.Ejecutar("INSERT INTO checadas (numero_checada, id_empleado, fecha_hora, id_sucursal_reloj) VALUES (901, @p0, @p1, @p3), (901, @p0, @p2, @p3)", a, dia.AddHours(7.9), dia.AddHours(17.1), suc)
+            BaseDePrueba.Ejecutar("INSERT INTO checadas (numero_checada, id_empleado, fecha_hora, id_sucursal_reloj) VALUES (903, @p0, @p1, @p3), (903, @p0, @p2, @p3)", medio, dia.AddHours(7.9), dia.AddHours(If(d = 1, 12, 17.1)), suc)
             If d = 5 Then Continue For
             BaseDePrueba.Ejecutar("INSERT INTO checadas (numero_checada, id_empleado, fecha_hora, id_sucursal_reloj) VALUES (902, @p0, @p1, @p3), (902, @p0, @p2, @p3)", b, dia.AddHours(If(d = 2, 8.5, 7.9)), dia.AddHours(17.1), suc)
         Next
@@ -49,6 +53,7 @@ Public Class NominaTests
                                                                            End Sub)
         Assert.Equal({"Prestamos|250"}, deducciones)
         Assert.Equal("5|1|1|0.00|233.33|1166.67", cifras(fila(b)))      ' 1400 / 6 dias por la falta
+        Assert.Equal("6|0|0|0.00|116.66|1283.34", cifras(fila(medio)))      ' medio dia de 1400 / 6
 
 
         ' Cerrar aplica el descuento del prestamo; reabrir lo revierte.
@@ -63,7 +68,7 @@ Public Class NominaTests
         Privado(Of ComboBox)(rep, "cboSucursal").SelectedValue = suc
         Privado(Of DateTimePicker)(rep, "dtpInicio").Value = New Date(2026, 3, 1)
         Privado(Of DateTimePicker)(rep, "dtpFin").Value = New Date(2026, 3, 31)
-        Assert.Equal({"Puntual A|Puntualidad|Ganado|200.00", "Puntual A|Prestamo|Aplicado|250.00", "Tarde B|Puntualidad|Perdido|0.00", "Tarde B|Descuento por faltas|Aplicado|233.33"},
+        Assert.Equal({"Medio C|Turno incompleto|Aplicado|116.66", "Puntual A|Puntualidad|Ganado|200.00", "Puntual A|Prestamo|Aplicado|250.00", "Tarde B|Puntualidad|Perdido|0.00", "Tarde B|Descuento por faltas|Aplicado|233.33"},
                      Filas(Privado(Of DataGridView)(rep, "dgvConceptos"), "empleado", "concepto", "resultado", "importe"))
         rep.Close()
         Using cn = BaseDePrueba.Abrir(), tx = cn.BeginTransaction()
@@ -130,7 +135,7 @@ Public Class NominaTests
         For Each boton In {"btnVistaResumen", "btnReciboEmpleado", "btnVistaRecibos", "btnEtiquetas"}
             imprimir(boton)
         Next
-        Assert.Equal({"Resumen prenomina Suc nomina 02/03/2026 - 08/03/2026:1", "Recibos de nomina:1", "Recibos de nomina:1", "Etiquetas de nomina:1"}, vistas)
+        Assert.Equal({"Resumen prenomina Suc nomina 02/03/2026 - 08/03/2026:1", "Recibos de nomina:1", "Recibos de nomina:2", "Etiquetas de nomina:1"}, vistas)
 
         ' Una semana sin nadie que pagar se niega con el aviso de la pantalla.
         Dim vacia = Dialogos.Capturar(Sub()
