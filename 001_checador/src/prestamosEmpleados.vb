@@ -352,9 +352,11 @@ Public Class prestamosEmpleados
                 End Using
                 ActualizarConteo(cn)
             End Using
-            ' The selection is cleared only when the grid is empty. Otherwise the previous
-            ' selection fields remain until a row is clicked or reselected.
-            If dgvPrestamos.Rows.Count = 0 Then
+            ' The previous loan is reselected if it is still listed. Otherwise the selection
+            ' fields are cleared.
+            If idPrestamoSeleccionado > 0 Then SeleccionarPrestamoPorId(idPrestamoSeleccionado)
+            If dgvPrestamos.Rows.Count = 0 OrElse dgvPrestamos.CurrentRow Is Nothing OrElse
+                    CInt(dgvPrestamos.CurrentRow.Cells("id").Value) <> idPrestamoSeleccionado Then
                 idPrestamoSeleccionado = 0
                 saldoSeleccionado = 0
                 lblSaldo.Text = "Saldo: $0.00"
@@ -791,6 +793,9 @@ Public Class prestamosEmpleados
         txt.Text = ObtenerEstadoCuenta()
         formet.Controls.Add(txt)
         formet.ShowDialog(Me)
+        Dim fuente As Font = txt.Font
+        formet.Dispose()
+        fuente.Dispose()
     End Sub
 
     Private Sub btnGuardar_Click(sender As Object, e As EventArgs) Handles btnGuardar.Click
@@ -1325,7 +1330,7 @@ Public Class prestamosEmpleados
                 Dim cerrada As Boolean = False
                 ' A payroll blocks the undo only if it matches the deferral's exact start and end
                 ' dates and is CERRADA. A payroll with other date bounds does not count.
-                Using cmd As New MySqlCommand("SELECT COUNT(*) FROM prenominas p INNER JOIN prestamos_empleados pe ON pe.id_empleado_real IN   (SELECT id_empleado_real FROM prestamos_empleados WHERE id=@idPrestamo) AND p.id_sucursal=pe.id_sucursal WHERE p.fecha_inicio=@ini AND p.fecha_fin=@fin AND p.estado='CERRADA' LIMIT 1", cn)
+                Using cmd As New MySqlCommand("SELECT COUNT(*) FROM prenominas p INNER JOIN empleadosreal er ON er.id_sucursal=p.id_sucursal INNER JOIN prestamos_empleados pe ON pe.id_empleado_real=er.id WHERE pe.id=@idPrestamo AND p.fecha_inicio=@ini AND p.fecha_fin=@fin AND p.estado='CERRADA' LIMIT 1", cn)
                     cmd.Parameters.Add("@idPrestamo", MySqlDbType.Int32).Value = idPrestamoSeleccionado
                     cmd.Parameters.Add("@ini", MySqlDbType.Date).Value = ini
                     cmd.Parameters.Add("@fin", MySqlDbType.Date).Value = fin

@@ -74,6 +74,11 @@ Public Class PrestamosTests
         Llamar(f, "GuardarPrestamo")
         Dim otro = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM prestamos_empleados WHERE id_empleado_real=@p0", emp))
         Llamar(f, "SeleccionarPrestamoPorId", otro)
+        ' Un diferimiento del prestamo se anula desde la pantalla.
+        BaseDePrueba.Ejecutar("INSERT INTO prenomina_prestamos_diferidos (id_empleado_real, id_periodo, fecha_inicio, fecha_fin, motivo) VALUES (@p0, @p1, '2026-03-07', '2026-03-13', 'Prueba')", emp, per)
+        Dim anulado = Dialogos.Capturar(Sub() Llamar(f, "AnularDiferimiento"), DialogResult.Yes)
+        Assert.Contains("Diferimiento anulado.", anulado.Last())
+        Assert.Equal(0L, BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM prenomina_prestamos_diferidos WHERE id_empleado_real=@p0 AND activo=1", emp))
         Dialogos.Capturar(Sub() Pulsar(f, "btnCancelar"), DialogResult.Yes, Sub(d)
                                                                              d.Controls.OfType(Of TextBox)().Single().Text = "Error de captura"
                                                                              d.DialogResult = DialogResult.OK
