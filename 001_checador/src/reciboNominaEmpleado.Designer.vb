@@ -5,7 +5,7 @@ Partial Class reciboNominaEmpleado
     Private lblTotales As New Label()
     Private dgvPercepciones As New DataGridView()
     Private dgvDeducciones As New DataGridView()
-    Private dgvChecadas As New DataGridView()
+    Private WithEvents dgvChecadas As New DataGridView()
     Private WithEvents chkQuienAutorizo As New CheckBox()
     Private WithEvents btnVistaPrevia As New Button()
     Private WithEvents btnImprimir As New Button()

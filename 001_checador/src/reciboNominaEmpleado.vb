@@ -460,6 +460,10 @@ Public Class reciboNominaEmpleado
         Next
     End Sub
 
+    Private Sub dgvChecadas_DataBindingComplete(ByVal sender As System.Object, ByVal e As DataGridViewBindingCompleteEventArgs) Handles dgvChecadas.DataBindingComplete
+        ResaltarChecadas()
+    End Sub
+
     Private Function CrearImpresor() As recibosNominaPrinter
         ' Clone copies only the schema, and ImportRow adds this employee's row, so the printer
         ' gets a one-row table shaped like the full summary.
