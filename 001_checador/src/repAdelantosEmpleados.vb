@@ -300,6 +300,11 @@ Public Class repAdelantosEmpleados
         CargarReporte()
     End Sub
 
+    Private Sub dgvAdelantos_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles dgvAdelantos.DataBindingComplete
+        ' The rows are rebuilt when the grid is shown or sorted, so the colours are applied again.
+        Resaltar()
+    End Sub
+
     Private Sub cboSucursal_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboSucursal.SelectedIndexChanged
         ' A branch change refreshes the employee list only. The report waits for Consultar.
         If Not cargando Then CargarEmpleados()
