@@ -312,7 +312,16 @@ Public Class repAsistencia
         End If
         ' The week start depends on the branch, so dates are reset before that branch's employees
         ' load.
-        ConfigurarFechasIniciales(variables.ObtenerDiaInicioSemana(idSucursal))
+        DataGridView1.DataSource = Nothing
+        TextBox1.Text = ""
+        TextBox2.Text = ""
+        TextBox3.Text = ""
+        Try
+            cargando = True
+            ConfigurarFechasIniciales(variables.ObtenerDiaInicioSemana(idSucursal))
+        Finally
+            cargando = False
+        End Try
         CargarEmpleados(idSucursal)
 
 
@@ -670,12 +679,13 @@ Public Class repAsistencia
         Dim anchoPagina As Integer = e.MarginBounds.Width
         Dim altoPagina As Integer = e.MarginBounds.Height
 
-        ' 1 columna ancha x 6 filas (seis empleados por hoja)
+        ' 1 columna ancha x hasta 6 filas; menos si el periodo no cabe en la celda
         Dim columnasPorPagina As Integer = 1
-        Dim filasPorPagina As Integer = 6
+        Dim diasPeriodo As Integer = Math.Max(1, (fechaFin - fechaInicio).Days + 1)
+        Dim filasPorPagina As Integer = Math.Max(1, Math.Min(6, altoPagina \ (75 + diasPeriodo * altoLinea)))
 
-        ' On letter paper with 25 margins, the area is 800 x 1050. So a cell is 800 wide and 1050
-        ' \ 6 = 175 high.
+        ' On letter paper with 25 margins, the area is 800 x 1050. So for one week a cell is 800
+        ' wide and 1050 \ 6 = 175 high.
         Dim empleadosPorHoja As Integer = columnasPorPagina * filasPorPagina
         Dim anchoCelda As Integer = anchoPagina \ columnasPorPagina
         Dim altoCelda As Integer = altoPagina \ filasPorPagina
@@ -778,6 +788,10 @@ Public Class repAsistencia
             ' Avisa al motor que siguen más páginas (la del resumen)
             e.HasMorePages = True
         End If
+
+        fontNormal.Dispose()
+        fontTitulo.Dispose()
+        fontEncabezadoTabla.Dispose()
     End Sub
 
     ''' <summary>
@@ -848,7 +862,7 @@ Public Class repAsistencia
             ' DataTable filter expressions read #...# literals as month/day/year whatever the
             ' current culture is, so the format must stay MM/dd/yyyy. The fecha column comes from
             ' DATE(), so it has no time part to compare.
-            Dim filaChecadas() As DataRow = dtChecadas.Select("fecha = #" & dia.ToString("MM/dd/yyyy") & "#")
+            Dim filaChecadas() As DataRow = dtChecadas.Select("fecha = #" & dia.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#")
 
             If filaChecadas.Length > 0 Then
                 Dim primeraChecada As String = If(IsDBNull(filaChecadas(0)("primera_checada")), "", filaChecadas(0)("primera_checada").ToString())
@@ -1090,7 +1104,7 @@ Public Class repAsistencia
             nuevaFila("Entrada") = horaEntradaDefault.ToString("hh\:mm")
             nuevaFila("Salida") = horaSalidaDefault.ToString("hh\:mm")
 
-            Dim filaChecadas() As DataRow = dtChecadas.Select("fecha = #" & dia.ToString("MM/dd/yyyy") & "#")
+            Dim filaChecadas() As DataRow = dtChecadas.Select("fecha = #" & dia.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#")
 
             If filaChecadas.Length > 0 Then
                 Dim primeraChecada As String = If(IsDBNull(filaChecadas(0)("primera_checada")), "", filaChecadas(0)("primera_checada").ToString())
