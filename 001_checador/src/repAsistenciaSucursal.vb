@@ -310,14 +310,14 @@ Partial Public Class repAsistenciaSucursal
     End Sub
 
     ''' <summary>
-    ''' A failed parse does not return horaDefault: TryParse writes TimeSpan.Zero into resultado
-    ''' when it fails, so the default applies only to Nothing or DBNull. An unreadable hora_entrada
-    ''' therefore gives 00:00, not the branch opening time.
+    ''' A failed parse also returns horaDefault: TryParse writes TimeSpan.Zero into resultado
+    ''' when it fails, so the default is restored after it. An unreadable hora_entrada
+    ''' therefore gives the branch start time, not 00:00.
     ''' </summary>
     Private Function ObtenerHora(valor As Object, horaDefault As TimeSpan) As TimeSpan
         Dim resultado As TimeSpan = horaDefault
         If valor IsNot Nothing AndAlso Not IsDBNull(valor) Then
-            TimeSpan.TryParse(valor.ToString(), resultado)
+            If Not TimeSpan.TryParse(valor.ToString(), resultado) Then resultado = horaDefault
         End If
         Return resultado
     End Function
