@@ -171,7 +171,7 @@ Public Class repConceptosNominaGanados
                 If cboResultado.Text = "GANADOS/APLICADOS" Then
                     sql &= " AND c.importe > 0 "
                 ElseIf cboResultado.Text = "PERDIDOS/NO APLICADOS" Then
-                    sql &= " AND c.importe = 0 "
+                    sql &= " AND (c.importe IS NULL OR c.importe <= 0) "
                 End If
                 ' Rows of the same employee must be adjacent, because CellFormatting blanks
                 ' repeated employee cells by comparing each row with the one above. Within a
@@ -225,8 +225,8 @@ Public Class repConceptosNominaGanados
         If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
         Dim columna As String = dgvConceptos.Columns(e.ColumnIndex).Name
         If columna <> "empleado" AndAlso columna <> "numero" AndAlso columna <> "sucursal" Then Return
-        ' The grid row index is read as a DataTable row index. This holds only while grid rows
-        ' keep the DataTable's order.
+        ' Names are read from the grid rows themselves, so the comparison follows the grid's
+        ' current order.
         Dim dt As DataTable = TryCast(dgvConceptos.DataSource, DataTable)
         If dt Is Nothing OrElse e.RowIndex >= dt.Rows.Count Then Return
         ' The first row has no previous row, so its employee name is always shown in bold.
@@ -234,8 +234,8 @@ Public Class repConceptosNominaGanados
             If columna = "empleado" Then e.CellStyle.Font = New Font(dgvConceptos.Font, FontStyle.Bold)
             Return
         End If
-        Dim actual As String = Convert.ToString(dt.Rows(e.RowIndex)("empleado"))
-        Dim anterior As String = Convert.ToString(dt.Rows(e.RowIndex - 1)("empleado"))
+        Dim actual As String = Convert.ToString(dgvConceptos.Rows(e.RowIndex).Cells("empleado").Value)
+        Dim anterior As String = Convert.ToString(dgvConceptos.Rows(e.RowIndex - 1).Cells("empleado").Value)
         ' Numero, sucursal and empleado are blanked when the name matches the row above. Only the
         ' name is compared, even for the numero and sucursal columns.
         If actual = anterior Then
