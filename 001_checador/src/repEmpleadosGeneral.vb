@@ -447,17 +447,17 @@ Public Class repEmpleadosGeneral
             filas(Convert.ToInt32(f("id"))) = f
         Next
 
-        Dim clavePorConcepto As New Dictionary(Of String, String)
+        Dim clavePorConcepto As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For Each r As DataRow In datos.Rows
             Dim nombre As String = r("concepto").ToString().Trim()
             If nombre = "" Then Continue For
 
             Dim clave As String = Nothing
             If Not clavePorConcepto.TryGetValue(nombre, clave) Then
-                ' Keys are cpt_0, cpt_1, … in order of first appearance, with bonus types first. A
-                ' concept is keyed by its trimmed name, and its title uses the type of the first
-                ' row seen for that name.
-                clave = "cpt_" & clavePorConcepto.Count
+                ' Keys are cpt_ followed by the trimmed concept name, so a saved check state stays
+                ' with its concept. Columns appear in order of first appearance, with bonus types
+                ' first, and the title uses the type of the first row seen for that name.
+                clave = "cpt_" & nombre
                 clavePorConcepto(nombre) = clave
                 dt.Columns.Add(clave, GetType(Decimal))
                 For Each f As DataRow In dt.Rows
