@@ -284,10 +284,10 @@ Public Class repHomologacionEmpleados
     ''' then draws rows until the next one would cross the bottom limit.
     ''' </summary>
     Private Sub PrintDocument1_PrintPage(sender As Object, e As PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Dim fontTitulo As New Font("Arial", 14, FontStyle.Bold)
-        Dim fontTotales As New Font("Arial", 9, FontStyle.Regular)
-        Dim fontHeader As New Font("Arial", 8, FontStyle.Bold)
-        Dim fontRow As New Font("Arial", 8, FontStyle.Regular)
+        Using fontTitulo As New Font("Arial", 14, FontStyle.Bold),
+            fontTotales As New Font("Arial", 9, FontStyle.Regular),
+            fontHeader As New Font("Arial", 8, FontStyle.Bold),
+            fontRow As New Font("Arial", 8, FontStyle.Regular)
 
         Dim x As Integer = e.MarginBounds.Left
         ' Row height and the offsets below are in hundredths of an inch. Each step equals the
@@ -416,6 +416,7 @@ Public Class repHomologacionEmpleados
         ' step.
         filaActualImpresion = 0
         e.HasMorePages = False
+        End Using
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
