@@ -300,6 +300,10 @@ Public Class repPrestamosEmpleados
         If Not cargando Then CargarMovimientosSeleccionados()
     End Sub
 
+    Private Sub dgvPrestamos_Sorted(sender As Object, e As EventArgs) Handles dgvPrestamos.Sorted
+        ResaltarPrestamos()
+    End Sub
+
     Private Sub btnImprimir_Click(sender As Object, e As EventArgs) Handles btnImprimir.Click
         ' The printout takes the grid as shown; its subtitle carries only the branch and dates,
         ' not the employee or status filters.
