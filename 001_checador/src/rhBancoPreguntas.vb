@@ -281,7 +281,10 @@ Public Class rhBancoPreguntas
     End Sub
 
     Private Sub Filtro_Cambio(sender As Object, e As EventArgs) Handles txtBuscar.TextChanged, cboCategoria.SelectedIndexChanged, chkSoloGenerales.CheckedChanged, chkVerInactivas.CheckedChanged
+        RemoveHandler dgv.SelectionChanged, AddressOf dgv_SelectionChanged
         Pintar()
+        dgv.CurrentCell = Nothing
+        AddHandler dgv.SelectionChanged, AddressOf dgv_SelectionChanged
     End Sub
 
     Private Sub dgv_SelectionChanged(sender As Object, e As EventArgs) Handles dgv.SelectionChanged
@@ -401,8 +404,8 @@ Public Class rhBancoPreguntas
             Exit Sub
         End If
 
+        Dim idYaExistente As Integer = idPreguntaActual
         Try
-            Dim idYaExistente As Integer
             Using cnx As MySql.Data.MySqlClient.MySqlConnection = variables.ObtenerConexion()
                 cnx.Open()
 
@@ -466,6 +469,7 @@ Public Class rhBancoPreguntas
             CargarPreguntas()
             SeleccionarEnGrid(idYaExistente)
         Catch ex As Exception
+            idPreguntaActual = idYaExistente
             MessageBox.Show("Error al guardar: " & ex.Message, "Banco de preguntas", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
