@@ -784,7 +784,7 @@ Public Class rhEntrevista
                           "@blob, @nom, @byt, @hash, @uid, @usr)"
                 End If
                 Using cmd As New MySqlCommand(sql, cn)
-                    cmd.Parameters.AddWithValue("@vac", IdVacanteFicha())
+                    cmd.Parameters.AddWithValue("@vac", If(IdVacanteFicha() > 0, CType(IdVacanteFicha(), Object), DBNull.Value))
                     cmd.Parameters.AddWithValue("@pue", pp.IdPuesto)
                     ' A work center of 0 is stored as NULL, which the form shows as "(toda la
                     ' empresa)".
@@ -976,6 +976,12 @@ Public Class rhEntrevista
             End If
             ' The temp name carries the interview id. Opening the same sheet again overwrites the
             ' earlier copy, and the file is not deleted afterwards.
+            Dim ext = IO.Path.GetExtension(nombre).ToLowerInvariant()
+            If Array.IndexOf(New String() {".pdf", ".jpg", ".jpeg", ".png", ".tif", ".tiff"}, ext) < 0 Then
+                MessageBox.Show("La hoja guardada no es un documento que se pueda abrir desde aquí (" & ext & ").",
+                                "Entrevistas", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Exit Sub
+            End If
             Dim ruta = IO.Path.Combine(IO.Path.GetTempPath(), "entrevista_" & idEntrevistaActual & "_" & nombre)
             IO.File.WriteAllBytes(ruta, bytes)
             ' The file opens with whatever program the shell associates with its extension.
