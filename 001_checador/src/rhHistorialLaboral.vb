@@ -207,7 +207,8 @@ Public Class rhHistorialLaboral
                     cboJefe.DisplayMember = "jefe" : cboJefe.ValueMember = "id" : cboJefe.DataSource = t
                 End Using
             End Using
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("Error al cargar los catálogos: " & ex.Message, "Historial", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -390,6 +391,18 @@ Public Class rhHistorialLaboral
             Using c As MySqlConnection = variables.ObtenerConexion()
                 c.Open()
                 Using tr = c.BeginTransaction()
+                    ' Sin solapes hacia atrás: la vigencia nueva debe ir después del inicio de la adscripción vigente.
+                    Using cmd As New MySqlCommand("SELECT vigencia_desde FROM rh_adscripciones WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
+                        cmd.Parameters.AddWithValue("@e", idEmpleado)
+                        Dim ult = cmd.ExecuteScalar()
+                        If ult IsNot Nothing AndAlso Not IsDBNull(ult) Then
+                            If Convert.ToDateTime(ult) >= desde Then
+                                tr.Rollback()
+                                MessageBox.Show("La adscripción vigente empieza el " & Convert.ToDateTime(ult).ToString("dd/MM/yyyy") & ". La nueva vigencia tiene que ser posterior.", "Historial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                Return
+                            End If
+                        End If
+                    End Using
                     ' This uses the same close-then-insert order as the salary history. Running
                     ' the INSERT first would let this UPDATE close the new row as well.
                     Using cmd As New MySqlCommand("UPDATE rh_adscripciones SET vigencia_hasta=DATE_SUB(@d, INTERVAL 1 DAY) WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
