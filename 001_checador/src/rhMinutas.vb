@@ -796,6 +796,12 @@ Public Class rhMinutas
             For Each ch As Char In Path.GetInvalidFileNameChars()
                 limpio = limpio.Replace(ch, "_"c)
             Next
+            Dim extension As String = Path.GetExtension(limpio).ToLowerInvariant()
+            If Array.IndexOf(New String() {".pdf", ".jpg", ".jpeg", ".png", ".tif", ".tiff"}, extension) < 0 Then
+                MessageBox.Show("Solo se pueden abrir escaneos en PDF o imagen (pdf, jpg, png, tif).", "Minutas",
+                    MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End If
             Dim carpeta As String = Path.Combine(Path.GetTempPath(), "checador_minutas")
             Directory.CreateDirectory(carpeta)
             ' A later file with the same name overwrites this one.
