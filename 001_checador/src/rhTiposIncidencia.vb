@@ -8,6 +8,9 @@ Partial Public Class rhTiposIncidencia
     ''' </summary>
     Private idSeleccionado As Integer = 0
 
+    ' Concepto con el que llegó el tipo cargado; 0 si no tiene o si no hay tipo cargado.
+    Private idConceptoCargado As Integer = 0
+
     ' La clave con la que llegó el tipo. El motor de nómina busca algunos tipos por clave, así
     ' que a esos no se les puede cambiar ni desactivar.
     Private claveOriginal As String = ""
@@ -244,6 +247,7 @@ Partial Public Class rhTiposIncidencia
     Private Sub LimpiarCampos()
         idSeleccionado = 0
         claveOriginal = ""
+        idConceptoCargado = 0
         txtClave.Clear()
         txtNombre.Clear()
         ' This relies on the id 0 row that CargarConceptos always adds.
@@ -314,11 +318,14 @@ Partial Public Class rhTiposIncidencia
         cmd.Parameters.AddWithValue("@afectaImss", If(chkAfectaImss.Checked, 1, 0))
         cmd.Parameters.AddWithValue("@activo", If(chkActivo.Checked, 1, 0))
 
-        ' A missing, DBNull or unparsable selection stays 0. For example, SelectedValue 0 is sent
-        ' as DBNull, and SelectedValue 7 is sent as 7.
+        ' A DBNull or unparsable selection stays 0. For example, SelectedValue 0 is sent
+        ' as DBNull, and SelectedValue 7 is sent as 7. With no selection at all, a loaded type
+        ' keeps the concept it already had.
         Dim idConcepto As Integer = 0
         If cboConcepto.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cboConcepto.SelectedValue) Then
             Integer.TryParse(cboConcepto.SelectedValue.ToString(), idConcepto)
+        ElseIf cboConcepto.SelectedIndex = -1 AndAlso idSeleccionado > 0 Then
+            idConcepto = idConceptoCargado
         End If
         cmd.Parameters.AddWithValue("@idConcepto", If(idConcepto > 0, CObj(idConcepto), DBNull.Value))
     End Sub
@@ -357,6 +364,12 @@ Partial Public Class rhTiposIncidencia
         ' Without a loaded type the UPDATE would have no row to target.
         If idSeleccionado = 0 Then Exit Sub
         If Not Validar() Then Exit Sub
+        If Not chkActivo.Checked AndAlso EsClaveDelMotor(claveOriginal) Then
+            MessageBox.Show("El tipo """ & claveOriginal & """ lo usa el cálculo de nómina y no se puede desactivar.",
+                            "Tipos de incidencia", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            chkActivo.Checked = True
+            Exit Sub
+        End If
         Try
             Using conn = ObtenerConexion()
                 conn.Open()
@@ -468,8 +481,9 @@ Partial Public Class rhTiposIncidencia
                         chkAfectaImss.Checked = (Convert.ToInt32(dr("afecta_imss")) = 1)
                         chkActivo.Checked = (Convert.ToInt32(dr("activo")) = 1)
                         ' A NULL concept selects the "(ninguno)" row.
-                        cboConcepto.SelectedValue = If(IsDBNull(dr("id_concepto_nomina")), 0,
-                                                       Convert.ToInt32(dr("id_concepto_nomina")))
+                        idConceptoCargado = If(IsDBNull(dr("id_concepto_nomina")), 0,
+                                               Convert.ToInt32(dr("id_concepto_nomina")))
+                        cboConcepto.SelectedValue = idConceptoCargado
                     End Using
                 End Using
             End Using
