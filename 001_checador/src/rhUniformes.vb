@@ -335,6 +335,8 @@ Public Class rhUniformes
                 End Using
             End Using
         Catch
+            idEmpleadoActual = 0
+            txtEmpleado.Text = ""
         End Try
     End Sub
 
