@@ -4,9 +4,9 @@ Imports MySql.Data.MySqlClient
 Public Class rhVacacionesLey
 
     Private Sub rhVacacionesLey_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        AsegurarEsquema()
         Preparar()
         TemaVisual.AplicarTema(Me)
-        AsegurarEsquema()
         CargarSucursales()
         Cargar()
     End Sub
