@@ -350,6 +350,9 @@ Public Class syncEmpleadosChecador
             Dim enabled As Boolean = False
             Dim totalEmpleados As Integer = 0
 
+            ' Loads the device's user list into its memory so it can be read below.
+            zk.ReadAllUserID(machineNumber)
+
             ' Each True return fills the ByRef variables with the next user on the device. The
             ' loop ends on the first False.
             While zk.SSR_GetAllUserInfo(machineNumber, dwEnrollNumber, name, password, privilege, enabled)
