@@ -320,9 +320,13 @@ Public Class temaVisualConfig
     ' ─────────────────────────────────────────────────────────────────────────
     Private Sub Swatch_Paint(sender As Object, e As PaintEventArgs)
         Dim pnl = CType(sender, Panel)
-        e.Graphics.FillRectangle(New SolidBrush(pnl.BackColor), pnl.ClientRectangle)
+        Using br As New SolidBrush(pnl.BackColor)
+            e.Graphics.FillRectangle(br, pnl.ClientRectangle)
+        End Using
         ' Borde sutil
-        e.Graphics.DrawRectangle(New Pen(Color.FromArgb(160, 0, 0, 0)), 0, 0, pnl.Width - 1, pnl.Height - 1)
+        Using pn As New Pen(Color.FromArgb(160, 0, 0, 0))
+            e.Graphics.DrawRectangle(pn, 0, 0, pnl.Width - 1, pnl.Height - 1)
+        End Using
     End Sub
 
     Private Sub Swatch_Click(sender As Object, e As EventArgs)
@@ -391,35 +395,43 @@ Public Class temaVisualConfig
             Dim pBord = swatches("borde").Item1.BackColor
 
             ' Fondo MDI
-            .FillRectangle(New SolidBrush(pMdi), 0, 0, w, h)
+            Rellenar(e.Graphics, pMdi, 0, 0, w, h)
 
             ' Barra de menú
-            .FillRectangle(New SolidBrush(pPrim), 0, 0, w, 14)
+            Rellenar(e.Graphics, pPrim, 0, 0, w, 14)
 
             ' Menú items
-            .FillRectangle(New SolidBrush(pSecu), 4, 2, 50, 10)
-            .FillRectangle(New SolidBrush(pSecu), 62, 2, 38, 10)
+            Rellenar(e.Graphics, pSecu, 4, 2, 50, 10)
+            Rellenar(e.Graphics, pSecu, 62, 2, 38, 10)
 
             ' Formulario MDI
             Dim fx = 14 : Dim fy As Integer = 16
             Dim fw = w - 28 : Dim fh As Integer = h - 18
-            .FillRectangle(New SolidBrush(pFond), fx, fy, fw, fh)
-            .DrawRectangle(New Pen(pBord), fx, fy, fw - 1, fh - 1)
+            Rellenar(e.Graphics, pFond, fx, fy, fw, fh)
+            Using pn As New Pen(pBord)
+                .DrawRectangle(pn, fx, fy, fw - 1, fh - 1)
+            End Using
 
             ' Título del formulario interno
-            .FillRectangle(New SolidBrush(pPrim), fx + 4, fy + 4, fw - 8, 11)
+            Rellenar(e.Graphics, pPrim, fx + 4, fy + 4, fw - 8, 11)
 
             ' Filas: primera blanca, segunda alterna
             .FillRectangle(Brushes.White, fx + 4, fy + 16, fw - 8, 8)
-            .FillRectangle(New SolidBrush(pFila), fx + 4, fy + 25, fw - 8, 8)
+            Rellenar(e.Graphics, pFila, fx + 4, fy + 25, fw - 8, 8)
             .FillRectangle(Brushes.White, fx + 4, fy + 34, fw - 8, 8)
 
             ' Botones preview
-            .FillRectangle(New SolidBrush(pAcen), fx + 4, h - 12, 44, 9)
-            .FillRectangle(New SolidBrush(pPelig), fx + 52, h - 12, 30, 9)
+            Rellenar(e.Graphics, pAcen, fx + 4, h - 12, 44, 9)
+            Rellenar(e.Graphics, pPelig, fx + 52, h - 12, 30, 9)
             ' This third button uses a fixed gray. It does not depend on the theme.
-            .FillRectangle(New SolidBrush(Color.FromArgb(71, 85, 105)), fx + 86, h - 12, 34, 9)
+            Rellenar(e.Graphics, Color.FromArgb(71, 85, 105), fx + 86, h - 12, 34, 9)
         End With
+    End Sub
+
+    Private Shared Sub Rellenar(g As Graphics, c As Color, x As Integer, y As Integer, ancho As Integer, alto As Integer)
+        Using br As New SolidBrush(c)
+            g.FillRectangle(br, x, y, ancho, alto)
+        End Using
     End Sub
 
     ' ─────────────────────────────────────────────────────────────────────────
@@ -541,7 +553,8 @@ Public Class temaVisualConfig
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("Error al guardar el tema: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
