@@ -51,7 +51,7 @@ Module variables
 
     Public Function ObtenerCadenaConexion() As String
         CargarConfiguracionConexion()
-        Return $"Server={server};Port={puerto};Database={bd};Uid={user};Pwd={pass};SslMode=none;AllowPublicKeyRetrieval=true;Pooling=true;MinimumPoolSize=1;MaximumPoolSize=10;UseCompression=true;DefaultCommandTimeout=60;"
+        Return $"Server={server};Port={puerto};Database={bd};Uid={user};Pwd={pass};SslMode=Preferred;AllowPublicKeyRetrieval=true;Pooling=true;MinimumPoolSize=1;MaximumPoolSize=10;UseCompression=true;DefaultCommandTimeout=60;"
     End Function
 
     Public Function ObtenerConexion() As MySql.Data.MySqlClient.MySqlConnection
