@@ -25,6 +25,8 @@ Public Class RepQuejasn
 
         Catch ex As Exception
             MsgBox("Ups, un error")
+        Finally
+            conexion.Close()
         End Try
 
     End Sub
@@ -69,6 +71,8 @@ Public Class RepQuejasn
 
         Catch ex As Exception
             MsgBox("Ups, un error")
+        Finally
+            conexion.Close()
         End Try
 
     End Sub
