@@ -209,16 +209,12 @@ Module modFacturamaJson
     End Function
 
     Private Function ObtenerFolioSiguiente(cn As MySqlConnection) As Integer
-        Try
-            ' The CAST makes the comparison numeric, so folios "9" and "12" give 13 rather than
-            ' comparing as text. An empty table gives 1.
-            Using cmd As New MySqlCommand("SELECT IFNULL(MAX(CAST(folio AS UNSIGNED)), 0) + 1 FROM nomina_fiscal_timbres", cn)
-                Return Convert.ToInt32(cmd.ExecuteScalar())
-            End Using
-        Catch
-            ' A failure in the query is passed on to the caller.
-            Throw
-        End Try
+        ' The CAST makes the comparison numeric, so folios "9" and "12" give 13 rather than
+        ' comparing as text. An empty table gives 1. A failure in the query is passed on to the
+        ' caller.
+        Using cmd As New MySqlCommand("SELECT IFNULL(MAX(CAST(folio AS UNSIGNED)), 0) + 1 FROM nomina_fiscal_timbres", cn)
+            Return Convert.ToInt32(cmd.ExecuteScalar())
+        End Using
     End Function
 
     Private Function ObtenerConfigEmisor(cn As MySqlConnection, idPrenomina As Integer, errores As List(Of String)) As Dictionary(Of String, String)
