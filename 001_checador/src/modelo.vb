@@ -131,15 +131,15 @@ Module modelo
     End Sub
 
     ''' <summary>
-    ''' Runs kuery on the shared conexion, comando and adapter, so calls must not overlap. conexion
+    ''' Runs sql on the shared conexion, comando and adapter, so calls must not overlap. conexion
     ''' must be closed on entry because it is opened here.
     ''' </summary>
-    Public Sub funcionConsulta(kuery As String)
+    Public Sub funcionConsulta(sql As String)
             conexion.Open()
             Try
                 comando.Connection = conexion
                 adapter.SelectCommand = comando
-                comando.CommandText = kuery
+                comando.CommandText = sql
                 comando.CommandTimeout = 0
                 adapter.Fill(consulta)
             Finally
