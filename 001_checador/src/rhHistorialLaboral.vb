@@ -334,22 +334,7 @@ Public Class rhHistorialLaboral
                 c.Open()
                 Using tr = c.BeginTransaction()
                     ' Sin solapes hacia atrás: la vigencia nueva debe ir después del inicio del salario vigente.
-                    Using cmd As New MySqlCommand("SELECT vigencia_desde FROM rh_salarios WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
-                        cmd.Parameters.AddWithValue("@e", idEmpleado)
-                        Dim ult = cmd.ExecuteScalar()
-                        ' With no open row (the first salary), there is nothing to compare
-                        ' against, and the UPDATE below changes no rows.
-                        If ult IsNot Nothing AndAlso Not IsDBNull(ult) Then
-                            ' An equal date is rejected too. If the open salary starts 10/03, a
-                            ' new start of 10/03 would close it on 09/03, before its own start. A
-                            ' start of 11/03 closes it on 10/03.
-                            If Convert.ToDateTime(ult) >= desde Then
-                                tr.Rollback()
-                                MessageBox.Show("El salario vigente empieza el " & Convert.ToDateTime(ult).ToString("dd/MM/yyyy") & ". La nueva vigencia tiene que ser posterior.", "Historial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                Return
-                            End If
-                        End If
-                    End Using
+                    If Not VigenciaPosteriorALaAbierta(c, tr, "rh_salarios", "El salario vigente", desde) Then Return
                     ' This closes the open row on the day before the new start, so consecutive
                     ' periods neither overlap nor leave a gap. It has to run before the INSERT:
                     ' the filter is vigencia_hasta IS NULL and would also close the new row.
@@ -380,6 +365,30 @@ Public Class rhHistorialLaboral
         End Try
     End Sub
 
+    ''' <summary>
+    ''' False, with the transaction rolled back and a warning shown, when the open row of tabla
+    ''' (vigencia_hasta NULL) starts on or after desde.
+    ''' </summary>
+    Private Function VigenciaPosteriorALaAbierta(c As MySqlConnection, tr As MySqlTransaction, tabla As String, vigente As String, desde As Date) As Boolean
+        Using cmd As New MySqlCommand("SELECT vigencia_desde FROM " & tabla & " WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
+            cmd.Parameters.AddWithValue("@e", idEmpleado)
+            Dim ult = cmd.ExecuteScalar()
+            ' With no open row (the first one), there is nothing to compare against, and the
+            ' caller's UPDATE changes no rows.
+            If ult IsNot Nothing AndAlso Not IsDBNull(ult) Then
+                ' An equal date is rejected too. If the open row starts 10/03, a new start of
+                ' 10/03 would close it on 09/03, before its own start. A start of 11/03 closes it
+                ' on 10/03.
+                If Convert.ToDateTime(ult) >= desde Then
+                    tr.Rollback()
+                    MessageBox.Show(vigente & " empieza el " & Convert.ToDateTime(ult).ToString("dd/MM/yyyy") & ". La nueva vigencia tiene que ser posterior.", "Historial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return False
+                End If
+            End If
+        End Using
+        Return True
+    End Function
+
     ' --- Registrar un movimiento de puesto/jefe ---
     Private Sub btnGuardarAdsc_Click(sender As Object, e As EventArgs) Handles btnGuardarAdsc.Click
         If idEmpleado = 0 Then
@@ -392,17 +401,7 @@ Public Class rhHistorialLaboral
                 c.Open()
                 Using tr = c.BeginTransaction()
                     ' Sin solapes hacia atrás: la vigencia nueva debe ir después del inicio de la adscripción vigente.
-                    Using cmd As New MySqlCommand("SELECT vigencia_desde FROM rh_adscripciones WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
-                        cmd.Parameters.AddWithValue("@e", idEmpleado)
-                        Dim ult = cmd.ExecuteScalar()
-                        If ult IsNot Nothing AndAlso Not IsDBNull(ult) Then
-                            If Convert.ToDateTime(ult) >= desde Then
-                                tr.Rollback()
-                                MessageBox.Show("La adscripción vigente empieza el " & Convert.ToDateTime(ult).ToString("dd/MM/yyyy") & ". La nueva vigencia tiene que ser posterior.", "Historial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                Return
-                            End If
-                        End If
-                    End Using
+                    If Not VigenciaPosteriorALaAbierta(c, tr, "rh_adscripciones", "La adscripción vigente", desde) Then Return
                     ' This uses the same close-then-insert order as the salary history. Running
                     ' the INSERT first would let this UPDATE close the new row as well.
                     Using cmd As New MySqlCommand("UPDATE rh_adscripciones SET vigencia_hasta=DATE_SUB(@d, INTERVAL 1 DAY) WHERE id_empleado_real=@e AND vigencia_hasta IS NULL", c, tr)
