@@ -65,8 +65,8 @@ Public Class rolesMoviles
     End Sub
 
     ''' <summary>
-    ''' While Cargar binds the list, SelectedValue can be a row instead of an id. TryParse then
-    ''' fails and the employee list is left unchanged.
+    ''' Cargar sets ValueMember before DataSource, so SelectedValue is the branch id, also for the
+    ''' branch selected on binding.
     ''' </summary>
     Private Sub cmbSucursal_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbSucursal.SelectedIndexChanged
         Dim sucursal As Integer
@@ -88,9 +88,11 @@ Public Class rolesMoviles
             Using da As New MySqlDataAdapter(sql, conn)
                 da.Fill(dt)
             End Using
-            combo.DataSource = dt
+            ' The members are set before the source, so the row selected on binding already
+            ' reports its id.
             combo.DisplayMember = "nombre"
             combo.ValueMember = "id"
+            combo.DataSource = dt
         End Using
     End Sub
 

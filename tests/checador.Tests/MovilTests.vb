@@ -39,4 +39,21 @@ Public Class MovilTests
         Assert.NotNull(Privado(Of PictureBox)(a, "fotoPanel").Image)
         a.Close()
     End Sub
+
+    <Fact>
+    Public Sub RolMovilConLaPrimeraSucursalYSuEmpleado()
+        BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('0 Roles')")
+        Dim suc = Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, numero_empleado, id_sucursal, activo) VALUES ('Rol', '881', @p0, 1)", suc)
+        Dim f As New rolesMoviles()
+        f.Show()
+        ' La primera sucursal queda elegida al abrir y ya trae sus empleados.
+        Assert.Equal(suc, Privado(Of ComboBox)(f, "cmbSucursal").SelectedValue)
+        Assert.Equal("881 - Rol", Privado(Of ComboBox)(f, "cmbEmpleado").Text)
+        Privado(Of ComboBox)(f, "cmbUsuario").SelectedIndex = 0
+        Privado(Of CheckBox)(f, "chkSupervisor").Checked = True
+        Assert.Equal({"Rol móvil actualizado."}, Dialogos.Capturar(Sub() Pulsar(f, "btnGuardar")))
+        Assert.Equal(suc, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT ms.id_sucursal FROM movil_supervisores ms JOIN empleadosreal e ON e.id=ms.id_empleado_real WHERE e.numero_empleado='881'")))
+        f.Close()
+    End Sub
 End Class
