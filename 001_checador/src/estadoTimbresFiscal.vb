@@ -139,7 +139,8 @@ Public Class estadoTimbresFiscal
         Dim columna As String = If(tipo = "xml", "xml", "pdf")
         Dim facturamaId As String = Nothing
         Dim valor As Object = Nothing
-        Using cmd As New MySqlCommand("SELECT facturama_id, " & columna & " FROM nomina_fiscal_timbres WHERE id=@id", cn)
+        Dim idPrenomina As Integer = 0
+        Using cmd As New MySqlCommand("SELECT facturama_id, " & columna & ", id_prenomina FROM nomina_fiscal_timbres WHERE id=@id", cn)
             cmd.Parameters.Add("@id", MySqlDbType.Int64).Value = id
             ' The reader is closed before any further command runs on cn, because the calls below
             ' reuse the same connection.
@@ -147,6 +148,7 @@ Public Class estadoTimbresFiscal
                 If Not r.Read() Then Return Nothing
                 If Not r.IsDBNull(0) Then facturamaId = r.GetString(0)
                 If Not r.IsDBNull(1) Then valor = r.GetValue(1)
+                idPrenomina = r.GetInt32(2)
             End Using
         End Using
         ' A stored value is returned without fetching anything. XML comes back as text and is
@@ -184,7 +186,8 @@ Public Class estadoTimbresFiscal
             MessageBox.Show("Este timbre no tiene identificador de Facturama; no se puede descargar el " & tipo.ToUpper() & ".", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return Nothing
         End If
-        Dim resultado = modFacturamaHttp.DescargarArchivoCfdi(cn, facturamaId, tipo)
+        ' The file is fetched with the account of the emisor that stamps this prenomina's receipts.
+        Dim resultado = modFacturamaHttp.DescargarArchivoCfdi(cn, facturamaId, tipo, modFacturamaEmisor.ObtenerEmisorParaPrenomina(cn, idPrenomina, ""))
         If Not resultado.Exitoso Then
             MessageBox.Show("No se pudo descargar el " & tipo.ToUpper() & " de Facturama: " & resultado.MensajeError, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing

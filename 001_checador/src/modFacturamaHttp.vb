@@ -175,10 +175,10 @@ Module modFacturamaHttp
 
     ' Descarga el PDF o XML de un CFDI ya timbrado. La API devuelve el archivo
     ' codificado en Base64.
-    Public Function DescargarArchivoCfdi(cn As MySqlConnection, facturamaId As String, tipo As String) As ResultadoArchivoCfdi
-        ' This always uses the default emisor's credentials and sandbox flag, since the method
-        ' takes no emisor.
-        Dim config = ObtenerConfigFacturama(cn)
+    Public Function DescargarArchivoCfdi(cn As MySqlConnection, facturamaId As String, tipo As String, Optional emisor As modFacturamaEmisor.DatosEmisor = Nothing) As ResultadoArchivoCfdi
+        ' The file is fetched with the credentials and sandbox flag of the emisor that stamped it;
+        ' without one, the default emisor's.
+        Dim config = ObtenerConfigFacturama(cn, emisor)
         If config Is Nothing OrElse String.IsNullOrWhiteSpace(config.Usuario) OrElse String.IsNullOrWhiteSpace(config.Password) Then
             Return New ResultadoArchivoCfdi With {.Exitoso = False, .MensajeError = "Faltan las credenciales de Facturama en la configuración del Módulo Fiscal."}
         End If

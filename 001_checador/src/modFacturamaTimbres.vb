@@ -28,13 +28,14 @@ Module modFacturamaTimbres
 
         ' Called on both success and failure, so every stamping attempt leaves one row in
         ' nomina_fiscal_timbres.
-        GuardarTimbre(cn, idPrenomina, idEmpleadoReal, json, usuario, resultado)
+        GuardarTimbre(cn, idPrenomina, idEmpleadoReal, json, usuario, resultado, emisor)
         Return resultado
     End Function
 
     ''' <summary>Inserta el registro en nomina_fiscal_timbres y, si hubo éxito, descarga el XML y genera el PDF.</summary>
     Private Sub GuardarTimbre(ByVal cn As MySqlConnection, ByVal idPrenomina As Integer, ByVal idEmpleadoReal As Integer, _
-                              ByVal requestJson As String, ByVal usuario As String, ByVal resultado As modFacturamaHttp.ResultadoTimbrado)
+                              ByVal requestJson As String, ByVal usuario As String, ByVal resultado As modFacturamaHttp.ResultadoTimbrado, _
+                              Optional ByVal emisor As modFacturamaEmisor.DatosEmisor = Nothing)
 
         ' Datos extraídos de la respuesta
         Dim facturamaId As String = Nothing
@@ -71,7 +72,7 @@ Module modFacturamaTimbres
 
             ' 2) Descargar XML de Facturama
             If Not String.IsNullOrWhiteSpace(facturamaId) Then
-                Dim rXml = modFacturamaHttp.DescargarArchivoCfdi(cn, facturamaId, "xml")
+                Dim rXml = modFacturamaHttp.DescargarArchivoCfdi(cn, facturamaId, "xml", emisor)
                 If rXml.Exitoso Then
                     ' The downloaded bytes are decoded as UTF-8 before being stored as text.
                     xml = System.Text.Encoding.UTF8.GetString(rXml.Bytes)

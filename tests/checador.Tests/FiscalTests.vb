@@ -132,6 +132,14 @@ Public Class FiscalTests
                 BaseDePrueba.Ejecutar("UPDATE nomina_fiscal_config SET facturama_password='otra' WHERE rfc_emisor='EKU9003173C9'")
                 Assert.False(modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba").Exitoso)
                 Assert.Contains("401", BaseDePrueba.Ejecutar("SELECT error_detalle FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND estado='ERROR' ORDER BY id DESC LIMIT 1", pre).ToString())
+                ' La sucursal con su propio emisor y su cuenta: se timbra y el XML se baja con esa misma cuenta.
+                BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_config (es_default, rfc_emisor, nombre_emisor, regimen_fiscal_emisor, codigo_postal_expedicion, serie, facturama_usuario, facturama_password, activo) " &
+                                      "VALUES (0, 'XIA190128J61', 'EMPRESA SUCURSAL', '601', '37000', 'S', 'usuario-pac', 'secreto', 1)")
+                BaseDePrueba.Ejecutar("INSERT INTO nomina_fiscal_emisor_sucursal (id_sucursal, id_config) SELECT 99, MAX(id) FROM nomina_fiscal_config")
+                BaseDePrueba.Ejecutar("UPDATE prenominas SET id_sucursal=99 WHERE id=@p0", pre)
+                Dim porSucursal = modFacturamaTimbres.TimbrarYGuardar(cn, pre, emp, "prueba")
+                Assert.True(porSucursal.Exitoso, porSucursal.MensajeError)
+                Assert.Contains("Serie=""S""", BaseDePrueba.Ejecutar("SELECT IFNULL(xml,'') FROM nomina_fiscal_timbres WHERE id_prenomina=@p0 AND estado='TIMBRADO' ORDER BY id DESC LIMIT 1", pre).ToString())
             End Using
         Finally
             Environment.SetEnvironmentVariable("CHECADOR_URL_PAC", Nothing)
