@@ -619,6 +619,13 @@ Public Class rhBajaFiniquito
                 ' as 366.
                 nudDiasPendientes.Value = Math.Min(r.DiasSalarioPendiente, nudDiasPendientes.Maximum)
                 nudSalarioMinimo.Value = Math.Min(Math.Max(r.SalarioMinimo, nudSalarioMinimo.Minimum), nudSalarioMinimo.Maximum)
+                ' The hand-entered extras and the uniform deduction come back from the stored
+                ' concepts, so a recalculation does not carry the previous baja's values.
+                Dim otros = r.Conceptos.FirstOrDefault(Function(c) c.Clave = "OTROS_PAGOS")
+                Dim otras = r.Conceptos.FirstOrDefault(Function(c) c.Clave = "OTRAS_DED")
+                nudOtrosPagos.Value = If(otros Is Nothing, 0D, Math.Min(otros.Importe, nudOtrosPagos.Maximum)) : txtOtrosPagos.Text = If(otros Is Nothing, "", otros.Concepto)
+                nudOtrasDed.Value = If(otras Is Nothing, 0D, Math.Min(otras.Importe, nudOtrasDed.Maximum)) : txtOtrasDed.Text = If(otras Is Nothing, "", otras.Concepto)
+                chkUniformes.Checked = r.Conceptos.Any(Function(c) c.Clave = "UNIFORMES")
                 ' resultado is assigned only after every control has been filled, so a failure
                 ' partway through leaves the previous calculation in place.
                 resultado = r

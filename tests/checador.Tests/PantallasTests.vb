@@ -120,6 +120,17 @@ Public Class PantallasTests
             Dim idBaja = modRhBajas.GuardarBorrador(cn, r, "Renuncia voluntaria", Nothing, "", "prueba")
             Assert.Equal(r.Neto, Convert.ToDecimal(BaseDePrueba.Ejecutar("SELECT neto FROM rh_bajas WHERE id=@p0", idBaja)))
             Assert.Equal(r.Conceptos.Count, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM rh_baja_conceptos WHERE id_baja=@p0", idBaja)))
+            ' El borrador de otro empleado con pagos y deducciones capturados: al abrir despues el primero, no los arrastra.
+            BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, sueldo, tipo_pago, fecha_ingreso) VALUES ('Baja extras', 3500, 'SEMANAL', '2024-01-01')")
+            Dim conExtras = modRhBajas.GuardarBorrador(cn, modRhBajas.Calcular(cn, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT MAX(id) FROM empleadosreal")), "RENUNCIA", New Date(2026, 7, 1), 3, 0, False, 800, "Bono", 100, "Faltante"), "", Nothing, "", "prueba")
+            Dim f As New rhBajaFiniquito()
+            f.Show()
+            Dim grid = Privado(Of DataGridView)(f, "dgv")
+            For Each baja In {(conExtras, "800|100|Bono"), (idBaja, "0|0|")}
+                grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(x) Convert.ToInt32(x.Cells("id").Value) = baja.Item1).Cells("empleado")
+                Assert.Equal(baja.Item2, Privado(Of NumericUpDown)(f, "nudOtrosPagos").Value.ToString("0") & "|" & Privado(Of NumericUpDown)(f, "nudOtrasDed").Value.ToString("0") & "|" & Privado(Of TextBox)(f, "txtOtrosPagos").Text)
+            Next
+            Dialogos.Capturar(Sub() f.Close())
         End Using
     End Sub
 
