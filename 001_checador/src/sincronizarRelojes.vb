@@ -444,9 +444,9 @@ Public Class sincronizarRelojes
                     End Select
                 Next
 
-                ' This overwrites estado, leidos and nuevos on every row, including the ADMS and
-                ' cellular rows set above; an unreachable clock keeps SIN CONEXION. Rows with no
-                ' punches in lista get 0.
+                ' This overwrites estado, leidos and nuevos on every SDK row that was read; the
+                ' ADMS and cellular rows and an unreachable or failed clock keep theirs. Rows with
+                ' no punches in lista get 0.
                 ActualizarResumenGrid1(lista)
 
                 For Each f As DataGridViewRow In DataGridView1.Rows
@@ -569,6 +569,9 @@ Public Class sincronizarRelojes
 
             End If
 
+        Catch ex As Exception
+            MessageBox.Show("Error al procesar registros: " & ex.Message,
+                            "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             Cursor = Cursors.Default
             Button1.Enabled = True
@@ -716,12 +719,13 @@ Public Class sincronizarRelojes
                 }
 
                 Try
-                    ' This key must be built exactly like the keys loaded above: clock id, number
-                    ' text, time to the second, mark type. For example, clock 3, number "25", mark
-                    ' 0 gives "3|25|<yyyyMMddHHmmss>|0". The stored side reads numero_checada from
-                    ' a column written through Convert.ToInt32, while this side uses the device
-                    ' text as it came.
-                    Dim clave As String = r.IdReloj & "|" & r.NumeroChecada & "|" &
+                    ' This key must be built exactly like the keys loaded above: clock id, number,
+                    ' time to the second, mark type. For example, clock 3, number "025", mark 0
+                    ' gives "3|25|<yyyyMMddHHmmss>|0". The stored side reads numero_checada from a
+                    ' column written through Convert.ToInt32, so a numeric device text is taken as
+                    ' that integer too.
+                    Dim numero As Integer
+                    Dim clave As String = r.IdReloj & "|" & If(Integer.TryParse(r.NumeroChecada, numero), numero.ToString(), r.NumeroChecada) & "|" &
                                           r.FechaHora.ToString("yyyyMMddHHmmss") & "|" & r.TipoMarca
 
                     If existentes.Contains(clave) Then
@@ -1256,8 +1260,10 @@ Public Class sincronizarRelojes
         Next
 
         For Each fila As DataGridViewRow In DataGridView1.Rows
-            ' A clock that did not answer has nothing processed: it keeps SIN CONEXION.
-            If Convert.ToString(fila.Cells("estado").Value) = "SIN CONEXION" Then Continue For
+            ' Only clocks read over the SDK are processed here. A clock that did not answer or
+            ' failed, and the ADMS and cellular rows, keep the state and counts set above.
+            Dim estado As String = Convert.ToString(fila.Cells("estado").Value)
+            If estado <> "LEIDO" AndAlso estado <> "PROCESADO" Then Continue For
             Dim nombre As String = fila.Cells("nombre").Value.ToString()
             If leidosPorReloj.ContainsKey(nombre) Then
                 fila.Cells("leidos").Value = leidosPorReloj(nombre)

@@ -31,16 +31,18 @@ Public Class RelojesTests
         BaseDePrueba.Ejecutar("UPDATE empresa_configuracion SET permite_movil=0 WHERE id=1")
         BaseDePrueba.Ejecutar("UPDATE relojes SET activo=0")
         BaseDePrueba.Ejecutar("INSERT INTO sucursales (nombre) VALUES ('Suc reloj')")
-        BaseDePrueba.Ejecutar("INSERT INTO relojes (nombre, ip, puerto, machine_number, activo, tipo_checador, usa_adms, id_sucursal) VALUES ('Reloj prueba','127.0.0.1',4370,1,1,'RED',0,@p0), ('Reloj apagado','127.0.0.1',4999,1,1,'RED',0,@p0)", BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
+        BaseDePrueba.Ejecutar("INSERT INTO relojes (nombre, ip, puerto, machine_number, activo, tipo_checador, usa_adms, id_sucursal) VALUES ('Reloj prueba','127.0.0.1',4370,1,1,'RED',0,@p0), ('Reloj apagado','127.0.0.1',4999,1,1,'RED',0,@p0), ('Reloj adms','',0,1,1,'RED',1,@p0)", BaseDePrueba.Ejecutar("SELECT MAX(id) FROM sucursales"))
         BaseDePrueba.Ejecutar("INSERT INTO empleadosreal (nombre, numero_empleado, activo) VALUES ('Pedro', '501', 1)")
         Try
             Dim resumen As String() = Nothing
             Dim primera = Sincronizar(resumen)
             Assert.True(primera.Any(Function(m) m.Contains("Insertados:   2")), String.Join("|", primera))
-            ' El reloj que no contesta queda sin conexion; el otro, procesado con sus cuentas.
-            Assert.Equal({"Reloj apagado|SIN CONEXION|0|0", "Reloj prueba|PROCESADO|2|2"}, resumen.Where(Function(r) r.StartsWith("Reloj ")).OrderBy(Function(r) r).ToArray())
+            ' El reloj que no contesta queda sin conexion, el ADMS con el resultado del VPS; el otro, procesado con sus cuentas.
+            Assert.Equal({"Reloj adms|ADMS OK|0|0", "Reloj apagado|SIN CONEXION|0|0", "Reloj prueba|PROCESADO|2|2"}, resumen.Where(Function(r) r.StartsWith("Reloj ")).OrderBy(Function(r) r).ToArray())
             Assert.Equal(2, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM checadas c JOIN relojes r ON r.id=c.id_reloj WHERE r.nombre='Reloj prueba'")))
             Assert.Equal("501", BaseDePrueba.Ejecutar("SELECT e.numero_empleado FROM empleadosch ch JOIN empleadosreal e ON e.id=ch.id_empleado_real WHERE ch.numero_checada=501").ToString())
+            ' El reloj puede dar el numero con ceros a la izquierda: sigue siendo la misma checada.
+            File.WriteAllText(Path.Combine(carpeta, "127.0.0.1_4370.txt"), File.ReadAllText(Path.Combine(carpeta, "127.0.0.1_4370.txt")).Replace("log|501|1|0|2026-02-02", "log|0501|1|0|2026-02-02"))
             Dim segunda = Sincronizar()
             Assert.Contains(segunda, Function(m) m.Contains("Insertados:   0") AndAlso m.Contains("Duplicados:   2"))
             Assert.Equal(2, Convert.ToInt32(BaseDePrueba.Ejecutar("SELECT COUNT(*) FROM checadas c JOIN relojes r ON r.id=c.id_reloj WHERE r.nombre='Reloj prueba'")))
